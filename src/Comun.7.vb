@@ -85,6 +85,71 @@ Partial Public Class Comun
   End Sub
 
   ''' <summary>
+  ''' Layout callback of the tsWPF screens. With Guardar, keeps the columns of the grids in Elemento (field, header,
+  ''' width, visibility and order) as this member's design NombreDiseño, a ficherosconfiguracion row; otherwise
+  ''' applies the member's design, or else the general one (without idColegiado), adding the columns a grid lacks.
+  ''' </summary>
+  Friend Shared Sub Diseño(ByVal NombreDiseño As String, ByVal Elemento As FrameworkElement, ByVal Guardar As Boolean)
+    Dim cn As bdCOASVD.COASVDEntities = bdCOASVD.Utilidades.NuevaConexion(dcn.BasesDatos(0), False)
+    Dim Diseños = cn.ficherosconfiguracion.Where(Function(x) x.NombreFichero = NombreDiseño AndAlso (x.idColegiado.Equals(idColegiado) OrElse Not x.idColegiado.HasValue)).ToList
+    Dim Rejillas As List(Of DevExpress.Xpf.Grid.GridControl) = RejillasDe(Elemento)
+    If Guardar Then
+      Dim fc = Diseños.FirstOrDefault(Function(x) x.idColegiado.HasValue)
+      If fc Is Nothing Then
+        fc = New bdCOASVD.ficherosconfiguracion With {.NombreFichero = NombreDiseño, .idColegiado = idColegiado}
+        cn.ficherosconfiguracion.AddObject(fc)
+      End If
+      Dim Columnas = (From g In Rejillas From c In g.Columns
+                      Select New ColumnaDiseño With {.Rejilla = g.Name, .FieldName = c.FieldName, .Header = If(c.Header, "").ToString, .Visible = c.Visible,
+                                                     .Ancho = New GridLengthConverter().ConvertToInvariantString(c.Width), .VisibleIndex = c.VisibleIndex}).ToList
+      fc.Fichero = System.Text.Encoding.UTF8.GetBytes(tsl5.Utilidades.Serializar(Columnas))
+      cn.SaveChanges()
+    Else
+      Dim fc = Diseños.OrderByDescending(Function(x) x.idColegiado.HasValue).FirstOrDefault
+      If fc Is Nothing Then Exit Sub
+      Dim Columnas As List(Of ColumnaDiseño) = tsl5.Utilidades.deserializar(System.Text.Encoding.UTF8.GetString(fc.Fichero), GetType(List(Of ColumnaDiseño)))
+      For Each cd In Columnas
+        Dim g = Rejillas.FirstOrDefault(Function(x) x.Name = cd.Rejilla)
+        If g Is Nothing Then Continue For
+        Dim c = g.Columns.FirstOrDefault(Function(x) x.FieldName = cd.FieldName)
+        If c Is Nothing Then
+          c = New DevExpress.Xpf.Grid.GridColumn With {.FieldName = cd.FieldName}
+          g.Columns.Add(c)
+        End If
+        c.Header = cd.Header
+        c.Width = New GridLengthConverter().ConvertFromInvariantString(cd.Ancho)
+        c.Visible = cd.Visible
+        c.VisibleIndex = cd.VisibleIndex
+      Next
+    End If
+  End Sub
+
+  ''' <summary>Diseño for the screens opened as a tsUserControl.</summary>
+  Friend Shared Sub DiseñoAp(ByVal NombreDiseño As String, ByVal Elemento As FrameworkElement, ByVal Guardar As Boolean)
+    Diseño(NombreDiseño, Elemento, Guardar)
+  End Sub
+
+  ''' <summary>One grid column of a stored design.</summary>
+  Public Class ColumnaDiseño
+    Public Property Rejilla As String
+    Public Property FieldName As String
+    Public Property Header As String
+    Public Property Ancho As String
+    Public Property Visible As Boolean
+    Public Property VisibleIndex As Integer
+  End Class
+
+  ''' <summary>The grids in Elemento's logical tree, Elemento included.</summary>
+  Private Shared Function RejillasDe(ByVal Elemento As DependencyObject) As List(Of DevExpress.Xpf.Grid.GridControl)
+    Dim res As New List(Of DevExpress.Xpf.Grid.GridControl)
+    If TypeOf Elemento Is DevExpress.Xpf.Grid.GridControl Then res.Add(Elemento)
+    For Each h In LogicalTreeHelper.GetChildren(Elemento).OfType(Of DependencyObject)()
+      res.AddRange(RejillasDe(h))
+    Next
+    Return res
+  End Function
+
+  ''' <summary>
   ''' A file with HASH "NO DISPONIBLE" is always left out. Other files are kept unless they are of
   ''' type TFCOAS.AC or TFCOAS.FRA. Files of those two types are kept when the name contains this
   ''' member's NIF, or when it contains no NIF of another ArqInter member of the same document.

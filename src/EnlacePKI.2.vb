@@ -19,9 +19,9 @@ Partial Public Class EnlacePKI
         Dim punto As Integer = 0
 
         Try
-            Dim Conexion = Utilidades.NuevaConexion(Utilidades.bdSOLDEREL, False)
+            Dim Conexion = bdCOASVD.Utilidades.NuevaConexion(bdCOASVD.Utilidades.bdSOLDEREL, False)
             Dim dvResultado As PKI_SOLDEREL.DatosValidacion
-            Dim ConexionCRL = Utilidades.NuevaConexion(Utilidades.bdSOLDEREL, False)
+            Dim ConexionCRL = bdCOASVD.Utilidades.NuevaConexion(bdCOASVD.Utilidades.bdSOLDEREL, False)
             Dim cActual As PKI_SOLDEREL.DatosCertificado
             ' Takes the RAIZ row with the latest FechaValidez. First throws if the table has no
             ' RAIZ row.
@@ -95,7 +95,7 @@ Partial Public Class EnlacePKI
 
             punto = 11
             ' Uses the database server clock rather than the local machine clock.
-            FechaUltActCert = Utilidades.AhoraSqlServer(Conexion)
+            FechaUltActCert = bdCOASVD.Utilidades.AhoraSqlServer(Conexion)
             dvResultado = New PKI_SOLDEREL.DatosValidacion(FechaReferencia, raices, crls, Nothing, Nothing, Nothing)
 
 

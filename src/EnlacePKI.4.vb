@@ -45,7 +45,7 @@ Partial Public Class EnlacePKI
 
     Dim dc As PKICOAS.PKI_SOLDEREL.DatosCertificado = Nothing
 
-    Dim DV As PKICOAS.PKI_SOLDEREL.DatosValidacion = ObtieneDV(ctxSOLDEREL, Politicas, AhoraSqlServer(ctxSOLDEREL), True)
+    Dim DV As PKICOAS.PKI_SOLDEREL.DatosValidacion = EnlacePKI.dv(ctxSOLDEREL, Politicas, AhoraSqlServer(ctxSOLDEREL), True)
 
     'Muy ineficente, pero debe ser muy bajo el número de certificados íntimamente relacionados
     Dim QuerCertsHijosUltimoAsc = ctxSOLDEREL.certificadosrelacionados.
@@ -94,7 +94,7 @@ Partial Public Class EnlacePKI
                       ) As PKICOAS.PKI_SOLDEREL.DatosCertificado
 
     Dim res As PKICOAS.PKI_SOLDEREL.DatosCertificado = Nothing
-    Dim DV As PKICOAS.PKI_SOLDEREL.DatosValidacion = ObtieneDV(ctxSOLDEREL, Politicas, AhoraSqlServer(ctxSOLDEREL), True)
+    Dim DV As PKICOAS.PKI_SOLDEREL.DatosValidacion = EnlacePKI.dv(ctxSOLDEREL, Politicas, AhoraSqlServer(ctxSOLDEREL), True)
 
     'Muy ineficente, pero debe ser muy bajo el número de certificados íntimamente relacionados
     Dim QuerCertsHijosUltimoAsc = ctxSOLDEREL.certificadosrelacionados.
@@ -131,7 +131,7 @@ Partial Public Class EnlacePKI
       Dim DCDest = New PKICOAS.PKI_SOLDEREL.DatosDestinatario() {New PKICOAS.PKI_SOLDEREL.DatosDestinatario(QueDC, False)}
 
       PKICOAS.PKI_SOLDEREL.CrearFichEncriptado(FicheroFirmado, TipoFichBase, DCDest, OtrosAtributos,
-        ObtieneDV(PKICOAS.PKI_SOLDEREL.PoliticasCertEnum.NORMAL, bdCOASVD.Utilidades.AhoraSqlServer(ctxSOLDEREL), False),
+        EnlacePKI.dv(PKICOAS.PKI_SOLDEREL.PoliticasCertEnum.NORMAL, bdCOASVD.Utilidades.AhoraSqlServer(ctxSOLDEREL), False),
         FicheroEncriptado, prog, Nothing, True, True
       )
     Catch ex As Exception
@@ -155,7 +155,7 @@ Partial Public Class EnlacePKI
       ' The whole signed file is read into memory before encrypting.
       Dim datosFic As Byte() = PKICOAS.UtilsBArray.Fichero2Array(FicheroFirmado, "", Long.MaxValue, 0L)
       res = PKICOAS.PKI_SOLDEREL.CrearFichEncriptado(datosFic, TipoFichBase, DCDest, OtrosAtributos,
-        ObtieneDV(PKICOAS.PKI_SOLDEREL.PoliticasCertEnum.NORMAL, bdCOASVD.Utilidades.AhoraSqlServer(ctxSOLDEREL), False),
+        EnlacePKI.dv(PKICOAS.PKI_SOLDEREL.PoliticasCertEnum.NORMAL, bdCOASVD.Utilidades.AhoraSqlServer(ctxSOLDEREL), False),
         True
       )
 
@@ -192,6 +192,13 @@ Partial Public Class EnlacePKI
   End Function
 
   ''' <summary>
+  ''' Program files embedded in a signed file (the zip library), as GeneraAcuseVisadoRecibido embeds them.
+  ''' </summary>
+  Friend Shared Function FichsEntorno() As String()
+    Return {System.AppDomain.CurrentDomain.BaseDirectory & "\ZipForge2003.dll"}
+  End Function
+
+  ''' <summary>
   ''' Returns True without doing anything when the signed file already exists, so no encryption,
   ''' hash or SaveChanges happens. After a full run it returns False.
   ''' </summary>
@@ -215,7 +222,7 @@ Partial Public Class EnlacePKI
         TipoFichBase = "TRABAJO_A_VISAR_3"
       End If
 
-      Dim DV As PKICOAS.PKI_SOLDEREL.DatosValidacion = ObtieneDV(PKICOAS.PKI_SOLDEREL.PoliticasCertEnum.RC_AC_AP, bdCOASVD.Utilidades.AhoraSqlServer(ctxSOLDEREL), True)
+      Dim DV As PKICOAS.PKI_SOLDEREL.DatosValidacion = EnlacePKI.dv(PKICOAS.PKI_SOLDEREL.PoliticasCertEnum.RC_AC_AP, bdCOASVD.Utilidades.AhoraSqlServer(ctxSOLDEREL), True)
 
       fe.Estado = bdCOASVD.Estados.EstadoEnvio.Firmado
       Dim prog As New pkiprogreso(fe)

@@ -234,7 +234,7 @@ Partial Public Class EnlacePKI
             DevExpress.Xpf.Core.DXSplashScreen.SetState("Firmando ...")
 
             If DC IsNot Nothing Then
-                Dim DatosValidacionFirma As DatosValidacion = ObtieneDatosValidacion(PoliticasCertEnum.FirmaEnTrabajosColegiados, bdCOASVD.Utilidades.AhoraSqlServer(bd), True)
+                Dim DatosValidacionFirma As DatosValidacion = dv(PoliticasCertEnum.FirmaEnTrabajosColegiados, bdCOASVD.Utilidades.AhoraSqlServer(bd), True)
 
                 ' One DatosFirmante per co-signer, in list order, so the bundle signature covers
                 ' every co-signer. The array length is Count - 1 + 1 because VB bounds are

@@ -190,12 +190,44 @@ Partial Public Class EnlacePKI
             Return FicheroDestino
         End If
     End Function
+
+    ''' <summary>
+    ''' Decrypts the received .fvce (the stamped .fir, encrypted for the member) into the .fir beside it with the
+    ''' member's certificates kept on this computer, checks it against the college file's HASH and extracts it
+    ''' as ExtraeContenidoDeFicheroFir does.
+    ''' </summary>
+    Public Shared Sub ExtraeContenidoDeFicherofvce(bd As COASVDEntities, FicheroCifrado As String, fc As FicherosColegio)
+        Dim FicheroFirmado As String = Path.ChangeExtension(FicheroCifrado, "fir")
+        Dim DCs As DatosCertificado() = (From c In bd.certificadosrelacionados.ToList
+                                         Where c.colegiadosrelacionados.NIFColegiadoHijo = Comun.NIFColegiado AndAlso
+                                               File.Exists(Comun.cap.RutaDatos & "CERTS\" & c.CIF & "_" & c.CERT_ID & ".bin")
+                                         Select ObtieneDC(c, True)).ToArray
+        If DCs.Length = 0 Then Throw New TSException("No hay ningún certificado del colegiado con DNI " & Comun.NIFColegiado & " en este equipo.", "CERTIFICADO_NO_ENCONTRADO", Nothing)
+        PKI_SOLDEREL.LeerFichEncriptado(FicheroCifrado, DCs, FicheroFirmado)
+        If PKI_SOLDEREL.CalcularHashSHA256(FicheroFirmado) <> fc.HASH Then
+            File.Delete(FicheroFirmado)
+            Throw New TSException("El fichero recibido no coincide con el del colegio", "ERROR.NO_COINCIDE_HASH", Nothing)
+        End If
+        ExtraeContenidoDeFicheroFir(FicheroFirmado, True)
+    End Sub
+
     Friend Shared Function DigitoControlSOLDEREL(Cadena As String) As String
         Dim TextoEncoder As New System.Text.ASCIIEncoding
         Dim output As Byte()
         Dim HashTextoSOLDEREL As New SHA1CryptoServiceProvider
         output = HashTextoSOLDEREL.ComputeHash(TextoEncoder.GetBytes("SoldeRel" & Cadena))
         Return output(0).ToString("x2")
+    End Function
+
+    ''' <summary>
+    ''' First argument of every service call: the type and the service's own time as ASCII
+    ''' "tipo|yyyyMMddHHmmss", followed by the 20 bytes of the SHA-1 of "SoldeRel" and that text, hashed as
+    ''' DigitoControlSOLDEREL does. The service recomputes the hash and refuses times that are not current.
+    ''' </summary>
+    Public Shared Function ObtieneAutenticador(Cliente As ServicioWCFSolderelExterno.WCFSolderelExternoClient, Tipo As Integer) As Byte()
+        Dim Sello As Byte() = System.Text.Encoding.ASCII.GetBytes(Tipo.ToString & "|" & Cliente.ObtieneHora().ToString("yyyyMMddHHmmss", Globalization.CultureInfo.InvariantCulture))
+        Dim Hash As Byte() = New SHA1CryptoServiceProvider().ComputeHash(System.Text.Encoding.ASCII.GetBytes("SoldeRel").Concat(Sello).ToArray)
+        Return Sello.Concat(Hash).ToArray
     End Function
 
     Private Shared Sub GeneraAcuseVisadoRecibido(bd As COASVDEntities, FicheroFirmadoDeshabilitado As String, fr As FicherosColegio, iffd As InfoFichFirmado, dcFirmante As DatosCertificado)

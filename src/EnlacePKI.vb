@@ -84,6 +84,47 @@ Partial Public Class EnlacePKI
         End Try
     End Function
 
+    ''' <summary>
+    ''' Asks the service for a new certificate of the member, authorised with the key the college gave him, or
+    ''' with Renovar for the renewal of his valid certificate. A new key pair is made here (its password is asked)
+    ''' and its precertificate sent, for a renewal inside a file signed with the current certificate; the issued
+    ''' certificate, checked against its CRC, completes it and is kept as an imported one: a
+    ''' certificadosrelacionados row under crel and its CERTS\ file. The service's message (e.g. "certificado ya
+    ''' emitido") is thrown as is.
+    ''' </summary>
+    Friend Shared Sub GeneraCertificado(bd As COASVDEntities, Clave As String, clg As Colegiados, Renovar As Boolean, crel As colegiadosrelacionados)
+        Dim WCFSolderel As ServicioWCFSolderelExterno.WCFSolderelExternoClient = Comun.ObtieneWCFSolderelExterno()
+        Dim CRCRecibido As String = "", mens As String = "", Certificado As Byte(), Precertificado As Byte() = Nothing
+        Dim Nuevo As DatosCertificado
+        If Renovar Then
+            Dim Actual As DatosCertificado = ObtieneDCValido(clg.NIF, PoliticasCertEnum.FirmaEnTrabajosColegiados, True)
+            If Not WCFSolderel.CompruebaPermisoRenovacion(ObtieneAutenticador(WCFSolderel, 1), clg.NumeroColegiado, Actual.CertIDhex, mens, Nothing, True) Then Throw New Exception(mens)
+            Nuevo = DatosCertificado.CrearPrecertificado(Actual.Titulo, "", Precertificado)
+            Dim DVFirma As DatosValidacion = dv(PoliticasCertEnum.FirmaEnTrabajosColegiados, AhoraSqlServer(bd), True)
+            Dim Bloque As Byte() = PKI_SOLDEREL.Firmar(Precertificado, "RENOVACION:" & Actual.CertIDhex, "RENOVACIÓN DEL CERTIFICADO DE " & Actual.Titulo,
+                                                        {New DatosFirmante(Actual, False, False, True)}, DVFirma, Nothing)
+            Dim Renovacion As Byte() = PKI_SOLDEREL.CrearFichFirmado(Precertificado, "RENOVACION_CERTIFICADO_1", Bloque, Nothing, Nothing, DVFirma)
+            Certificado = WCFSolderel.ObtieneCertificadoRenovadoG2(ObtieneAutenticador(WCFSolderel, 1), Comun.NumeroInstalacion, Clave, clg.NumeroColegiado, Renovacion, ObtieneCRC(Renovacion), CRCRecibido, mens, Nothing, True)
+        Else
+            Nuevo = DatosCertificado.CrearPrecertificado(clg.Apellidos & ", " & clg.Nombre & " DI=" & clg.NIF & " N=" & clg.NumeroColegiado, "", Precertificado)
+            Certificado = WCFSolderel.ObtieneCertificadoG2(ObtieneAutenticador(WCFSolderel, 1), Comun.NumeroInstalacion, Clave, clg.NumeroColegiado, Precertificado, ObtieneCRC(Precertificado), CRCRecibido, mens, Nothing)
+        End If
+        If mens <> "" Then Throw New Exception(mens)
+        If CRCRecibido <> ObtieneCRC(Certificado) Then Throw New Exception("El certificado recibido no es correcto. Vuelva a intentarlo.")
+        Nuevo.CompletarCertificado(Certificado)
+        Dim Fichero As String = tsl5.Utilidades.ObtieneFicheroAleatorio(Comun.RutaTemporal, "CCER")
+        Nuevo.ExportarAfichGeneral(Fichero, AhoraSqlServer(bd), "EXPORTACION_ESTANDAR", "", Nothing, True, False)
+        Dim reg As certificadosrelacionados = ImportaCertificado(bd, crel, bd.certificadosrelacionados.Where(Function(s) s.CIF = clg.NIF).ToList, Fichero, clg.NIF)
+        File.Delete(Fichero)
+        File.WriteAllBytes(Comun.cap.RutaDatos & "CERTS\" & clg.NIF & "_" & reg.CERT_ID & ".bin", reg.Contenedor)
+        bd.SaveChanges()
+    End Sub
+
+    ''' <summary>CRC of the data exchanged with the service: its SHA-1 in hex.</summary>
+    Private Shared Function ObtieneCRC(Datos As Byte()) As String
+        Return BitConverter.ToString(New System.Security.Cryptography.SHA1CryptoServiceProvider().ComputeHash(Datos)).Replace("-", "")
+    End Function
+
     Friend Shared Function ObtieneDC(Registro As certificadosrelacionados, Optional FicheroObligatorio As Boolean = True) As DatosCertificado
         Try
             Dim DC As New DatosCertificado()

@@ -1,4 +1,4 @@
-Imports PelroNix.bdCOASVD.Estados
+Imports bdCOASVD.Estados
 Imports System.ComponentModel
 Imports System.Threading
 

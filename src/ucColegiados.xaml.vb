@@ -12,7 +12,7 @@ Public Class ucColegiados
     ''' the query fails and only the exception message is shown.
     ''' </summary>
     Private bd As bdCOASVD.COASVDEntities
-    Public ReadOnly Property Titulo As String
+    Public ReadOnly Property Titulo As String Implements IApLineas.Titulo
         Get
             Return "Colegiados"
         End Get
@@ -42,7 +42,7 @@ Public Class ucColegiados
         End Get
     End Property
 
-    Public Sub Nuevo()
+    Public Sub Nuevo() Implements IApLineas.Nuevo
         Dim ApCL As New ucColegiado
         ' The control must sit inside a dxwInicio window, or this cast fails before anything
         ' opens.

@@ -16,7 +16,16 @@ End Class
 Friend Class Colegiado
     Property id As Integer
     ''' <summary>
-    ''' Property shares the class name; VB allows this because constructors are named New.
+    ''' Text shown for the member, "Apellidos, Nombre Nº Colegiado: n" (DisplayMember in ucSolRegistro.xaml).
     ''' </summary>
-    Property Colegiado As String
+    Property aqi As String
+    ''' <summary>The same text, under the name ucComEncargo fills and sorts by.</summary>
+    Property Nombre As String
+        Get
+            Return aqi
+        End Get
+        Set(value As String)
+            aqi = value
+        End Set
+    End Property
 End Class

@@ -50,7 +50,7 @@ Partial Public Class ucComEncargo
                 ' database rather than from the edited doc.
                 Dim bdE As COASVDEntities = bdCOASVD.Utilidades.NuevaConexion(Comun.dcn.BasesDatos(0), False)
 
-                Dim idTIntervencion As Integer = bd.Enumeraciones.First(Function(x) x.Codigo = "TI.TRYOTD").idEnumeracion
+                idTIntervencion = bd.Enumeraciones.First(Function(x) x.Codigo = "TI.TRYOTD").idEnumeracion
                 ' These two checks add at most one message each, however many rows fail.
                 If doc.ArqInter.Any(AddressOf PRyTIntervencion) Then
                     If nM = 0 Then MensajesError = New Hashtable
@@ -177,7 +177,7 @@ Partial Public Class ucComEncargo
                     End If
                 End If
 
-                Dim idTIntervencionCO As Integer = bd.Enumeraciones.Where(Function(en) en.Codigo = "TI.CO").First.idEnumeracion 'COLABORADOR
+                idTIntervencionCO = bd.Enumeraciones.Where(Function(en) en.Codigo = "TI.CO").First.idEnumeracion 'COLABORADOR
                 ' The collaborator checks run only once every architect has a type. While any type
                 ' is missing, only that message is given.
                 If doc.ArqInter.Any(Function(x) x.idTipoIntervencion Is Nothing) Then
@@ -529,5 +529,22 @@ Partial Public Class ucComEncargo
         End Try
 
     End Sub
+
+    ' Intervention type ids read by apCL_AntesGuardar for the three row tests below.
+    Private idTIntervencion, idTIntervencionCO As Integer
+
+    ''' <summary>Technical writer or director (TI.TRYOTD) without the society he works for.</summary>
+    Private Function PRyTIntervencion(a As ArqInter) As Boolean
+        Return a.idTipoIntervencion.Equals(idTIntervencion) AndAlso a.NIFSdadTmp.NothingAVacio = ""
+    End Function
+
+    ''' <summary>A society given for another intervention type.</summary>
+    Private Function noPRyTIntervencion(a As ArqInter) As Boolean
+        Return Not a.idTipoIntervencion.Equals(idTIntervencion) AndAlso a.NIFSdadTmp.NothingAVacio <> ""
+    End Function
+
+    Private Function esColaborador(a As ArqInter) As Boolean
+        Return a.idTipoIntervencion.Equals(idTIntervencionCO)
+    End Function
 
 End Class

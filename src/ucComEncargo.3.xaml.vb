@@ -286,7 +286,7 @@ Partial Public Class ucComEncargo
                         ' When the send list is loaded, the lock comes from that file's send
                         ' state. Otherwise it comes from the idEstado stored on the file.
                         If Envios.FicherosEnvios IsNot Nothing Then
-                            Dim files = From x In Envios.FicherosEnvios Where x.IdObjeto = ficheros.Last.idFicheroColegiado
+                            Dim files = From x In Envios.FicherosEnvios Where x.idFichero = ficheros.Last.idFicheroColegiado
                             If files.Count > 0 AndAlso
                                 (files.First.Estado = bdCOASVD.Estados.EstadoEnvio.SoloGenerado = True Or files.First.Estado = bdCOASVD.Estados.EstadoEnvio.FirmadoLocalmente = True _
                              Or files.First.Estado = bdCOASVD.Estados.EstadoEnvio.Subido = True Or files.First.Estado = bdCOASVD.Estados.EstadoEnvio.FirmadoLocalmente = True) Then

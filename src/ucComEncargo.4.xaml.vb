@@ -21,7 +21,6 @@ Imports bdLocalVD.LocalVistasComVisDom
 Partial Public Class ucComEncargo
     Inherits UserControl
 
-    Private Property apCL As ApCabLin
 
     Private Sub tvArqInter_ValidaFila(sender As Object, e As GridRowValidationEventArgs) Handles tvArqInter.ValidateRow
         Dim amx As ArqInter = e.Row
@@ -55,7 +54,7 @@ Partial Public Class ucComEncargo
         End If
     End Sub
 
-    Public Function ObtieneTituloPestaña() As String
+    Public Function ObtieneTituloPestaña() As String Implements IApCabLin.ObtieneTituloPestaña
         'El documento cargado ya tiene todo lo necesario para poder dar el dato.
         Dim curDoc As Documentos = apCL.DataContext
         Return curDoc.Trabajos.DescripcionTrabajo
@@ -159,7 +158,6 @@ Partial Public Class ucComEncargo
     ''' Firmando stops a second click from starting another signing while one runs. Finally clears
     ''' it on every exit, including the Return after the dialog.
     ''' </summary>
-    Dim Firmando As Boolean
     Private Sub Firmar_Click(sender As Object, e As RoutedEventArgs)
         If Firmando = False Then
             Firmando = True

@@ -109,7 +109,7 @@ Partial Public Class ucComEncargo
                             If fc.Count > 0 Then
 
                                 ' A signer with no entry in that file shows as unsigned.
-                                Dim fr = fc.Last.Firmantes.Where(Function(f) f.idFirmante = e.GetListSourceFieldValue("idFirmante"))
+                                Dim fr = fc.Last.Firmantes.Where(Function(f) f.idColegiado = e.GetListSourceFieldValue("idColegiado"))
 
                                 If fr.Count > 0 Then
                                     e.Value = fr.First.HaFirmado
@@ -273,7 +273,7 @@ Partial Public Class ucComEncargo
             ' Drops the queued entry for this file, matched by idFichero. Only the first match is
             ' removed.
             If Not Envios.FicherosEnvios Is Nothing Then
-                Dim fe = Envios.FicherosEnvios.Where(Function(x) x.idFichero = fichero.idFichero)
+                Dim fe = Envios.FicherosEnvios.Where(Function(x) x.idFichero = fichero.idFicheroColegiado)
                 If fe.Count > 0 Then Envios.FicherosEnvios.Remove(fe.First)
             End If
 

@@ -13,7 +13,7 @@ Partial Public Class ucComEncargo
     ''' Fills the four dropdowns for the member in idColegiado. Each ToList runs its own database
     ''' query, so later merging happens in memory.
     ''' </summary>
-    Public Sub EstableceOrigenDatosAuxiliares(Optional BackGround As Boolean = False)
+    Public Sub EstableceOrigenDatosAuxiliares(Optional BackGround As Boolean = False) Implements IApCabLin.EstableceOrigenDatosAuxiliares
         ' Origen Datos dropdowns
         Dim dsPromotores = (From x In bd.Entidades
                             Let EntPropsEI = (From y In x.Propiedades

@@ -75,7 +75,7 @@ Partial Public Class ucComEncargo
                     Documento.idTipoDocumento = (From td In bd.TiposDocumentos Where td.Codigo = "COMUN.ENCARGO PROF." And td.idGrupoTrabajo = Tr1.idGrupoTrabajo Select td).First.idTipoDocumento
                 End If
                 Documento.NRL = Nothing
-                Documento.FechaCreacion = Utilidades.AhoraSqlServer(bd)
+                Documento.FechaCreacion = bdCOASVD.Utilidades.AhoraSqlServer(bd)
             Else
                 Dim idDoc As Integer = CInt(ValorCampoIndice)
                 Documento = (From r In bd.Documentos Where r.idDocumento = idDoc).First

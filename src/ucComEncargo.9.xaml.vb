@@ -25,8 +25,6 @@ Partial Public Class ucComEncargo
 #Region "Declaraciones Generales"
 #End Region
 
-    Public WithEvents btNuevoPromotor As DevExpress.Xpf.Bars.BarButtonItem
-    Public WithEvents btNuevoColaborador As DevExpress.Xpf.Bars.BarButtonItem
 
     Private Sub tvArqInter_ValidateCell(sender As Object, e As DevExpress.Xpf.Grid.GridCellValidationEventArgs) Handles tvArqInter.ValidateCell
         If e.Cell.Property = "NIFSdadTmp" Then

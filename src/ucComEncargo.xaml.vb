@@ -41,44 +41,11 @@ Partial Public Class ucComEncargo
     Private btEnviar As New DevExpress.Xpf.Bars.BarButtonItem
     Private Bloqueo = New Object, Firmando As Boolean
 
-    Friend WithEvents ComEncargo As ucComEncargo
-    Friend WithEvents contenido As System.Windows.Controls.Grid
-    Friend WithEvents LayoutControl1 As DevExpress.Xpf.LayoutControl.LayoutControl
-    Friend WithEvents lgDatosIdentificativos As DevExpress.Xpf.LayoutControl.LayoutGroup
-    Friend WithEvents teDescripcion As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents teNRL As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents teNED As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents FechaCreacionDocumento As DevExpress.Xpf.Editors.DateEdit
-    Friend WithEvents tbEstado As System.Windows.Controls.TextBlock
-    Friend WithEvents lgLocalizacion As DevExpress.Xpf.LayoutControl.LayoutGroup
-    Friend WithEvents cbTipoDomicilio As DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents LayoutItem8 As tsWPF.tsLayoutItem
-    Friend WithEvents TextEdit3 As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents teCodigoPostal As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents tePoblacion As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents teProvincia As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents lgDatosEconomicos As DevExpress.Xpf.LayoutControl.LayoutGroup
-    Friend WithEvents DXTab As DevExpress.Xpf.Core.DXTabControl
-    Friend WithEvents gcArqInter As tsWPF.tsGridControl
-    Friend WithEvents tvArqInter As tsWPF.tsTableView
     Friend WithEvents cbColegiado As DevExpress.Xpf.Editors.Settings.ComboBoxEditSettings
     Friend WithEvents cbTipoIntervencion As DevExpress.Xpf.Editors.Settings.ComboBoxEditSettings
     Friend WithEvents beNIFSdadTmp As DevExpress.Xpf.Editors.Settings.ButtonEditSettings
-    Friend WithEvents beOtrasFases As DevExpress.Xpf.Editors.ButtonEdit
-    Friend WithEvents biCancelarOtrasFases As DevExpress.Xpf.Editors.ButtonInfo
-    Friend WithEvents gcPromotores As tsWPF.tsGridControl
-    Friend WithEvents tvPropiedades As tsWPF.tsTableView
     Friend WithEvents cbPropiedades As DevExpress.Xpf.Editors.Settings.ComboBoxEditSettings
-    Friend WithEvents gcColaboradores As tsWPF.tsGridControl
-    Friend WithEvents tvColaboradores As tsWPF.tsTableView
     Friend WithEvents cbColaboradores As DevExpress.Xpf.Editors.Settings.ComboBoxEditSettings
-    Friend WithEvents RutaDocumentoAdjunto As DevExpress.Xpf.Editors.ButtonEdit
-    Friend WithEvents biVerFicheroEscaneado As DevExpress.Xpf.Editors.ButtonInfo
-    Friend WithEvents gcFirmas As tsWPF.tsGridControl
-    Friend WithEvents tvFirmas As tsWPF.tsTableView
-    Friend WithEvents gcficheroscolegiados As tsWPF.tsGridControl
-    Friend WithEvents tvficheroscolegiados As tsWPF.tsTableView
-    Friend WithEvents gcFicherosColegio As tsWPF.tsGridControl
 
     Sub New(ByVal idTrabajo As Integer)
         ' Assigned before InitializeComponent, so anything that runs while the designer content
@@ -87,6 +54,10 @@ Partial Public Class ucComEncargo
 
         ' Esta llamada es exigida por el diseñador.
         InitializeComponent()
+        ' Resources get no generated field: the code reaches them through these.
+        cbColegiado = gcArqInter.Resources("cbColegiado") : cbTipoIntervencion = gcArqInter.Resources("cbTipoIntervencion")
+        beNIFSdadTmp = gcArqInter.Resources("beNIFSdadTmp")
+        cbPropiedades = gcPromotores.Resources("cbPropiedades") : cbColaboradores = gcColaboradores.Resources("cbColaboradores")
 
     End Sub
 
@@ -95,7 +66,7 @@ Partial Public Class ucComEncargo
     ''' </summary>
     Private Sub apCL_AntesEliminar(sender As Object, e As ItemClickEventArgs, ByRef Cancelar As Boolean, ByRef MensajesError As Hashtable) Handles apCL.AntesEliminar
         'No se puede eliminar una comunicación ya enviada
-        Dim bd As COASVDEntities = NuevaConexion(dcn.BasesDatos(0), False)
+        Dim bd As COASVDEntities = bdCOASVD.Utilidades.NuevaConexion(dcn.BasesDatos(0), False)
 
         ' The header's data context is the document being deleted.
         Dim documento As Documentos = apCL.DataContext

@@ -26,9 +26,6 @@ Partial Public Class ucDocumento
 
     Friend WithEvents Documento As ucDocumento
     Friend WithEvents teDescripcionOtros As TextEdit
-    Friend WithEvents tlcOrigen As TreeListControl
-    Friend WithEvents gcDestino As GridControl
-    Friend WithEvents rbHerramientaExterna As System.Windows.Controls.RadioButton
     Friend WithEvents beDocumentoExterno As ButtonEdit
     Friend WithEvents beDocumentoExternoAdjunto As ButtonEdit
     Friend WithEvents teReferenciaPagoAnticipado As TextEdit
@@ -245,7 +242,7 @@ Partial Public Class ucDocumento
                     ' starts.
                     If ListaFicheros.Count > 0 Then
                         If Envios.FicherosEnvios IsNot Nothing Then
-                            Dim fien = From fi In Envios.FicherosEnvios Where fi.idFicheroColegiado = ListaFicheros.Last.idFicheroColegio
+                            Dim fien = From fi In Envios.FicherosEnvios Where fi.idFichero = ListaFicheros.Last.idFicheroColegiado
 
                             If fien.Count > 0 AndAlso (fien.First.Estado = 5 Or fien.First.Estado = 4 Or fien.First.Estado = 3 Or fien.First.Estado = 4) Then
                                 IniciarTemporizador()

@@ -16,11 +16,7 @@ Partial Public Class ucDocumento
     Inherits System.Windows.Controls.UserControl
     Implements IApCabLin
 
-    Friend WithEvents rbHerramientaSolderel As System.Windows.Controls.RadioButton
     Friend WithEvents DragDropManagerOrigen As TreeListDragDropManager
-    Friend WithEvents btEliminaFichero As BarButtonItem
-    Friend WithEvents btLimpiaDestino As BarButtonItem
-    Friend WithEvents btGeneraUnicoPDF As BarButtonItem
     Friend WithEvents DragDropManagerDestino As TreeListDragDropManager
     Friend WithEvents gcFirmas As tsGridControl
 
@@ -206,6 +202,16 @@ Partial Public Class ucDocumento
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Document states of a send under way, the two the sibling screens poll on (5 and 6: handed to the college
+    ''' and being sent); a send that fails, fatally or not, leaves the document in them (Envios).
+    ''' </summary>
+    Friend Enum EstadoDoc
+        DocColEnvl = 5
+        DocColEnvlErr = 6
+        DocColEnvlErrNoFatal = 6
+    End Enum
+
     Private Sub dt_tick(sender As Object, e As EventArgs)
         ' Deber ejecutarse solo un tick cada vez
         SyncLock Bloqueo
@@ -221,7 +227,7 @@ Partial Public Class ucDocumento
                 '      Si ha cambiado, hay que recargarlo
                 If dtb.idEstado <> dta.idEstado Then ' Tiene que recargarlo el documento por que ha cambiado de estado
                     ' Recargar el documento
-                    App.Current.Dispatcher.Invoke(New Action(AddressOf RecargaDocumento), DispatcherPriority.Send)
+                    Application.Current.Dispatcher.Invoke(New Action(AddressOf RecargaDocumento), DispatcherPriority.Send)
                 End If
                 ' Polling continues only while the stored state is one of the three sending states
                 ' (in progress, error, non-fatal error). Any other state stops the timer,
@@ -262,7 +268,7 @@ Partial Public Class ucDocumento
         ' Borramos de la lista de enviados el Fichero que se está firmando, aunque aquí no se debería esperar que hubiese 
         If Not Envios.FicherosEnvios Is Nothing Then
             ' Only the first matching entry is removed from the pending send list.
-            Dim fe As IEnumerable(Of FicheroEnvio) = Envios.FicherosEnvios.Where(Function(f) f.IdFichero = fic.IdFichero)
+            Dim fe As IEnumerable(Of FicheroEnvio) = Envios.FicherosEnvios.Where(Function(f) f.IdFichero = fic.idFicheroColegiado)
             If fe.Count > 0 Then Envios.FicherosEnvios.Remove(fe.First)
         End If
 

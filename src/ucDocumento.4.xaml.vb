@@ -18,7 +18,6 @@ Partial Public Class ucDocumento
 
 #Region "ElementosDatos"
 
-    Private Property apCL As ApCabLin Implements IApCabLin.apCabLin
 
 #End Region
 
@@ -169,7 +168,7 @@ Partial Public Class ucDocumento
             End With
 
         Catch ex As Exception
-            Diagnostics.Debug.WriteLine(ex.Message)
+            System.Diagnostics.Debug.WriteLine(ex.Message)
         End Try
     End Sub
 
@@ -185,7 +184,7 @@ Partial Public Class ucDocumento
             If node Is Nothing OrElse node.Content Is Nothing Then Exit Sub
             Dim ElDestino As Nodo = node.Content
 
-            Diagnostics.Debug.WriteLine(e.SourceManager.ViewInfo.DropTargetType.ToString)
+            System.Diagnostics.Debug.WriteLine(e.SourceManager.ViewInfo.DropTargetType.ToString)
             ' The DropTargetType values are compared as raw numbers. Every value other than 1, 2
             ' and 4 refuses the drop.
             Select Case e.SourceManager.ViewInfo.DropTargetType
@@ -561,7 +560,7 @@ Partial Public Class ucDocumento
 
 #End Region
 
-    Public Sub EstableceOrigenDatosAuxiliares(Optional BackGround As Boolean = False)
+    Public Sub EstableceOrigenDatosAuxiliares(Optional BackGround As Boolean = False) Implements IApCabLin.EstableceOrigenDatosAuxiliares
 
     End Sub
 

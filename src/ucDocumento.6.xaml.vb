@@ -34,7 +34,6 @@ Partial Public Class ucDocumento
 
 #Region "declaraciones"
     Friend WithEvents beDirectorioManual As DevExpress.Xpf.Editors.ButtonEdit
-    Friend WithEvents tlvOrigen As DevExpress.Xpf.Grid.TreeListView
 #End Region
 
 #Region "botones bandeja herramientas"
@@ -195,12 +194,12 @@ Partial Public Class ucDocumento
         For Each q In destinos.Where(Function(x) x.NombreFichero = "")
             Dim rq = q
             rq.ContieneHijos = False
-            If destinos.Any(Function(x) x.idPadre = rq.idNodo) Then
+            If destinos.Any(Function(x) x.idPadre = rq.id) Then
                 Dim seg As Nodo = rq
                 Do
                     seg.ContieneHijos = True
                     If seg.idPadre IsNot Nothing Then
-                        seg = destinos.First(Function(x) x.idNodo = seg.idPadre)
+                        seg = destinos.First(Function(x) x.id = seg.idPadre)
                     Else
                         Exit Do
                     End If

@@ -39,7 +39,6 @@ Partial Public Class ucDocumento
 
     Friend WithEvents DXTab As DevExpress.Xpf.Core.DXTabControl
 
-    Friend WithEvents gHerramientaSOLDEREL As System.Windows.Controls.Grid
 
     Friend WithEvents biVerDirectorio As DevExpress.Xpf.Editors.ButtonInfo
 

@@ -45,15 +45,6 @@ Partial Public Class ucDocumento
     Friend WithEvents liDocNoSellable As tsWPF.tsLayoutItem
     Friend WithEvents biCancelardocns As DevExpress.Xpf.Editors.ButtonInfo
     Friend WithEvents biVerPDFNS As DevExpress.Xpf.Editors.ButtonInfo
-    Friend WithEvents lgDatosPago As DevExpress.Xpf.LayoutControl.LayoutGroup
-    Friend WithEvents btCalcularGastos As System.Windows.Controls.Button
-    Friend WithEvents liReferenciaPagoAnticipado As tsWPF.tsLayoutItem
-    Friend WithEvents liImportePagoAnticipado As tsWPF.tsLayoutItem
-    Friend WithEvents btPagarViaWeb As tsWPF.tsGridColumn
-    Friend WithEvents tvFirmas As tsWPF.tsTableView
-    Friend WithEvents gcficheroscolegiados As tsWPF.tsGridControl
-    Friend WithEvents tvficheroscolegiados As tsWPF.tsTableView
-    Friend WithEvents gcFicherosColegio As tsWPF.tsGridControl
 
 #Region " Eventos tercera pestaña "
 

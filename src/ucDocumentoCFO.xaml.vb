@@ -141,7 +141,7 @@ Public Class ucDocumentoCFO
 
                 ' The loaded child rows are also marked Added, so they are inserted with the new
                 ' document instead of staying attached to the source document.
-                For Each io In ra.ArqInter
+                For Each io As bdCOASVD.ArqInter In ra.ArqInter
                     bd.ObjectStateManager.ChangeObjectState(io, EntityState.Added)
                 Next
                 For Each ip In ra.Propiedades
@@ -197,7 +197,7 @@ Public Class ucDocumentoCFO
                 Dim ListaDocumentos = ra.Trabajos.Documentos.Where(Function(d) d.idTipoDocumento IsNot Nothing AndAlso (d.NRL IsNot Nothing And d.NRL <> "" And d.TiposDocumentos.Codigo.ToLower = "comun.encargo prof." Or d.TiposDocumentos.Codigo.ToLower = "solicitud de registro")).OrderByDescending(Function(x) x.idDocumento).ToList
                 If ListaDocumentos.Count > 0 Then
                     Dim doc = ListaDocumentos.First
-                    For Each io In doc.ArqInter
+                    For Each io As bdCOASVD.ArqInter In doc.ArqInter
                         Dim nio As New bdCOASVD.ArqInter
                         nio.idColegiado = io.idColegiado
                         nio.idDocumento = ra.idDocumento

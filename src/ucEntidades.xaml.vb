@@ -118,7 +118,7 @@ Ini:
                 NumErr += 1
                 ' The context is replaced before retrying, so later calls on this screen also use
                 ' the new connection.
-                bd = Utilidades.NuevaConexion(False, False, Nothing)
+                bd = bdCOASVD.Utilidades.NuevaConexion(False, False, Nothing)
                 If NumErr <= 3 Then
                     GoTo Ini
                 Else
@@ -148,7 +148,7 @@ Ini:
 
     Function ObtieneContexto(ByVal dcn As tsl5.Datos.DatosConexionCliente) As ObjectContext Implements IApLineas.ObtieneContexto
         ' The queries read this context, so it must be set before the first load.
-        bd = Utilidades.NuevaConexion(dcn.BasesDatos(0), False)
+        bd = bdCOASVD.Utilidades.NuevaConexion(dcn.BasesDatos(0), False)
         Return bd
     End Function
 

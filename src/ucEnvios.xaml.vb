@@ -74,7 +74,7 @@ Public Class ucEnvios
     ''' Only the first database in dcn is used.
     ''' </summary>
     Public Function ObtieneContexto(dcn As DatosConexionCliente) As ObjectContext Implements IApLineas.ObtieneContexto
-        bd = Utilidades.NuevaConexion(dcn.BasesDatos(0), False)
+        bd = bdCOASVD.Utilidades.NuevaConexion(dcn.BasesDatos(0), False)
         Return bd
     End Function
 

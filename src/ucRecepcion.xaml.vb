@@ -20,7 +20,7 @@ Public Class ucRecepcion
             Return "Recepción de documentos"
         End Get
     End Property
-    Public Sub EstableceDataContext(ByRef DataContext As Object, Optional BackGround As Boolean = False)
+    Public Sub EstableceDataContext(ByRef DataContext As Object, Optional BackGround As Boolean = False) Implements IApLineas.EstableceDataContext
 
         Try
             ' The timer doubles as a flag that setup is done, so later calls bind and start
