@@ -36,6 +36,8 @@ Namespace DevExpress.Xpf.Docking
         Public Property AllowMove As Boolean = True
         Public Property AllowDrag As Boolean = True
         Public Property AllowHide As Boolean = True
+        ''' <summary>El grupo que lo contiene (no el panel con que se dibuja).</summary>
+        Public Shadows Property Parent As LayoutGroup
     End Class
 
     ''' <summary>Panel con título; su contenido es el del ContentControl.</summary>
@@ -70,7 +72,12 @@ Namespace DevExpress.Xpf.Docking
         Public Shared ReadOnly OrientationProperty As DependencyProperty = Reg(Of Orientation)("Orientation", GetType(LayoutGroup), Orientation.Horizontal, Sub(d, e) CType(d, LayoutGroup).Redibuja())
 
         Public Sub New()
-            AddHandler Items.CollectionChanged, Sub() Redibuja()
+            AddHandler Items.CollectionChanged, Sub()
+                                                    For Each it In Items
+                                                        it.Parent = Me
+                                                    Next
+                                                    Redibuja()
+                                                End Sub
         End Sub
 
         Public ReadOnly Property Items As New ObservableCollection(Of BaseLayoutItem)
