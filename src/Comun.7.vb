@@ -99,9 +99,13 @@ Partial Public Class Comun
         fc = New bdCOASVD.ficherosconfiguracion With {.NombreFichero = NombreDiseño, .idColegiado = idColegiado}
         cn.ficherosconfiguracion.AddObject(fc)
       End If
-      Dim Columnas = (From g In Rejillas From c In g.Columns
-                      Select New ColumnaDiseño With {.Rejilla = g.Name, .FieldName = c.FieldName, .Header = If(c.Header, "").ToString, .Visible = c.Visible,
-                                                     .Ancho = New GridLengthConverter().ConvertToInvariantString(c.Width), .VisibleIndex = c.VisibleIndex}).ToList
+      Dim Columnas As New List(Of ColumnaDiseño)
+      For Each g In Rejillas
+        For Each c In g.Columns
+          Columnas.Add(New ColumnaDiseño With {.Rejilla = g.Name, .FieldName = c.FieldName, .Header = If(c.Header, "").ToString, .Visible = c.Visible,
+                                               .Ancho = New GridLengthConverter().ConvertToInvariantString(c.Width), .VisibleIndex = c.VisibleIndex})
+        Next
+      Next
       fc.Fichero = System.Text.Encoding.UTF8.GetBytes(tsl5.Utilidades.Serializar(Columnas))
       cn.SaveChanges()
     Else

@@ -92,25 +92,4 @@ Public Class ucEntidad
         Return ent
     End Function
 
-    ''' <summary>
-    ''' The razón social is always required; a promoter also needs its CIF, since the promoter
-    ''' lists keep one entity per CIF.
-    ''' </summary>
-    Private Sub apCL_AntesGuardar(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs, ByRef Cancelar As Boolean, ByRef MensajesError As System.Collections.Hashtable) Handles apCL.AntesGuardar
-        Dim ent As Entidades = apCL.DataContext
-        Dim nM As Integer = 0
-        If ent.RazonSocial.NothingAVacio.Trim = "" Then
-            MensajesError = New Hashtable
-            nM += 1
-            MensajesError.Add(nM.ToString, "La razón social es obligatoria")
-            Cancelar = True
-        End If
-        If ent.EsPromotor AndAlso ent.CIF.NothingAVacio.Trim = "" Then
-            If nM = 0 Then MensajesError = New Hashtable
-            nM += 1
-            MensajesError.Add(nM.ToString, "El CIF es obligatorio")
-            Cancelar = True
-        End If
-    End Sub
-
 End Class

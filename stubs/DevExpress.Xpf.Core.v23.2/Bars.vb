@@ -13,26 +13,16 @@ Namespace DevExpress.Xpf.Bars
 
     <Flags>
     Public Enum RibbonItemStyles
-        [Default] = 0
         Large = 1
         SmallWithText = 2
-        SmallWithoutText = 4
-        All = 7
     End Enum
 
     Public Enum GlyphSize
-        [Default]
         Small
-        Large
     End Enum
 
     Public Enum BarContainerType
-        None
         Top
-        Bottom
-        Left
-        Right
-        Floating
     End Enum
 
     Public Class ItemClickEventArgs

@@ -35,8 +35,6 @@ Namespace DevExpress.Xpf.Core
 
     Public Enum SplashScreenClosingMode
         [Default]
-        OnParentClosed
-        ManualOnly
     End Enum
 
     ''' <summary>
@@ -150,8 +148,6 @@ Namespace DevExpress.Xpf.Core
     <MarkupExtensionReturnType(GetType(BitmapImage))>
     Public Class DXImageOffice2013SourceExtension
         Inherits MarkupExtension
-        Public Sub New()
-        End Sub
         Public Sub New(imagen As String)
             Me.Image = imagen
         End Sub
@@ -176,10 +172,6 @@ End Namespace
 
 Namespace DevExpress.XtraEditors.DXErrorProvider
     Public Enum ErrorType
-        None
-        [Default]
-        Information
-        Warning
         Critical
     End Enum
 End Namespace
@@ -219,9 +211,6 @@ Namespace DevExpress.Mvvm
     Public MustInherit Class BindableBase
         Implements ComponentModel.INotifyPropertyChanged
         Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
-        Protected Sub RaisePropertyChanged(nombre As String)
-            RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs(nombre))
-        End Sub
     End Class
 
 End Namespace

@@ -91,10 +91,6 @@ Namespace DevExpress.Xpf.Docking
             End Set
         End Property
 
-        Public Sub Add(item As BaseLayoutItem)
-            Items.Add(item)
-        End Sub
-
         Public Function Remove(item As BaseLayoutItem) As Boolean
             Return Items.Remove(item)
         End Function

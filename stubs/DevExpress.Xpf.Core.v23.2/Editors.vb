@@ -210,9 +210,7 @@ Namespace DevExpress.Xpf.Editors
     End Class
 
     Public Enum GlyphKind
-        None
         Regular
-        User
         Cancel
         Download
         Refresh
@@ -220,36 +218,14 @@ Namespace DevExpress.Xpf.Editors
         GotoStart
         GotoToday
         Check
-        Search
-        Plus
-        Minus
-        Edit
     End Enum
 
-    ''' <summary>Botón de un ButtonEdit (o de sus ajustes de columna): Click y Command al pulsarlo.</summary>
+    ''' <summary>Botón de un ButtonEdit (o de sus ajustes de columna): Click al pulsarlo.</summary>
     Public Class ButtonInfo
         Inherits FrameworkContentElement
 
-        Public Shared ReadOnly CommandProperty As DependencyProperty = Reg(Of ICommand)("Command", GetType(ButtonInfo))
-        Public Shared ReadOnly CommandParameterProperty As DependencyProperty = Reg(Of Object)("CommandParameter", GetType(ButtonInfo))
         Public Shared ReadOnly ContentProperty As DependencyProperty = Reg(Of Object)("Content", GetType(ButtonInfo))
 
-        Public Property Command As ICommand
-            Get
-                Return CType(GetValue(CommandProperty), ICommand)
-            End Get
-            Set(value As ICommand)
-                SetValue(CommandProperty, value)
-            End Set
-        End Property
-        Public Property CommandParameter As Object
-            Get
-                Return GetValue(CommandParameterProperty)
-            End Get
-            Set(value As Object)
-                SetValue(CommandParameterProperty, value)
-            End Set
-        End Property
         Public Property Content As Object
             Get
                 Return GetValue(ContentProperty)
@@ -265,13 +241,11 @@ Namespace DevExpress.Xpf.Editors
 
         Friend Sub Pulsa()
             RaiseEvent Click(Me, New RoutedEventArgs)
-            If Command IsNot Nothing AndAlso Command.CanExecute(CommandParameter) Then Command.Execute(CommandParameter)
         End Sub
 
         Private Shared ReadOnly Simbolos As New Dictionary(Of GlyphKind, String) From {
             {GlyphKind.Regular, "…"}, {GlyphKind.Cancel, "✕"}, {GlyphKind.Download, "⤓"}, {GlyphKind.Refresh, "⟳"},
-            {GlyphKind.GotoEnd, "⇥"}, {GlyphKind.GotoStart, "⇤"}, {GlyphKind.GotoToday, "◉"}, {GlyphKind.Check, "✓"},
-            {GlyphKind.Search, "⌕"}, {GlyphKind.Plus, "+"}, {GlyphKind.Minus, "−"}, {GlyphKind.Edit, "✎"}}
+            {GlyphKind.GotoEnd, "⇥"}, {GlyphKind.GotoStart, "⇤"}, {GlyphKind.GotoToday, "◉"}, {GlyphKind.Check, "✓"}}
 
         ''' <summary>Crea los botones WPF: los declarados y, si procede, el botón por defecto.</summary>
         Friend Shared Function CreaBotones(botones As IEnumerable(Of ButtonInfo), porDefecto As Boolean, alPulsarDefecto As Action, Optional antes As Action = Nothing) As List(Of Button)
@@ -309,14 +283,12 @@ Namespace DevExpress.Xpf.Editors
 
         Public Sub New()
             AddHandler Loaded, Sub() DibujaBotones()
-            Caja.SetBinding(UIElement.VisibilityProperty, New Binding("ShowText") With {.Source = Me, .Converter = New BooleanToVisibilityConverter})
             Panel.Children.Add(Caja)
             EstableceHijo(Panel)
         End Sub
 
         Public ReadOnly Property Buttons As New ObservableCollection(Of ButtonInfo)
         Public Property AllowDefaultButton As Boolean? = True
-        Public Property ShowText As Boolean = True
 
         Public Shared ReadOnly IsTextEditableProperty As DependencyProperty = Reg(Of Boolean)("IsTextEditable", GetType(ButtonEdit), True, Sub(d, e) CType(d, ButtonEdit).Caja.IsReadOnly = Not CBool(e.NewValue))
         Public Property IsTextEditable As Boolean

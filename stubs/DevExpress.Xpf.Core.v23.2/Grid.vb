@@ -18,17 +18,10 @@ Imports DevExpress.Xpf.Editors.Settings
 Namespace DevExpress.Data
     Public Enum UnboundColumnType
         Bound
-        [Integer]
-        [Decimal]
-        DateTime
-        [String]
         [Boolean]
-        [Object]
     End Enum
 
     Public Enum ColumnSortOrder
-        None
-        Ascending
         Descending
     End Enum
 End Namespace
@@ -37,51 +30,40 @@ Namespace DevExpress.Xpf.Grid
 
     Public Enum AutoGenerateColumnsMode
         None
-        AddNew
-        KeepOld
-        RemoveOld
     End Enum
 
     Public Enum MultiSelectMode
         None
         Row
-        MultipleRow
-        Cell
     End Enum
 
     Public Enum GridViewNavigationStyle
-        None
         Row
         Cell
     End Enum
 
     Public Enum NewItemRowPosition
         None
-        Top
         Bottom
     End Enum
 
     Public Enum ShowSearchPanelMode
-        [Default]
         Always
-        Never
     End Enum
 
     Public Enum TreeDerivationMode
         Selfreference
-        ChildNodesSelector
-        HierarchicalDataTemplate
     End Enum
 
+    ''' <summary>El programa compara estos valores como números (1, 2 y 4).</summary>
     Public Enum DropTargetType
         None
         InsertRowsBefore
         InsertRowsAfter
-        InsertRowsIntoGroup
-        InsertRowsIntoNode
+        InsertRowsIntoNode = 4
     End Enum
 
-    ''' <summary>Da los hijos de un elemento cuando el árbol se deriva con ChildNodesSelector.</summary>
+    ''' <summary>Da los hijos de un elemento; el programa lo implementa, la rejilla no lo consulta.</summary>
     Public Interface IChildNodesSelector
         Function SelectChildren(item As Object) As IEnumerable
     End Interface
@@ -267,9 +249,7 @@ Namespace DevExpress.Xpf.Grid
         ''' <summary>Enlace del valor de la celda; si falta, se usa FieldName.</summary>
         Public Property Binding As BindingBase
         Public Property UnboundType As UnboundColumnType
-        Public Property AllowMoving As Boolean = True
         Public Property AllowMerging As Boolean
-        Public Property ShowInColumnChooser As Boolean = True
         Public Property AllowSorting As DefaultBoolean
         Public Property SortOrder As ColumnSortOrder
         Public Property FieldNameSql As String
@@ -301,11 +281,6 @@ Namespace DevExpress.Xpf.Grid
 
     Public Class TreeListColumnCollection
         Inherits ObservableCollection(Of TreeListColumn)
-        Default Public Overloads ReadOnly Property Item(fieldName As String) As TreeListColumn
-            Get
-                Return Me.FirstOrDefault(Function(c) c.FieldName = fieldName)
-            End Get
-        End Property
     End Class
 
     ''' <summary>Columnas fijas declaradas en XAML por su nombre.</summary>
@@ -344,8 +319,8 @@ Namespace DevExpress.Xpf.Grid
     Public MustInherit Class DataControlBase
         Inherits Control
 
-        Public Const NewItemRowHandle As Integer = -2147483647
-        Public Const InvalidRowHandle As Integer = Integer.MinValue
+        Friend Const NewItemRowHandle As Integer = -2147483647
+        Friend Const InvalidRowHandle As Integer = Integer.MinValue
 
         Public Shared ReadOnly ItemsSourceProperty As DependencyProperty = Reg(Of Object)("ItemsSource", GetType(DataControlBase), cambio:=Sub(d, e) CType(d, DataControlBase).RefreshData())
         Public Shared ReadOnly ViewProperty As DependencyProperty = Reg(Of DataViewBase)("View", GetType(DataControlBase), cambio:=Sub(d, e) CType(d, DataControlBase).VistaCambiada(CType(e.OldValue, DataViewBase), CType(e.NewValue, DataViewBase)))
@@ -381,9 +356,6 @@ Namespace DevExpress.Xpf.Grid
         Public Property AutoGenerateColumns As AutoGenerateColumnsMode
         Public Property AutoPopulateColumns As Boolean
         Public Property EnableSmartColumnsGeneration As Boolean
-        Public Property ShowBorder As Boolean = True
-        Public Property ShowLoadingPanel As Boolean
-        Public Property AutoExpandAllGroups As Boolean
 
         Public Event CurrentItemChanged As CurrentItemChangedEventHandler
         Public Event SelectedItemChanged As SelectedItemChangedEventHandler
@@ -690,11 +662,6 @@ Namespace DevExpress.Xpf.Grid
             Dim it = Rejilla.Items(h)
             Return If(it Is CollectionView.NewItemPlaceholder, Nothing, Desenvuelve(it))
         End Function
-        Friend Function HandleDeFila(fila As Object) As Integer
-            If fila IsNot Nothing AndAlso fila Is _filaNueva Then Return DataControlBase.NewItemRowHandle
-            Dim it = Envuelve(fila)
-            Return If(it Is Nothing, DataControlBase.InvalidRowHandle, Rejilla.Items.IndexOf(it))
-        End Function
 
         Friend Sub RefrescaDatos()
             If _control Is Nothing Then Exit Sub
@@ -936,10 +903,7 @@ Namespace DevExpress.Xpf.Grid
         Public Property NewItemRowPosition As NewItemRowPosition
         Public Property ShowGroupedColumns As Boolean
         Public Property ShowTotalSummary As Boolean
-        Public Property ShowFixedTotalSummary As Boolean
-        Public Property ShowGroupFooters As Boolean
         Public Property ShowAutoFilterRow As Boolean
-        Public Property AllowMoveColumnToDropArea As Boolean
         Public Property FadeSelectionOnLostFocus As Boolean
         Public Property CellStyle As Style
 

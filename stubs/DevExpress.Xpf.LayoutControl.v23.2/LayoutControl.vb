@@ -11,7 +11,6 @@ Namespace DevExpress.Xpf.LayoutControl
     Public Enum LayoutGroupView
         Group
         GroupBox
-        Tabs
     End Enum
 
     Public Enum LayoutItemLabelPosition

@@ -271,7 +271,9 @@ Namespace PKICOAS
                 Try
                     If EsFormato(Datos, MagiaGeneral) Then
                         Dim br = Abrir(New MemoryStream(Datos), MagiaGeneral, ComprobarIntegridad)
-                        Info = New InfoFichGeneral With {.TipoExportacion = br.ReadString(), .Descripcion = br.ReadString(), .Fecha = StringToDate(br.ReadString())}
+                        ' Type, description and date: nobody reads them back.
+                        br.ReadString() : br.ReadString() : br.ReadString()
+                        Info = New InfoFichGeneral
                         Return Desde(Contenedor.Leer(LeerBytes(br)))
                     End If
                     Dim cert As X509Certificate = Nothing
@@ -429,11 +431,8 @@ Namespace PKICOAS
             End Sub
         End Class
 
-        ''' <summary>What a general file says besides the certificate.</summary>
+        ''' <summary>What a general file says besides the certificate: nothing the program reads.</summary>
         Public Class InfoFichGeneral
-            Public TipoExportacion As String
-            Public Descripcion As String
-            Public Fecha As Date
         End Class
 
     End Class

@@ -40,12 +40,10 @@ Namespace PKICOAS
             End Sub
         End Class
 
-        ''' <summary>What a signed (or encrypted) file says besides its content. Firmantes: the signers whose signature it holds.</summary>
+        ''' <summary>What a signed (or encrypted) file says besides its content.</summary>
         Public Class InfoFichFirmado
             Public TipoFichBase As String
             Public FechaCreacion As Date
-            Public Atributos As String()
-            Public Firmantes As DatosCertificado()
         End Class
 
         ' One entry of a signature block; Fecha and Valor are empty while the signer has not signed.
@@ -133,27 +131,24 @@ Namespace PKICOAS
         End Function
 
         ''' <summary>
-        ''' The signers of the block over content with this hash. Verificar: each signature must verify and (with DV)
+        ''' Checks that the block is over content with this hash. Verificar: each signature must verify and (with DV)
         ''' its certificate be valid, and there must be at least one.
         ''' </summary>
-        Private Shared Function FirmantesDelBloque(b As Bloque, Hash As String, DV As DatosValidacion, Verificar As Boolean) As DatosCertificado()
+        Private Shared Sub ComprobarBloque(b As Bloque, Hash As String, DV As DatosValidacion, Verificar As Boolean)
             If b.Hash <> Hash Then Throw New TSException("El bloque de firma no corresponde al contenido del fichero", "ERROR.FIRMA_NO_VALIDA")
-            Dim res As New List(Of DatosCertificado)
-            For Each f In b.Firmas.Where(Function(x) x.Valor.Length > 0)
+            If Not Verificar Then Return
+            Dim firmadas = b.Firmas.Where(Function(x) x.Valor.Length > 0).ToList()
+            For Each f In firmadas
                 Dim dc = ContenedorClavesBinAdatosCertificado(f.Contenedor)
-                If Verificar Then
-                    Dim s = SignerUtilities.GetSigner(Algoritmo)
-                    s.Init(False, dc.Partes().Certificado.GetPublicKey())
-                    Dim datos = b.DatosFirmados(f)
-                    s.BlockUpdate(datos, 0, datos.Length)
-                    If dc.CertIDhex <> f.CertID OrElse Not s.VerifySignature(f.Valor) Then Throw New TSException("La firma de " & f.Titulo & " no es válida", "ERROR.FIRMA_NO_VALIDA")
-                    If DV IsNot Nothing Then Validar(dc, DV)
-                End If
-                res.Add(dc)
+                Dim s = SignerUtilities.GetSigner(Algoritmo)
+                s.Init(False, dc.Partes().Certificado.GetPublicKey())
+                Dim datos = b.DatosFirmados(f)
+                s.BlockUpdate(datos, 0, datos.Length)
+                If dc.CertIDhex <> f.CertID OrElse Not s.VerifySignature(f.Valor) Then Throw New TSException("La firma de " & f.Titulo & " no es válida", "ERROR.FIRMA_NO_VALIDA")
+                If DV IsNot Nothing Then Validar(dc, DV)
             Next
-            If Verificar AndAlso res.Count = 0 Then Throw New TSException("El fichero no tiene ninguna firma", "ERROR.FIRMA_NO_VALIDA")
-            Return res.ToArray()
-        End Function
+            If firmadas.Count = 0 Then Throw New TSException("El fichero no tiene ninguna firma", "ERROR.FIRMA_NO_VALIDA")
+        End Sub
 
         Private Shared Sub Validar(dc As DatosCertificado, DV As DatosValidacion)
             Dim motivo As String = Nothing
@@ -201,7 +196,7 @@ Namespace PKICOAS
 
         Private Shared Sub EscribirFirmado(Ent As Stream, Sal As Stream, Tipo As String, BloqueFirma As Byte(), Entorno As String(),
                                            Atributos As String(), DV As DatosValidacion, Prog As Progreso, Cancelacion As CancellationToken)
-            FirmantesDelBloque(LeerBloque(BloqueFirma), Hex(Copiar(Ent, Stream.Null, Long.MaxValue, Nothing, Cancelacion)), DV, True)
+            ComprobarBloque(LeerBloque(BloqueFirma), Hex(Copiar(Ent, Stream.Null, Long.MaxValue, Nothing, Cancelacion)), DV, True)
             Ent.Position = 0
             Dim bw = Escritor(Sal, MagiaFirmado)
             Escribir(bw, Tipo, DateToString(Now))
@@ -233,7 +228,8 @@ Namespace PKICOAS
                 Dim br = Abrir(ent, MagiaFirmado, ComprobarHash)
                 info.TipoFichBase = br.ReadString()
                 info.FechaCreacion = StringToDate(br.ReadString())
-                info.Atributos = LeerTextos(br)
+                ' Attributes and environment files: nobody reads them back.
+                LeerTextos(br)
                 LeerTextos(br)
                 Dim b = LeerBloque(LeerBytes(br))
                 Dim hash As String
@@ -241,7 +237,7 @@ Namespace PKICOAS
                     hash = Hex(Copiar(ent, sal, ent.Length - ent.Position, Prog, Cancelacion))
                 End Using
                 Try
-                    info.Firmantes = FirmantesDelBloque(b, hash, DV, Verificar)
+                    ComprobarBloque(b, hash, DV, Verificar)
                 Catch
                     File.Delete(Destino)
                     Throw
@@ -306,12 +302,12 @@ Namespace PKICOAS
         ''' opened as for signing); TSException CERTIFICADO_NO_ENCONTRADO when none.
         ''' </summary>
         Public Shared Function LeerFichEncriptado(Fichero As String, Certificados As DatosCertificado(), FicheroDestino As String) As InfoFichFirmado
-            Dim info As New InfoFichFirmado With {.Firmantes = {}}
+            Dim info As New InfoFichFirmado
             Using ent = File.OpenRead(Fichero)
                 Dim br = Abrir(ent, MagiaEncriptado)
                 info.TipoFichBase = br.ReadString()
                 info.FechaCreacion = StringToDate(br.ReadString())
-                info.Atributos = LeerTextos(br)
+                LeerTextos(br) ' the attributes: nobody reads them back
                 Dim comprimido = br.ReadBoolean()
                 Dim claves As New Dictionary(Of String, Byte())
                 For i = 1 To br.ReadInt32()

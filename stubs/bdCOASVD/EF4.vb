@@ -14,7 +14,6 @@ Namespace System.Data
         Unchanged = 2
         Added = 4
         Deleted = 8
-        Modified = 16
     End Enum
 
 End Namespace
@@ -23,12 +22,7 @@ Namespace System.Data.EntityClient
 
     ''' <summary>Connection of a context. Every operation of the context opens and closes it by itself, as in EF.</summary>
     Public Class EntityConnection
-        Public ReadOnly Property ConnectionString As String
         Public ReadOnly Property State As ConnectionState = ConnectionState.Closed
-
-        Public Sub New(connectionString As String)
-            Me.ConnectionString = connectionString
-        End Sub
 
         Public Sub Open()
             _State = ConnectionState.Open
@@ -138,7 +132,7 @@ Namespace System.Data.Objects
 
         Friend ReadOnly Almacen As Almacen
         Private ReadOnly Conjuntos As New Dictionary(Of String, Meta)(StringComparer.OrdinalIgnoreCase)
-        ' Rows read from the store, per entity type and key (Unchanged, Modified or Deleted).
+        ' Rows read from the store, per entity type and key (Unchanged or Deleted).
         Private ReadOnly Cargadas As New Dictionary(Of Type, Dictionary(Of Object, EntityObject))
         ' Objects to insert at the next SaveChanges.
         Private ReadOnly Nuevas As New List(Of EntityObject)
@@ -150,10 +144,6 @@ Namespace System.Data.Objects
         Public ReadOnly Property ObjectStateManager As ObjectStateManager
         Public ReadOnly Property Connection As EntityConnection
 
-        Public Sub New()
-            Me.New("")
-        End Sub
-
         ''' <summary>The database is the Initial Catalog of the connection string (or of its provider connection string).</summary>
         Public Sub New(connectionString As String)
             Dim cs As New DbConnectionStringBuilder With {.ConnectionString = connectionString}
@@ -161,7 +151,7 @@ Namespace System.Data.Objects
             Dim bd As Object = Nothing
             If Not cs.TryGetValue("Initial Catalog", bd) AndAlso Not cs.TryGetValue("Database", bd) Then bd = connectionString
             Almacen = Almacen.De(CStr(bd))
-            Connection = New EntityConnection(connectionString)
+            Connection = New EntityConnection
             ObjectStateManager = New ObjectStateManager(Me)
         End Sub
 
@@ -275,13 +265,10 @@ Namespace System.Data.Objects
             If e.Estado = estado Then Return
             Dim m = Meta.De(e.GetType)
             If e.Estado = EntityState.Added Then
-                ' An object never saved has no row: deleting or detaching it just forgets it.
-                If estado = EntityState.Deleted OrElse estado = EntityState.Detached Then
-                    Nuevas.Remove(e)
-                    Suelta(e)
-                    Return
-                End If
-                Throw New InvalidOperationException("Una entidad añadida sólo puede pasar a Deleted o Detached.")
+                ' An object never saved has no row: deleting it just forgets it.
+                Nuevas.Remove(e)
+                Suelta(e)
+                Return
             End If
             Select Case estado
                 Case EntityState.Added
@@ -295,13 +282,6 @@ Namespace System.Data.Objects
                     Originales.Remove(e)
                     e.Estado = EntityState.Added
                     Nuevas.Add(e)
-                Case EntityState.Detached
-                    Mapa(e.GetType).Remove(m.ClaveDe(e))
-                    Originales.Remove(e)
-                    Suelta(e)
-                Case EntityState.Unchanged
-                    Originales(e) = m.Valores(e)
-                    e.Estado = estado
                 Case Else
                     e.Estado = estado
             End Select
@@ -364,14 +344,13 @@ Namespace System.Data.Objects
                     t.Filas.Add(k, m.Copia(e))
                     n += 1
                 Next
-                For Each e In leidas.Where(Function(x) x.Estado = EntityState.Unchanged OrElse x.Estado = EntityState.Modified)
+                For Each e In leidas.Where(Function(x) x.Estado = EntityState.Unchanged)
                     Dim m = Meta.De(e.GetType)
                     Dim antes = Originales(e)
                     Dim ahora = m.Valores(e)
                     Dim cambiadas = Enumerable.Range(0, ahora.Length).Where(Function(i) Not Equals(antes(i), ahora(i)) AndAlso
                         Not (TypeOf ahora(i) Is Byte() AndAlso TypeOf antes(i) Is Byte() AndAlso CType(ahora(i), Byte()).SequenceEqual(CType(antes(i), Byte())))).ToList
-                    If cambiadas.Count = 0 AndAlso e.Estado = EntityState.Unchanged Then Continue For
-                    If e.Estado = EntityState.Modified Then cambiadas = Enumerable.Range(0, ahora.Length).ToList
+                    If cambiadas.Count = 0 Then Continue For
                     Dim fila As EntityObject = Nothing
                     If Not Almacen.Tabla(m.Conjunto).Filas.TryGetValue(m.ClaveDe(e), fila) Then
                         Throw New InvalidOperationException("La instrucción de actualización, inserción o eliminación del almacén afectó a un número inesperado de filas (0).")

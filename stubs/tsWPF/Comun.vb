@@ -87,16 +87,13 @@ Namespace tsWPF
     ''' <summary>A field that failed its validation.</summary>
     Public Class ErrorValidacion
         Public Property NombreCampo As String
-        Public Property Control As Object
         Public Property Mensaje As String
-        Public Property Valor As Object
         Public Property Tipo As DevExpress.XtraEditors.DXErrorProvider.ErrorType
 
+        ''' <summary>Control and Valor are what failed; nothing reads them back.</summary>
         Public Sub New(NombreCampo As String, Control As Object, Mensaje As String, Valor As Object, Tipo As DevExpress.XtraEditors.DXErrorProvider.ErrorType)
             Me.NombreCampo = NombreCampo
-            Me.Control = Control
             Me.Mensaje = Mensaje
-            Me.Valor = Valor
             Me.Tipo = Tipo
         End Sub
     End Class

@@ -16,7 +16,7 @@ Namespace tsWPF
     ''' the record and says whether it is new. AbreAplicacionEnPestaña shows it in a tab with a toolbar (new, save,
     ''' delete, reload, layout); Guardar saves the record through that context.
     ''' </summary>
-    Public Class tsUserControl
+    Public MustInherit Class tsUserControl
         Inherits UserControl
 
         ''' <summary>Layout callback: Guardar False applies the stored layout of the screen, True stores its current one.</summary>
@@ -46,51 +46,29 @@ Namespace tsWPF
 #Region " What each screen gives"
 
         ''' <summary>Tag of the tab, which tells the record shown (e.g. "Type.Nuevo", "Type.id").</summary>
-        Public Overridable ReadOnly Property idRegistroAplicacionActual As String
-            Get
-                Return [GetType].Name
-            End Get
-        End Property
+        Public MustOverride ReadOnly Property idRegistroAplicacionActual As String
 
-        Public Overridable ReadOnly Property DescripcionRegistro As String
-            Get
-                Return [GetType].Name
-            End Get
-        End Property
+        Public MustOverride ReadOnly Property DescripcionRegistro As String
 
         ''' <summary>Set of the context where a new record is added.</summary>
-        Public Overridable ReadOnly Property NombreTablaBase As String
-            Get
-                Return ""
-            End Get
-        End Property
+        Public MustOverride ReadOnly Property NombreTablaBase As String
 
         ''' <summary>The context of the screen; called before each EstableceDCPrincipal that needs a new one.</summary>
-        Public Overridable Function ObtieneBD() As Object
-            Return Nothing
-        End Function
+        Public MustOverride Function ObtieneBD() As Object
 
         ''' <summary>Loads (or, FuerzaNuevo or nothing to load, builds) the record, sets DataContext and returns its state.</summary>
-        Public Overridable Function EstableceDCPrincipal(Optional Background As Boolean = False, Optional FuerzaNuevo As Boolean = False, Optional Refrescar As Boolean = False) As EstadosAplicacion
-            Return EstadosAplicacion.Nuevo
-        End Function
+        Public MustOverride Function EstableceDCPrincipal(Optional Background As Boolean = False, Optional FuerzaNuevo As Boolean = False, Optional Refrescar As Boolean = False) As EstadosAplicacion
 
         ''' <summary>Fills what the screen shows besides the record.</summary>
-        Public Overridable Sub EstableceDataContextSecundarios(Optional Background As Boolean = False)
-        End Sub
+        Public MustOverride Sub EstableceDataContextSecundarios(Optional Background As Boolean = False)
 
         ''' <summary>Sets docpanel.Caption.</summary>
-        Public Overridable Sub EstableceTitulo()
-            docpanel.Caption = DescripcionRegistro
-        End Sub
+        Public MustOverride Sub EstableceTitulo()
 
         ''' <summary>Called once the screen is loaded in its tab.</summary>
-        Public Overridable Sub Cargado()
-        End Sub
+        Public MustOverride Sub Cargado()
 
-        Public Overridable Function ObtienePermisos() As Permisos
-            Return New Permisos With {.Consultar = True, .Nuevos = True, .Modificar = True, .Eliminar = True, .Otros = True}
-        End Function
+        Public MustOverride Function ObtienePermisos() As Permisos
 
 #End Region
 
