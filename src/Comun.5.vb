@@ -174,9 +174,9 @@ Partial Public Class Comun
 
         Dim EndPoint As String
         If DesdeSOLDEREL Then
-            EndPoint = "http://192.168.100.101:30048/WCFSolderelExterno"
+            EndPoint = My.Settings.ServicioSOLDERELInterno
         Else
-            EndPoint = "http://servicios.example:30048/WCFSolderelExterno"
+            EndPoint = My.Settings.ServicioSOLDEREL
         End If
 
         Dim daBindingLibre As New BasicHttpBinding

@@ -1,11 +1,14 @@
-' Stand-in for the Entity Framework 4 types of System.Data.Entity.dll that the program names (EntityState, ObjectContext, ObjectSet, ObjectStateManager, EntityObject, EntityCollection, EntityConnection): EF4 can't load a model here and there is no server, so every database is a store of rows in memory that all its contexts share.
+' Stand-in for the Entity Framework 4 types of System.Data.Entity.dll that the program names (EntityState, ObjectContext, ObjectSet, ObjectStateManager, EntityObject, EntityCollection, EntityConnection): EF4 can't load a model here and there is no server, so every database is a store of rows in memory that all its contexts share, kept in a file (Almacen).
 Imports System.Collections
 Imports System.Data.Common
 Imports System.Data.EntityClient
 Imports System.Data.Objects.DataClasses
+Imports System.Globalization
+Imports System.IO
 Imports System.Linq.Expressions
 Imports System.Reflection
 Imports System.Text.RegularExpressions
+Imports System.Xml
 
 Namespace System.Data
 
@@ -40,6 +43,7 @@ Namespace System.Data.Objects
     ''' <summary>Mapping of an entity class: its set (table), key and columns (its scalar read/write properties not marked NotMapped).</summary>
     Friend Class Meta
         Private Shared ReadOnly Cache As New Dictionary(Of Type, Meta)
+        Private Shared ReadOnly PorConjunto As New Dictionary(Of String, Meta)(StringComparer.OrdinalIgnoreCase)
         Friend ReadOnly Tipo As Type
         Friend Conjunto As String
         Friend Clave As PropertyInfo
@@ -68,6 +72,20 @@ Namespace System.Data.Objects
             End SyncLock
         End Function
 
+        ''' <summary>The mapping of a set, once a context has declared it.</summary>
+        Friend Shared Property DeConjunto(nombre As String) As Meta
+            Get
+                SyncLock Cache
+                    Return PorConjunto(nombre)
+                End SyncLock
+            End Get
+            Set(m As Meta)
+                SyncLock Cache
+                    PorConjunto(nombre) = m
+                End SyncLock
+            End Set
+        End Property
+
         Friend Function Propiedad(nombre As String) As PropertyInfo
             Return Propiedades(nombre)
         End Function
@@ -87,6 +105,33 @@ Namespace System.Data.Objects
             Next
             Return c
         End Function
+
+        ''' <summary>A row as the store's file keeps it: an element named by its set, with each column in an attribute (none when NULL).</summary>
+        Friend Function AXml(e As EntityObject) As XElement
+            Return New XElement(Conjunto, Columnas.Where(Function(p) p.GetValue(e) IsNot Nothing).Select(Function(p) New XAttribute(p.Name, Texto(p.GetValue(e)))))
+        End Function
+
+        Friend Function DeXml(x As XElement) As EntityObject
+            Dim e = CType(Activator.CreateInstance(Tipo), EntityObject)
+            For Each a In x.Attributes
+                Dim p = Propiedad(a.Name.LocalName)
+                p.SetValue(e, Valor(a.Value, If(Nullable.GetUnderlyingType(p.PropertyType), p.PropertyType)))
+            Next
+            Return e
+        End Function
+
+        Private Shared Function Texto(v As Object) As String
+            If TypeOf v Is Byte() Then Return Convert.ToBase64String(CType(v, Byte()))
+            If TypeOf v Is Date Then Return XmlConvert.ToString(CDate(v), XmlDateTimeSerializationMode.RoundtripKind)
+            If TypeOf v Is Double Then Return CDbl(v).ToString("R", CultureInfo.InvariantCulture)
+            Return Convert.ToString(v, CultureInfo.InvariantCulture)
+        End Function
+
+        Private Shared Function Valor(s As String, t As Type) As Object
+            If t Is GetType(Byte()) Then Return Convert.FromBase64String(s)
+            If t Is GetType(Date) Then Return XmlConvert.ToDateTime(s, XmlDateTimeSerializationMode.RoundtripKind)
+            Return Convert.ChangeType(s, t, CultureInfo.InvariantCulture)
+        End Function
     End Class
 
     ''' <summary>Rows of one table, in key order (as a clustered primary key gives them).</summary>
@@ -95,32 +140,86 @@ Namespace System.Data.Objects
         Friend UltimoId As Integer
     End Class
 
-    ''' <summary>One database: its tables, shared by every context opened on it.</summary>
+    ''' <summary>
+    ''' One database: its tables, shared by every context opened on it in this process. A database named by a server and a
+    ''' catalog is kept in a file (Carpeta\server_catalog.xml), which SaveChanges and ExecuteStoreCommand write and a new
+    ''' context reads again when another process has written it since; a new one starts from the seed of the college's rows.
+    ''' </summary>
     Friend Class Almacen
         Private Shared ReadOnly Bases As New Dictionary(Of String, Almacen)(StringComparer.OrdinalIgnoreCase)
         Private ReadOnly Tablas As New Dictionary(Of String, Tabla)(StringComparer.OrdinalIgnoreCase)
+        ' Rows read from the file or the seed, by set, until a context reads that table.
+        Private ReadOnly Leidas As New Dictionary(Of String, List(Of XElement))(StringComparer.OrdinalIgnoreCase)
+        Private Fichero As String
+        ' Time of the file when this process last read or wrote it.
+        Private Fecha As Date
 
-        Friend Shared Function De(nombre As String) As Almacen
+        ''' <summary>The folder of the databases' files.</summary>
+        Friend Shared ReadOnly Property Carpeta As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "bdCOASVD")
+
+        ''' <summary>The database, read again from its file when that has changed; with no Fichero it is kept in memory only.</summary>
+        Friend Shared Function De(nombre As String, fichero As String) As Almacen
+            Dim a As Almacen = Nothing
             SyncLock Bases
-                Dim a As Almacen = Nothing
                 If Not Bases.TryGetValue(nombre, a) Then
-                    a = New Almacen
+                    a = New Almacen With {.Fichero = fichero}
                     Bases.Add(nombre, a)
+                    If fichero IsNot Nothing AndAlso Not File.Exists(fichero) Then
+                        Using s = GetType(Almacen).Assembly.GetManifestResourceStream("Semilla.xml")
+                            a.Lee(XDocument.Load(s))
+                        End Using
+                    End If
                 End If
-                Return a
             End SyncLock
+            SyncLock a
+                If a.Fichero IsNot Nothing AndAlso File.Exists(a.Fichero) AndAlso File.GetLastWriteTimeUtc(a.Fichero) <> a.Fecha Then
+                    a.Lee(XDocument.Load(a.Fichero))
+                    a.Fecha = File.GetLastWriteTimeUtc(a.Fichero)
+                End If
+            End SyncLock
+            Return a
         End Function
+
+        Private Sub Lee(x As XDocument)
+            Tablas.Clear()
+            Leidas.Clear()
+            For Each g In x.Root.Elements.GroupBy(Function(e) e.Name.LocalName)
+                Leidas.Add(g.Key, g.ToList)
+            Next
+        End Sub
 
         Friend Function Tabla(nombre As String) As Tabla
             SyncLock Me
                 Dim t As Tabla = Nothing
                 If Not Tablas.TryGetValue(nombre, t) Then
                     t = New Tabla
+                    Dim filas As List(Of XElement) = Nothing
+                    If Leidas.TryGetValue(nombre, filas) Then
+                        Dim m = Meta.DeConjunto(nombre)
+                        For Each e In filas.Select(Function(f) m.DeXml(f))
+                            Dim k = m.ClaveDe(e)
+                            t.Filas.Add(k, e)
+                            If TypeOf k Is Integer Then t.UltimoId = Math.Max(t.UltimoId, CInt(k))
+                        Next
+                        Leidas.Remove(nombre)
+                    End If
                     Tablas.Add(nombre, t)
                 End If
                 Return t
             End SyncLock
         End Function
+
+        ''' <summary>Writes every table to the database's file.</summary>
+        Friend Sub Guarda()
+            SyncLock Me
+                If Fichero Is Nothing Then Return
+                Directory.CreateDirectory(Path.GetDirectoryName(Fichero))
+                Dim filas = Tablas.SelectMany(Function(t) t.Value.Filas.Values.Select(Function(e) Meta.DeConjunto(t.Key).AXml(e))).
+                    Concat(Leidas.Values.SelectMany(Function(l) l))
+                Call New XDocument(New XElement("BaseDatos", filas)).Save(Fichero)
+                Fecha = File.GetLastWriteTimeUtc(Fichero)
+            End SyncLock
+        End Sub
     End Class
 
     ''' <summary>
@@ -144,13 +243,18 @@ Namespace System.Data.Objects
         Public ReadOnly Property ObjectStateManager As ObjectStateManager
         Public ReadOnly Property Connection As EntityConnection
 
-        ''' <summary>The database is the Initial Catalog of the connection string (or of its provider connection string).</summary>
+        ''' <summary>The database is the Initial Catalog of the connection string (or of its provider connection string) on its Data Source.</summary>
         Public Sub New(connectionString As String)
             Dim cs As New DbConnectionStringBuilder With {.ConnectionString = connectionString}
             If cs.ContainsKey("provider connection string") Then cs.ConnectionString = CStr(cs("provider connection string"))
-            Dim bd As Object = Nothing
-            If Not cs.TryGetValue("Initial Catalog", bd) AndAlso Not cs.TryGetValue("Database", bd) Then bd = connectionString
-            Almacen = Almacen.De(CStr(bd))
+            Dim bd As Object = Nothing, servidor As Object = ""
+            If Not cs.TryGetValue("Initial Catalog", bd) AndAlso Not cs.TryGetValue("Database", bd) Then
+                Almacen = Almacen.De(connectionString, Nothing)
+            Else
+                cs.TryGetValue("Data Source", servidor)
+                Dim nombre = CStr(servidor).Split(","c)(0) & "_" & CStr(bd)
+                Almacen = Almacen.De(nombre, Path.Combine(Almacen.Carpeta, String.Concat(nombre.Select(Function(c) If(Path.GetInvalidFileNameChars.Contains(c), "_"c, c))) & ".xml"))
+            End If
             Connection = New EntityConnection
             ObjectStateManager = New ObjectStateManager(Me)
         End Sub
@@ -160,6 +264,7 @@ Namespace System.Data.Objects
             m.Conjunto = entitySetName
             m.Clave = m.Propiedad(clave)
             Conjuntos(entitySetName) = m
+            Meta.DeConjunto(entitySetName) = m
             Return New ObjectSet(Of T)(Me)
         End Function
 
@@ -375,6 +480,7 @@ Namespace System.Data.Objects
                     e.Estado = EntityState.Unchanged
                     Originales(e) = Meta.De(e.GetType).Valores(e)
                 Next
+                Almacen.Guarda()
             End SyncLock
             Return n
         End Function
@@ -423,6 +529,7 @@ Namespace System.Data.Objects
             SyncLock Almacen
                 Dim claves = Almacen.Tabla(m.Conjunto).Filas.Where(Function(f) condiciones.All(Function(c) c(f.Value))).Select(Function(f) f.Key).ToList
                 claves.ForEach(Sub(k) BorraFila(m.Conjunto, k))
+                Almacen.Guarda()
                 Return claves.Count
             End SyncLock
         End Function
