@@ -43,7 +43,6 @@ Namespace System.Data.Objects
     ''' <summary>Mapping of an entity class: its set (table), key and columns (its scalar read/write properties not marked NotMapped).</summary>
     Friend Class Meta
         Private Shared ReadOnly Cache As New Dictionary(Of Type, Meta)
-        Private Shared ReadOnly PorConjunto As New Dictionary(Of String, Meta)(StringComparer.OrdinalIgnoreCase)
         Friend ReadOnly Tipo As Type
         Friend Conjunto As String
         Friend Clave As PropertyInfo
@@ -71,20 +70,6 @@ Namespace System.Data.Objects
                 Return m
             End SyncLock
         End Function
-
-        ''' <summary>The mapping of a set, once a context has declared it.</summary>
-        Friend Shared Property DeConjunto(nombre As String) As Meta
-            Get
-                SyncLock Cache
-                    Return PorConjunto(nombre)
-                End SyncLock
-            End Get
-            Set(m As Meta)
-                SyncLock Cache
-                    PorConjunto(nombre) = m
-                End SyncLock
-            End Set
-        End Property
 
         Friend Function Propiedad(nombre As String) As PropertyInfo
             Return Propiedades(nombre)
@@ -138,12 +123,14 @@ Namespace System.Data.Objects
     Friend Class Tabla
         Friend ReadOnly Filas As New SortedDictionary(Of Object, EntityObject)(Comparer(Of Object).Default)
         Friend UltimoId As Integer
+        Friend Meta As Meta
     End Class
 
     ''' <summary>
-    ''' One database: its tables, shared by every context opened on it in this process. A database named by a server and a
-    ''' catalog is kept in a file (Carpeta\server_catalog.xml), which SaveChanges and ExecuteStoreCommand write and a new
-    ''' context reads again when another process has written it since; a new one starts from the seed of the college's rows.
+    ''' One database: its tables, shared by every context opened on it in this process. A database is kept in a file (the one
+    ''' its connection attaches, else Carpeta\server_catalog.xml), which SaveChanges and ExecuteStoreCommand write and a new
+    ''' context reads again when another process has written it since; a new server's database starts from the seed of the
+    ''' college's rows.
     ''' </summary>
     Friend Class Almacen
         Private Shared ReadOnly Bases As New Dictionary(Of String, Almacen)(StringComparer.OrdinalIgnoreCase)
@@ -157,14 +144,14 @@ Namespace System.Data.Objects
         ''' <summary>The folder of the databases' files.</summary>
         Friend Shared ReadOnly Property Carpeta As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "bdCOASVD")
 
-        ''' <summary>The database, read again from its file when that has changed; with no Fichero it is kept in memory only.</summary>
-        Friend Shared Function De(nombre As String, fichero As String) As Almacen
+        ''' <summary>The database, read again from its file when that has changed; with no Fichero it is kept in memory only, and with no Semilla a new one is empty.</summary>
+        Friend Shared Function De(nombre As String, fichero As String, semilla As Boolean) As Almacen
             Dim a As Almacen = Nothing
             SyncLock Bases
                 If Not Bases.TryGetValue(nombre, a) Then
                     a = New Almacen With {.Fichero = fichero}
                     Bases.Add(nombre, a)
-                    If fichero IsNot Nothing AndAlso Not File.Exists(fichero) Then
+                    If semilla AndAlso Not File.Exists(fichero) Then
                         Using s = GetType(Almacen).Assembly.GetManifestResourceStream("Semilla.xml")
                             a.Lee(XDocument.Load(s))
                         End Using
@@ -188,14 +175,14 @@ Namespace System.Data.Objects
             Next
         End Sub
 
-        Friend Function Tabla(nombre As String) As Tabla
+        Friend Function Tabla(m As Meta) As Tabla
             SyncLock Me
                 Dim t As Tabla = Nothing
+                Dim nombre = m.Conjunto
                 If Not Tablas.TryGetValue(nombre, t) Then
-                    t = New Tabla
+                    t = New Tabla With {.Meta = m}
                     Dim filas As List(Of XElement) = Nothing
                     If Leidas.TryGetValue(nombre, filas) Then
-                        Dim m = Meta.DeConjunto(nombre)
                         For Each e In filas.Select(Function(f) m.DeXml(f))
                             Dim k = m.ClaveDe(e)
                             t.Filas.Add(k, e)
@@ -214,7 +201,7 @@ Namespace System.Data.Objects
             SyncLock Me
                 If Fichero Is Nothing Then Return
                 Directory.CreateDirectory(Path.GetDirectoryName(Fichero))
-                Dim filas = Tablas.SelectMany(Function(t) t.Value.Filas.Values.Select(Function(e) Meta.DeConjunto(t.Key).AXml(e))).
+                Dim filas = Tablas.Values.SelectMany(Function(t) t.Filas.Values.Select(Function(e) t.Meta.AXml(e))).
                     Concat(Leidas.Values.SelectMany(Function(l) l))
                 Call New XDocument(New XElement("BaseDatos", filas)).Save(Fichero)
                 Fecha = File.GetLastWriteTimeUtc(Fichero)
@@ -243,17 +230,19 @@ Namespace System.Data.Objects
         Public ReadOnly Property ObjectStateManager As ObjectStateManager
         Public ReadOnly Property Connection As EntityConnection
 
-        ''' <summary>The database is the Initial Catalog of the connection string (or of its provider connection string) on its Data Source.</summary>
+        ''' <summary>The database is the file the connection string (or its provider connection string) attaches, else its Initial Catalog on its Data Source.</summary>
         Public Sub New(connectionString As String)
             Dim cs As New DbConnectionStringBuilder With {.ConnectionString = connectionString}
             If cs.ContainsKey("provider connection string") Then cs.ConnectionString = CStr(cs("provider connection string"))
-            Dim bd As Object = Nothing, servidor As Object = ""
-            If Not cs.TryGetValue("Initial Catalog", bd) AndAlso Not cs.TryGetValue("Database", bd) Then
-                Almacen = Almacen.De(connectionString, Nothing)
+            Dim bd As Object = Nothing, servidor As Object = "", fichero As Object = Nothing
+            If cs.TryGetValue("AttachDbFilename", fichero) Then
+                Almacen = Almacen.De(CStr(fichero), CStr(fichero), False)
+            ElseIf Not cs.TryGetValue("Initial Catalog", bd) AndAlso Not cs.TryGetValue("Database", bd) Then
+                Almacen = Almacen.De(connectionString, Nothing, False)
             Else
                 cs.TryGetValue("Data Source", servidor)
                 Dim nombre = CStr(servidor).Split(","c)(0) & "_" & CStr(bd)
-                Almacen = Almacen.De(nombre, Path.Combine(Almacen.Carpeta, String.Concat(nombre.Select(Function(c) If(Path.GetInvalidFileNameChars.Contains(c), "_"c, c))) & ".xml"))
+                Almacen = Almacen.De(nombre, Path.Combine(Almacen.Carpeta, String.Concat(nombre.Select(Function(c) If(Path.GetInvalidFileNameChars.Contains(c), "_"c, c))) & ".xml"), True)
             End If
             Connection = New EntityConnection
             ObjectStateManager = New ObjectStateManager(Me)
@@ -264,7 +253,6 @@ Namespace System.Data.Objects
             m.Conjunto = entitySetName
             m.Clave = m.Propiedad(clave)
             Conjuntos(entitySetName) = m
-            Meta.DeConjunto(entitySetName) = m
             Return New ObjectSet(Of T)(Me)
         End Function
 
@@ -310,7 +298,7 @@ Namespace System.Data.Objects
 
         ''' <summary>The stored rows of a set, as a query returns them (not the ones still to insert).</summary>
         Friend Function Consulta(m As Meta) As List(Of EntityObject)
-            Dim t = Almacen.Tabla(m.Conjunto)
+            Dim t = Almacen.Tabla(m)
             Dim filas As KeyValuePair(Of Object, EntityObject)()
             SyncLock Almacen
                 filas = t.Filas.ToArray
@@ -324,7 +312,7 @@ Namespace System.Data.Objects
             If Mapa(m.Tipo).TryGetValue(clave, e) Then Return e
             Dim fila As EntityObject = Nothing
             SyncLock Almacen
-                If Not Almacen.Tabla(m.Conjunto).Filas.TryGetValue(clave, fila) Then Return Nothing
+                If Not Almacen.Tabla(m).Filas.TryGetValue(clave, fila) Then Return Nothing
             End SyncLock
             Return Materializa(m, clave, fila)
         End Function
@@ -403,10 +391,10 @@ Namespace System.Data.Objects
 
         ''' <summary>Deletes a stored row and, through the cascades, the rows that depend on it.</summary>
         Private Sub BorraFila(conjunto As String, clave As Object)
-            If Not Almacen.Tabla(conjunto).Filas.Remove(clave) Then Return
+            If Not Almacen.Tabla(Conjuntos(conjunto)).Filas.Remove(clave) Then Return
             For Each c In Cascadas.Where(Function(x) String.Equals(x(0), conjunto, StringComparison.OrdinalIgnoreCase))
                 Dim p = Conjuntos(c(1)).Propiedad(c(2))
-                For Each h In Almacen.Tabla(c(1)).Filas.Where(Function(f) Equals(p.GetValue(f.Value), clave)).Select(Function(f) f.Key).ToList
+                For Each h In Almacen.Tabla(Conjuntos(c(1))).Filas.Where(Function(f) Equals(p.GetValue(f.Value), clave)).Select(Function(f) f.Key).ToList
                     BorraFila(c(1), h)
                 Next
             Next
@@ -427,7 +415,7 @@ Namespace System.Data.Objects
                 For Each e In Nuevas
                     Dim m = Meta.De(e.GetType)
                     If m.Clave.PropertyType IsNot GetType(Integer) Then Continue For
-                    Dim t = Almacen.Tabla(m.Conjunto)
+                    Dim t = Almacen.Tabla(m)
                     Dim k = CInt(m.ClaveDe(e))
                     If k <= 0 OrElse t.Filas.ContainsKey(k) OrElse dados.Contains(m.Conjunto & "." & k) Then
                         k = t.UltimoId + 1
@@ -443,7 +431,7 @@ Namespace System.Data.Objects
                 Next
                 For Each e In Nuevas
                     Dim m = Meta.De(e.GetType)
-                    Dim t = Almacen.Tabla(m.Conjunto)
+                    Dim t = Almacen.Tabla(m)
                     Dim k = m.ClaveDe(e)
                     If t.Filas.ContainsKey(k) Then Throw New InvalidOperationException("Infracción de la restricción PRIMARY KEY: clave duplicada en " & m.Conjunto & " (" & k.ToString & ").")
                     t.Filas.Add(k, m.Copia(e))
@@ -457,7 +445,7 @@ Namespace System.Data.Objects
                         Not (TypeOf ahora(i) Is Byte() AndAlso TypeOf antes(i) Is Byte() AndAlso CType(ahora(i), Byte()).SequenceEqual(CType(antes(i), Byte())))).ToList
                     If cambiadas.Count = 0 Then Continue For
                     Dim fila As EntityObject = Nothing
-                    If Not Almacen.Tabla(m.Conjunto).Filas.TryGetValue(m.ClaveDe(e), fila) Then
+                    If Not Almacen.Tabla(m).Filas.TryGetValue(m.ClaveDe(e), fila) Then
                         Throw New InvalidOperationException("La instrucción de actualización, inserción o eliminación del almacén afectó a un número inesperado de filas (0).")
                     End If
                     For Each i In cambiadas
@@ -527,7 +515,7 @@ Namespace System.Data.Objects
                 End If
             Next
             SyncLock Almacen
-                Dim claves = Almacen.Tabla(m.Conjunto).Filas.Where(Function(f) condiciones.All(Function(c) c(f.Value))).Select(Function(f) f.Key).ToList
+                Dim claves = Almacen.Tabla(m).Filas.Where(Function(f) condiciones.All(Function(c) c(f.Value))).Select(Function(f) f.Key).ToList
                 claves.ForEach(Sub(k) BorraFila(m.Conjunto, k))
                 Almacen.Guarda()
                 Return claves.Count
