@@ -283,8 +283,8 @@ Namespace DevExpress.Xpf.Editors
 
         Public Sub New()
             AddHandler Loaded, Sub() DibujaBotones()
-            Panel.Children.Add(Caja)
             EstableceHijo(Panel)
+            Panel.Children.Add(Caja)
         End Sub
 
         Public ReadOnly Property Buttons As New ObservableCollection(Of ButtonInfo)
