@@ -570,7 +570,6 @@ Namespace DevExpress.Xpf.Grid
                                                       Dim c = TryCast(Rejilla.CurrentCell.Column, ColumnaRejilla)
                                                       If c IsNot Nothing AndAlso _control IsNot Nothing Then _control.CurrentColumn = c.Columna
                                                   End Sub
-            Rejilla.ContextMenu = New ContextMenu
         End Sub
 
         Public ReadOnly Property DataControl As DataControlBase
@@ -862,8 +861,7 @@ Namespace DevExpress.Xpf.Grid
         End Sub
 
         Private Sub AbreMenu(sender As Object, e As ContextMenuEventArgs)
-            Dim menu = Rejilla.ContextMenu
-            menu.Items.Clear()
+            Dim menu As New ContextMenu With {.PlacementTarget = Rejilla}
             For Each it In RowCellMenuCustomizations.OfType(Of BarItem)()
                 If TypeOf it Is BarItemSeparator Then
                     menu.Items.Add(New Separator)
@@ -874,7 +872,8 @@ Namespace DevExpress.Xpf.Grid
                 AddHandler mi.Click, Sub() elemento.OnItemClick()
                 menu.Items.Add(mi)
             Next
-            If menu.Items.Count = 0 Then e.Handled = True
+            e.Handled = menu.Items.Count > 0
+            menu.IsOpen = e.Handled
         End Sub
     End Class
 
