@@ -188,16 +188,16 @@ Namespace DevExpress.Xpf.Grid.DragDrop
                         EscribeCampo(fila, arbol.ParentFieldName, If(tipo = DropTargetType.InsertRowsIntoNode,
                             LeeCampo(destino, arbol.KeyFieldName), LeeCampo(destino, arbol.ParentFieldName)))
                     End If
-                ElseIf listaOrigen IsNot Nothing AndAlso listaOrigen IsNot lista AndAlso listaOrigen.Contains(fila) Then
-                    listaOrigen.Remove(fila)
                 End If
                 Dim i = lista.IndexOf(destino)
                 i = If(i < 0, lista.Count, If(tipo = DropTargetType.InsertRowsBefore, i, i + 1))
                 Try
                     lista.Insert(Math.Min(i, lista.Count), fila)
                 Catch ex As ArgumentException
-                    ' La fila no es del tipo de la lista de destino.
+                    ' La fila no es del tipo de la lista de destino: se queda en la suya.
+                    Continue For
                 End Try
+                If Not mover AndAlso listaOrigen IsNot Nothing AndAlso listaOrigen IsNot lista AndAlso listaOrigen.Contains(fila) Then listaOrigen.Remove(fila)
             Next
             AssociatedObject.RefreshData()
             If origen.AssociatedObject IsNot AssociatedObject Then origen.AssociatedObject.RefreshData()
