@@ -13,7 +13,7 @@ Imports tsl5.Datos
 Namespace tsWPF
 
     ''' <summary>
-    ''' Opens an IApCabLin screen in a tab with its toolbar (new, save, delete, reload, layout), loads its record
+    ''' Opens an IApCabLin screen in a tab with its toolbar (new, save, delete, reload, layout, its actions), loads its record
     ''' through the context the screen gives, checks its fields, and saves or deletes the record.
     ''' </summary>
     Public Class ApCabLin
@@ -34,7 +34,7 @@ Namespace tsWPF
         Public Event AntesGuardar(sender As Object, e As ItemClickEventArgs, ByRef Cancelar As Boolean, ByRef MensajesError As Hashtable)
         Public Event DespuesGuardar(sender As Object, e As ItemClickEventArgs, Cancelar As Boolean)
         Public Event AntesEliminar(sender As Object, e As ItemClickEventArgs, ByRef Cancelar As Boolean, ByRef MensajesError As Hashtable)
-        ''' <summary>An action of the screen was chosen. This stand-in has no list of actions, so nothing raises it.</summary>
+        ''' <summary>An action of the screen was chosen on the toolbar (the program's appSettings "Acciones." + screen type: "id=text;id=text").</summary>
         Public Event EjecutarAccion(sender As Object, e As ItemClickEventArgs, idAccion As Integer)
 
         Public ReadOnly Property uc As IApCabLin
@@ -301,6 +301,15 @@ Namespace tsWPF
             AddHandler c.MenuDiseño.ItemClick, Sub(s, e) Ejecuta(AddressOf GuardaDiseño)
             c.btNuevo.IsEnabled = Permisos.Nuevos
             c.MenuDiseño.IsEnabled = _Diseño IsNot Nothing AndAlso Permisos.Otros
+            Dim acciones = Configuration.ConfigurationManager.AppSettings("Acciones." & uc.GetType.Name)
+            If acciones Is Nothing Then Return
+            Dim barra As New Bar With {.Caption = "Acciones"}
+            c.BarraBotones.Bars.Add(barra)
+            For Each a In acciones.Split(";"c).Select(Function(x) x.Split({"="c}, 2))
+                Dim id = CInt(a(0)), bt As New BarButtonItem
+                Barras.Enlaza(c.BarraBotones, barra, bt, "Accion" & id, a(1))
+                AddHandler bt.ItemClick, Sub(s, e) Ejecuta(Sub() RaiseEvent EjecutarAccion(s, e, id))
+            Next
         End Sub
 
     End Class
