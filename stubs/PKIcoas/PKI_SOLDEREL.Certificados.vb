@@ -189,8 +189,8 @@ Namespace PKICOAS
                 Dim crl = If(DV.CRLs, New DatosCRL() {}).Where(Function(x) x IsNot Nothing).Select(Function(x) New X509CrlParser().ReadCrl(x.ContenedorCRLbin)).
                     Where(Function(l) l.IssuerDN.Equivalent(Emisor.SubjectDN) AndAlso Prueba(Sub() l.Verify(Emisor.GetPublicKey()))).
                     OrderByDescending(Function(l) l.ThisUpdate).FirstOrDefault()
-                If crl Is Nothing Then Return If(DV.ModoValidacion = ModoValidacionEnum.SoloCache, "", "No hay lista de revocación de " & Nombre(Emisor))
-                If DV.ModoValidacion = ModoValidacionEnum.Normal AndAlso crl.NextUpdate.HasValue AndAlso crl.NextUpdate.Value < Fecha Then
+                If crl Is Nothing Then Return "No hay lista de revocación de " & Nombre(Emisor)
+                If crl.NextUpdate.HasValue AndAlso crl.NextUpdate.Value < Fecha Then
                     Return "La lista de revocación de " & Nombre(Emisor) & " está caducada"
                 End If
                 Dim e = crl.GetRevokedCertificate(Cert.SerialNumber)

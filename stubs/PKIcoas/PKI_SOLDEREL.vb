@@ -28,7 +28,7 @@ Namespace PKICOAS
         Public Enum ModoValidacionEnum
             ''' <summary>Each issuer needs a current revocation list.</summary>
             Normal = 0
-            ''' <summary>The lists given are used as they are; a missing or old one is accepted.</summary>
+            ''' <summary>Only the lists given (the cached ones) are used: each issuer needs a current one among them.</summary>
             SoloCache = 1
             ''' <summary>No revocation check.</summary>
             SinCRL = 2
