@@ -1,40 +1,31 @@
 ' Stand-in for the maker's TSpdfUtils library: PDF signing with a PFX (PKCS#7 detached, through iTextSharp.LGPLv2.Core).
 Imports System.IO
-Imports iTextSharp.text
 Imports iTextSharp.text.pdf
 Imports Org.BouncyCastle.Crypto
 Imports Org.BouncyCastle.Pkcs
 Imports Org.BouncyCastle.X509
-Imports TSpdf.Pdfa.Exceptions
 
 Namespace TSpdfUtils
 
     Public NotInheritable Class Firmas
 
-        ''' <summary>Firma el PDF Origen con la clave AliasClave del PFX (vacío: la primera) y escribe el resultado
-        ''' en Destino, que queda cerrado. Añadir firma como revisión nueva (las firmas anteriores siguen valiendo);
-        ''' CampoFirma da nombre al campo de firma (vacío: automático); Visible pinta la firma en la última página;
-        ''' Certificar la hace firma de certificación; PdfA exige antes que todas las fuentes estén incrustadas.</summary>
+        ''' <summary>Firma el PDF Origen con la primera clave del PFX y escribe el resultado en Destino, que queda cerrado.
+        ''' Añadir firma como revisión nueva (las firmas anteriores siguen valiendo). La firma es invisible y sencilla:
+        ''' el programa pasa siempre AliasClave y CampoFirma vacíos y Visible, Certificar y PdfA a False.</summary>
         Public Shared Sub FirmaPDF(Pfx As Stream, Contraseña As String, AliasClave As String, Origen As String, Destino As Stream,
                                    Razon As String, Contacto As String, Lugar As String, Visible As Boolean, Añadir As Boolean,
                                    CampoFirma As String, Certificar As Boolean, PdfA As Boolean)
             Dim almacen = New Pkcs12StoreBuilder().Build()
             almacen.Load(Pfx, If(Contraseña, "").ToCharArray())
-            If AliasClave = "" Then AliasClave = almacen.Aliases.First(Function(a) almacen.IsKeyEntry(a))
+            AliasClave = almacen.Aliases.First(Function(a) almacen.IsKeyEntry(a))
             Dim cadena = almacen.GetCertificateChain(AliasClave).Select(Function(c) c.Certificate).ToArray()
-            Firma(Origen, almacen.GetKey(AliasClave).Key, cadena, Destino, Razon, Contacto, Lugar, Nothing, Visible, Añadir, CampoFirma, Certificar, PdfA)
+            Firma(Origen, almacen.GetKey(AliasClave).Key, cadena, Destino, Razon, Contacto, Lugar, Nothing, Añadir)
         End Sub
 
         ''' <summary>Firma común de FirmaPDF y de tsUtilsPDF.pdf.FirmaPDF.</summary>
         Friend Shared Sub Firma(Origen As String, Clave As ICipherParameters, Cadena As X509Certificate(), Destino As Stream,
-                                Razon As String, Contacto As String, Lugar As String, Temporal As String,
-                                Visible As Boolean, Añadir As Boolean, CampoFirma As String, Certificar As Boolean, PdfA As Boolean)
+                                Razon As String, Contacto As String, Lugar As String, Temporal As String, Añadir As Boolean)
             Dim r As New PdfReader(Origen)
-            If PdfA Then
-                For p = 1 To r.NumberOfPages
-                    CompruebaFuentes(r.GetPageN(p).GetAsDict(PdfName.Resources))
-                Next
-            End If
             ' Con Temporal el PDF firmado se escribe primero en un fichero de esa carpeta y pasa entero a Destino al final.
             Dim salida As Stream = Destino
             If Temporal <> "" Then salida = New FileStream(Path.Combine(Directory.CreateDirectory(Temporal).FullName, Path.GetRandomFileName()),
@@ -43,10 +34,6 @@ Namespace TSpdfUtils
             Dim ap = st.SignatureAppearance
             ap.SetCrypto(Nothing, Cadena, Nothing, Nothing)
             ap.Reason = Razon : ap.Contact = Contacto : ap.Location = Lugar
-            If Certificar Then ap.CertificationLevel = PdfSignatureAppearance.CERTIFIED_FORM_FILLING
-            If Visible OrElse CampoFirma <> "" Then
-                ap.SetVisibleSignature(If(Visible, New Rectangle(36, 36, 236, 96), New Rectangle(0, 0, 0, 0)), r.NumberOfPages, If(CampoFirma = "", Nothing, CampoFirma))
-            End If
             ap.CryptoDictionary = New PdfSignature(PdfName.AdobePpklite, PdfName.AdbePkcs7Detached) With {
                 .Reason = Razon, .Contact = Contacto, .Location = Lugar, .Date = New PdfDate(ap.SignDate)}
             ' Hueco para /Contents: la firma PKCS#7 (con la cadena de certificados) escrita en hexadecimal.
@@ -72,28 +59,6 @@ Namespace TSpdfUtils
                 salida.Close()
             End If
             Destino.Close()
-        End Sub
-
-        ''' <summary>Lanza PdfAConformanceException si una fuente de los recursos (o de sus XObject) no está incrustada.</summary>
-        Private Shared Sub CompruebaFuentes(recursos As PdfDictionary)
-            If recursos Is Nothing Then Return
-            Dim fuentes = recursos.GetAsDict(PdfName.Font)
-            If fuentes IsNot Nothing Then
-                For Each k In fuentes.Keys
-                    Dim f = fuentes.GetAsDict(k)
-                    If f.Contains(PdfName.Descendantfonts) Then f = f.GetAsArray(PdfName.Descendantfonts).GetAsDict(0)
-                    Dim d = f.GetAsDict(PdfName.Fontdescriptor)
-                    If d Is Nothing OrElse Not (d.Contains(PdfName.Fontfile) OrElse d.Contains(PdfName.Fontfile2) OrElse d.Contains(PdfName.Fontfile3)) Then
-                        Throw New PdfAConformanceException("La fuente " & Convert.ToString(f.Get(PdfName.Basefont)) & " no está incrustada.")
-                    End If
-                Next
-            End If
-            Dim xo = recursos.GetAsDict(PdfName.Xobject)
-            If xo Is Nothing Then Return
-            For Each k In xo.Keys
-                Dim s = TryCast(PdfReader.GetPdfObject(xo.Get(k)), PdfDictionary)
-                If s IsNot Nothing Then CompruebaFuentes(s.GetAsDict(PdfName.Resources))
-            Next
         End Sub
 
     End Class

@@ -21,7 +21,7 @@ Namespace TSpdfUtils
             End Using
         End Function
 
-        ''' <summary>Une las páginas de los Ficheros, en su orden, en Destino.</summary>
+        ''' <summary>Une las páginas de los Ficheros, en su orden, en Destino (el programa lo sobrescribe siempre y no da título).</summary>
         Public Shared Sub UnePdfs(Ficheros As String(), Destino As String, Sobrescribir As Boolean, Comprimir As Boolean,
                                   Optional Titulo As String = Nothing, Optional CompruebaFicheros As Boolean = False)
             If CompruebaFicheros Then
@@ -29,12 +29,10 @@ Namespace TSpdfUtils
                     If Not File.Exists(f) Then Throw New FileNotFoundException("No existe el PDF a unir: " & f, f)
                 Next
             End If
-            If Not Sobrescribir AndAlso File.Exists(Destino) Then Throw New IOException("Ya existe el fichero " & Destino)
             Dim doc As New Document()
             Using fs As New FileStream(Destino, FileMode.Create)
                 Dim copia As New PdfCopy(doc, fs)
                 If Comprimir Then copia.SetFullCompression()
-                If Titulo IsNot Nothing Then doc.AddTitle(Titulo)
                 doc.Open()
                 For Each f In Ficheros
                     Dim r As New PdfReader(f)

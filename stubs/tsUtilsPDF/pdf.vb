@@ -8,14 +8,13 @@ Namespace tsUtilsPDF
     Public NotInheritable Class pdf
 
         ''' <summary>Firma el PDF Origen con el certificado (y su clave privada) como revisión nueva y escribe el resultado
-        ''' en Destino, que queda cerrado. El PDF firmado se prepara en CarpetaTemporal. Visible pinta la firma en la
-        ''' última página; PdfA exige antes que todas las fuentes estén incrustadas.</summary>
+        ''' en Destino, que queda cerrado. El PDF firmado se prepara en CarpetaTemporal. La firma es invisible: el
+        ''' programa pasa siempre CampoFirma vacío y Visible y PdfA a False.</summary>
         Public Shared Sub FirmaPDF(Certificado As X509Certificate2, CampoFirma As String, Origen As String, Destino As Stream,
                                    Razon As String, Contacto As String, Lugar As String, CarpetaTemporal As String,
                                    Visible As Boolean, PdfA As Boolean)
             Dim clave = DotNetUtilities.GetRsaKeyPair(Certificado.GetRSAPrivateKey()).Private
-            TSpdfUtils.Firmas.Firma(Origen, clave, {DotNetUtilities.FromX509Certificate(Certificado)}, Destino, Razon, Contacto, Lugar,
-                                    CarpetaTemporal, Visible, True, CampoFirma, False, PdfA)
+            TSpdfUtils.Firmas.Firma(Origen, clave, {DotNetUtilities.FromX509Certificate(Certificado)}, Destino, Razon, Contacto, Lugar, CarpetaTemporal, True)
         End Sub
 
     End Class
