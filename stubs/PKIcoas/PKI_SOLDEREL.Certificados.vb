@@ -166,7 +166,7 @@ Namespace PKICOAS
                     Return "El certificado " & Titulo & " no admite el uso " & DV.FlagsPoliticasCertPermitidas.ToString()
                 End If
                 Dim raices = Certificados(DV.Raices)
-                Dim conocidos = c.Cadena.Concat(raices).Concat(Certificados(DV.Intermedios)).ToList()
+                Dim conocidos = c.Cadena.Concat(raices).ToList()
                 ' The chain up to a root, each certificate in force and signed by the next one.
                 Dim cadena As New List(Of X509Certificate) From {c.Certificado}
                 Do
@@ -414,18 +414,16 @@ Namespace PKICOAS
             Public FechaReferencia As Date
             Public Raices As DatosCertificado()
             Public CRLs As DatosCRL()
-            ''' <summary>Intermediate certificates besides the chains kept in the containers.</summary>
-            Public Intermedios As DatosCertificado()
             ''' <summary>The certificate must carry at least one of these policies; none set admits any.</summary>
             Public Property FlagsPoliticasCertPermitidas As PoliticasCertEnum
             Public Property ModoValidacion As ModoValidacionEnum
 
+            ''' <summary>Intermedios is not kept: the program passes none, and the chains come with the containers.</summary>
             Public Sub New(FechaReferencia As Date, Raices As DatosCertificado(), CRLs As DatosCRL(), Optional Intermedios As DatosCertificado() = Nothing,
                            Optional Politicas As PoliticasCertEnum = 0, Optional Modo As ModoValidacionEnum = ModoValidacionEnum.Normal)
                 Me.FechaReferencia = FechaReferencia
                 Me.Raices = Raices
                 Me.CRLs = CRLs
-                Me.Intermedios = Intermedios
                 FlagsPoliticasCertPermitidas = Politicas
                 ModoValidacion = Modo
             End Sub
