@@ -1,4 +1,4 @@
-' Stand-in for the DevExpress WPF v23.2 core assembly: maps the schemas.devexpress.com XAML namespaces to its CLR namespaces.
+' Stand-in for the DevExpress WPF v23.2 controls (core): the mapping of the schemas.devexpress.com XAML namespaces to its CLR namespaces.
 Imports System.Windows.Markup
 
 <Assembly: XmlnsDefinition("http://schemas.devexpress.com/winfx/2008/xaml/core", "DevExpress.Xpf.Core")>

@@ -1,4 +1,4 @@
-' Stand-in for DevExpress WPF v23.2 bars: bar items and links, bars, BarManager and ToolBarControl, drawn as WPF toolbars and buttons.
+' Stand-in for the DevExpress WPF v23.2 controls (bars): bar items and links, bars, BarManager and ToolBarControl, drawn as WPF toolbars and buttons.
 Imports System.Collections.ObjectModel
 Imports System.Collections.Specialized
 Imports System.Windows

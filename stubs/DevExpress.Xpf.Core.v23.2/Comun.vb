@@ -1,4 +1,4 @@
-' Stand-in for DevExpress WPF v23.2 (core): shared helpers of the stand-in (dependency property registration, row values).
+' Stand-in for the DevExpress WPF v23.2 controls (core): shared helpers of the stand-in (dependency property registration, row values).
 Imports System.ComponentModel
 Imports System.Windows
 

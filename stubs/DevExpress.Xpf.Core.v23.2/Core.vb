@@ -1,4 +1,4 @@
-' Stand-in for DevExpress WPF v23.2 (core): DXWindow, DXMessageBox, DXSplashScreen, themes, DXTabControl, and the few Utils/Mvvm types the program uses.
+' Stand-in for the DevExpress WPF v23.2 controls (core): DXWindow, DXMessageBox, DXSplashScreen, themes, DXTabControl, and the few Utils/Mvvm types the program uses.
 Imports System.Collections.ObjectModel
 Imports System.Threading
 Imports System.Windows

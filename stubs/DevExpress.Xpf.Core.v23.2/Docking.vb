@@ -1,4 +1,4 @@
-' Stand-in for DevExpress WPF v23.2 docking and navigation bar: DockLayoutManager, layout groups, panels and document tabs; NavBarControl with groups and items.
+' Stand-in for the DevExpress WPF v23.2 controls (docking and navigation bar): DockLayoutManager, layout groups, panels and document tabs; NavBarControl with groups and items.
 Imports System.Collections.ObjectModel
 Imports System.Collections.Specialized
 Imports System.Windows

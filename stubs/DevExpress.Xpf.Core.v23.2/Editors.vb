@@ -1,4 +1,4 @@
-' Stand-in for DevExpress WPF v23.2 editors: editors holding EditValue (text, buttons, combo, date, check, list), their grid settings, validation and value-change args.
+' Stand-in for the DevExpress WPF v23.2 controls (editors): editors holding EditValue (text, buttons, combo, date, check, list), their grid settings, validation and value-change args.
 Imports System.Collections
 Imports System.Collections.ObjectModel
 Imports System.Windows

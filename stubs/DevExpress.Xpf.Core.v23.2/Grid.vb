@@ -1,4 +1,4 @@
-' Stand-in for DevExpress WPF v23.2 grid: GridControl and TreeListControl with their columns and views (TableView, TreeListView), drawn with a WPF DataGrid; tree nodes, cell data and event args.
+' Stand-in for the DevExpress WPF v23.2 controls (grid): GridControl and TreeListControl with their columns and views (TableView, TreeListView), drawn with a WPF DataGrid; tree nodes, cell data and event args.
 Imports System.Collections
 Imports System.Collections.ObjectModel
 Imports System.Windows

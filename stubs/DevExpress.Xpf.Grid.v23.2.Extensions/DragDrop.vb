@@ -1,4 +1,4 @@
-' Stand-in for DevExpress WPF v23.2 grid drag-and-drop extensions: TreeListDragDropManager, a behavior that drags rows between grids and tree lists.
+' Stand-in for the DevExpress WPF v23.2 controls (grid drag-and-drop extensions): TreeListDragDropManager, a behavior that drags rows between grids and tree lists.
 Imports System.Collections
 Imports System.Windows
 Imports System.Windows.Controls

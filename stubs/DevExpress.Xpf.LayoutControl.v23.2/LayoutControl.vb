@@ -1,4 +1,4 @@
-' Stand-in for DevExpress WPF v23.2 layout control: LayoutControl, LayoutGroup (plain or group box) and LayoutItem (label beside or above its content).
+' Stand-in for the DevExpress WPF v23.2 controls (layout control): LayoutControl, LayoutGroup (plain or group box) and LayoutItem (label beside or above its content).
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Data

@@ -1,4 +1,4 @@
-' Stand-in for PKICOAS.PKI_SOLDEREL's certificates: key containers, import and export, validation against roots and CRLs, issuing.
+' Stand-in for the PKI library PKIcoas: the certificates of PKI_SOLDEREL (key containers, import and export, validation against roots and CRLs, issuing).
 Imports System.IO
 Imports System.Security.Cryptography
 Imports Org.BouncyCastle.Asn1

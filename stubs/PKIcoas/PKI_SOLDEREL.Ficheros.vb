@@ -1,4 +1,4 @@
-' Stand-in for PKICOAS.PKI_SOLDEREL's signed and encrypted files: signature blocks, signed containers, encryption to recipients.
+' Stand-in for the PKI library PKIcoas: the signed and encrypted files of PKI_SOLDEREL (signature blocks, signed containers, encryption to recipients).
 Imports System.IO
 Imports System.IO.Compression
 Imports System.Security.Cryptography

@@ -1,4 +1,4 @@
-' Stand-in for PKICOAS.PKI_SOLDEREL: the college's PKI (shared settings, password cache, hashes and the file formats' common parts).
+' Stand-in for the PKI library PKIcoas: PKI_SOLDEREL, the college's PKI (shared settings, password cache, hashes and the file formats' common parts).
 Imports System.Globalization
 Imports System.IO
 Imports System.Security.Cryptography

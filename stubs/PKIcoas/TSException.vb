@@ -1,4 +1,4 @@
-' Stand-in for PKICOAS.TSException: the library's exception with a dotted code, and its search through inner exceptions.
+' Stand-in for the PKI library PKIcoas: TSException, the library's exception with a dotted code, and its search through inner exceptions.
 Imports System.Runtime.CompilerServices
 Imports System.Text.RegularExpressions
 

@@ -1,4 +1,4 @@
-' Stand-in for PKICOAS.UtilsBArray and PKICOAS.Progreso: byte arrays to and from files, and the base of progress reporters.
+' Stand-in for the PKI library PKIcoas: UtilsBArray and Progreso (byte arrays to and from files, and the base of progress reporters).
 Imports System.IO
 
 Namespace PKICOAS

@@ -1,4 +1,4 @@
-' Stand-in for SolderelCrypt.Crypt: a member's certificate and private key as PKCS#12 (PFX) bytes.
+' Stand-in for the PKI library SolderelCrypt: Crypt, a member's certificate and private key as PKCS#12 (PFX) bytes.
 Imports PKICOAS
 
 Namespace SolderelCrypt

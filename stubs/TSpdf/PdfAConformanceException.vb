@@ -1,4 +1,4 @@
-' Stand-in for the maker's TSpdf library: the PDF/A conformance error.
+' Stand-in for the maker's PDF library TSpdf: the PDF/A conformance error.
 Namespace TSpdf.Pdfa.Exceptions
 
     ''' <summary>Se lanza cuando un PDF no cumple PDF/A (p. ej. tiene fuentes sin incrustar).</summary>

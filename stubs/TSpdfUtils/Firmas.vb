@@ -1,4 +1,4 @@
-' Stand-in for the maker's TSpdfUtils library: PDF signing with a PFX (PKCS#7 detached, through iTextSharp.LGPLv2.Core).
+' Stand-in for the maker's PDF library TSpdfUtils: PDF signing with a PFX (PKCS#7 detached, through iTextSharp.LGPLv2.Core).
 Imports System.IO
 Imports iTextSharp.text.pdf
 Imports Org.BouncyCastle.Crypto

@@ -1,4 +1,4 @@
-' Stand-in for the maker's TSpdfUtils library: PDF forms, merging, properties, pages and rotation (through iTextSharp.LGPLv2.Core).
+' Stand-in for the maker's PDF library TSpdfUtils: PDF forms, merging, properties, pages and rotation (through iTextSharp.LGPLv2.Core).
 Imports System.IO
 Imports iTextSharp.text
 Imports iTextSharp.text.pdf

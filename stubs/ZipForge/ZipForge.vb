@@ -1,4 +1,4 @@
-' Stand-in for the ComponentAce ZipForge.NET archiver: opening a zip and extracting its files, over System.IO.Compression.
+' Stand-in for the zip library ZipForge.NET (ComponentAce): opening a zip and extracting its files, over System.IO.Compression.
 Imports System.IO
 Imports System.IO.Compression
 Imports System.Text.RegularExpressions

@@ -1,4 +1,4 @@
-' Stand-in for the Entity Framework 4 types of System.Data.Entity.dll that the program names (EntityState, ObjectContext, ObjectSet, ObjectStateManager, EntityObject, EntityCollection, EntityConnection): EF4 can't load a model here and there is no server, so every database is a store of rows in memory that all its contexts share.
+' Stand-in for the data access library Entity Framework 4 (System.Data.Entity.dll): the types that the program names (EntityState, ObjectContext, ObjectSet, ObjectStateManager, EntityObject, EntityCollection, EntityConnection): EF4 can't load a model here and there is no server, so every database is a store of rows in memory that all its contexts share.
 Imports System.Collections
 Imports System.Data.Common
 Imports System.Data.EntityClient

@@ -1,4 +1,4 @@
-' Stand-in for the entity classes of the college database's data model (bdCOASVD): only the columns and navigation properties that the program uses; each navigation property resolves through its foreign key, as the database does.
+' Stand-in for the college database's data model bdCOASVD: its entity classes, with only the columns and navigation properties that the program uses; each navigation property resolves through its foreign key, as the database does.
 Imports System.ComponentModel.DataAnnotations.Schema
 Imports System.Data.Objects.DataClasses
 

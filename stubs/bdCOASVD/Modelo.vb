@@ -1,4 +1,4 @@
-' Stand-in for the data model's context COASVDEntities, its Utilidades module and its state codes (bdCOASVD): the database is kept in memory by the ObjectContext stand-in.
+' Stand-in for the college database's data model bdCOASVD: its context COASVDEntities, its Utilidades module and its state codes; the database is kept in memory by the ObjectContext stand-in.
 Imports System.Data.Objects
 Imports System.Data.SqlClient
 Imports System.Runtime.CompilerServices

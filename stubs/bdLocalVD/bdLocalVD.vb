@@ -1,4 +1,4 @@
-' Stand-in for the data model of the old local database LocalVD.mdf (bdLocalVD), which the start imports once: its context, members and certificates, on the in-memory store of the ObjectContext stand-in.
+' Stand-in for the old local database's data model bdLocalVD (LocalVD.mdf, which the start imports once): its context, members and certificates, on the in-memory store of the ObjectContext stand-in.
 Imports System.Data.Objects
 Imports System.Data.Objects.DataClasses
 Imports System.Data.SqlClient

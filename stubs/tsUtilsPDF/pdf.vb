@@ -1,4 +1,4 @@
-' Stand-in for the maker's tsUtilsPDF library: PDF signing with an X509Certificate2 (for large files, prepared in a temporary folder).
+' Stand-in for the maker's PDF library tsUtilsPDF: PDF signing with an X509Certificate2 (for large files, prepared in a temporary folder).
 Imports System.IO
 Imports System.Security.Cryptography.X509Certificates
 Imports Org.BouncyCastle.Security

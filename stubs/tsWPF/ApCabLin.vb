@@ -1,4 +1,4 @@
-' Stands in for the maker's WPF framework tsWPF: the host of the header/detail screens (one record per tab).
+' Stand-in for the maker's WPF framework tsWPF: the host of the header/detail screens (one record per tab).
 Imports System.Data.Objects
 Imports System.Windows
 Imports System.Windows.Data

@@ -1,4 +1,4 @@
-' Stands in for the maker's WPF framework tsWPF: the host of the list screens.
+' Stand-in for the maker's WPF framework tsWPF: the host of the list screens.
 Imports System.Windows
 Imports DevExpress.Xpf.Core
 Imports DevExpress.Xpf.Docking

@@ -1,4 +1,4 @@
-' Stands in for the maker's WPF framework tsWPF: the contracts of the hosted screens and the small types they name.
+' Stand-in for the maker's WPF framework tsWPF: the contracts of the hosted screens and the small types they name.
 Imports System.Reflection
 Imports System.Windows
 Imports System.Windows.Data

@@ -1,4 +1,4 @@
-' Stands in for the maker's WPF framework tsWPF: the tab contents (a toolbar over the hosted screen) and their field handling.
+' Stand-in for the maker's WPF framework tsWPF: the tab contents (a toolbar over the hosted screen) and their field handling.
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Data

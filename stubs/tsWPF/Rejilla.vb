@@ -1,4 +1,4 @@
-' Stands in for the maker's WPF framework tsWPF: its grid, grid view, grid column and layout item for the screens' XAML.
+' Stand-in for the maker's WPF framework tsWPF: its grid, grid view, grid column and layout item for the screens' XAML.
 Imports System.Collections.ObjectModel
 Imports System.Windows
 Imports System.Windows.Controls

@@ -1,4 +1,4 @@
-' Stands in for the windows of the maker's WPF framework tsWPF: login, splash and task progress.
+' Stand-in for the maker's WPF framework tsWPF: its windows for login, splash and task progress.
 Imports System.ComponentModel
 Imports System.Windows
 Imports System.Windows.Controls

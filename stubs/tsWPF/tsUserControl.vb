@@ -1,4 +1,4 @@
-' Stands in for the maker's WPF framework tsWPF: the base of the free-form record screens, which open themselves in a tab.
+' Stand-in for the maker's WPF framework tsWPF: the base of the free-form record screens, which open themselves in a tab.
 Imports System.Data.Objects
 Imports System.Windows
 Imports System.Windows.Controls

@@ -1,4 +1,4 @@
-' Stand-in for the outside library tsZIP: adding a file to a zip archive with progress reports, over System.IO.Compression.
+' Stand-in for the zip library tsZIP: adding a file to a zip archive with progress reports, over System.IO.Compression.
 Imports System.IO
 Imports System.IO.Compression
 Imports ComponentAce.Compression.Archiver

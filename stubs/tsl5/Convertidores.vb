@@ -1,4 +1,4 @@
-' Stand-in for the outside library's WPF value converters (namespace tsl5.Convertidores), declared as resources in ucDocumento.xaml.
+' Stand-in for the maker's utility library tsl5: its WPF value converters (namespace tsl5.Convertidores), declared as resources in ucDocumento.xaml.
 Namespace tsl5.Convertidores
 
     ' ucDocumento.xaml declares these as resources but binds none of them, so nothing converts through them:

@@ -1,4 +1,4 @@
-' Stand-in for the outside library's connection and session data types (tsl5.Datos, tsl5.Enumeraciones).
+' Stand-in for the maker's utility library tsl5: its connection and session data types (tsl5.Datos, tsl5.Enumeraciones).
 Namespace tsl5.Enumeraciones
 
     ''' <summary>Kind of database a BBDD describes: a SQL Server instance or an attached .mdf file.</summary>

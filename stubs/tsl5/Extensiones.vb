@@ -1,4 +1,4 @@
-' Stand-in for the outside library's extension methods (namespace tsl5.Extensiones) and its date-format enum (tsl5.FormatoFechasEnum).
+' Stand-in for the maker's utility library tsl5: its extension methods (namespace tsl5.Extensiones) and its date-format enum (tsl5.FormatoFechasEnum).
 Imports System.Globalization
 Imports System.Runtime.CompilerServices
 

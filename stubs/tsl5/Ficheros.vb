@@ -1,4 +1,4 @@
-' Stand-in for the outside library's folder helpers (namespace tsl5.Ficheros).
+' Stand-in for the maker's utility library tsl5: its folder helpers (namespace tsl5.Ficheros).
 Imports System.IO
 
 Namespace tsl5.Ficheros

@@ -1,4 +1,4 @@
-' Stand-in for the outside library's general helpers (namespace tsl5.Utilidades): messages, folders, files, XML serialisation, NIF letters.
+' Stand-in for the maker's utility library tsl5: its general helpers (namespace tsl5.Utilidades): messages, folders, files, XML serialisation, NIF letters.
 Imports System.IO
 Imports System.Xml
 Imports System.Xml.Serialization

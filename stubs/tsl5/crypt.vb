@@ -1,4 +1,4 @@
-' Stand-in for the outside library's hashing and random-text helpers (namespace tsl5.crypt).
+' Stand-in for the maker's utility library tsl5: its hashing and random-text helpers (namespace tsl5.crypt).
 Imports System.Security.Cryptography
 Imports System.Text
 
