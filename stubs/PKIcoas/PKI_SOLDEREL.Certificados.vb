@@ -1,4 +1,4 @@
-' Stand-in for PKICOAS.PKI_SOLDEREL's certificates: key containers, import and export, validation against roots and CRLs, issuing.
+' Stand-in for the PKI library PKIcoas: the certificates of PKI_SOLDEREL (key containers, import and export, validation against roots and CRLs, issuing).
 Imports System.IO
 Imports System.Security.Cryptography
 Imports Org.BouncyCastle.Asn1
@@ -166,7 +166,7 @@ Namespace PKICOAS
                     Return "El certificado " & Titulo & " no admite el uso " & DV.FlagsPoliticasCertPermitidas.ToString()
                 End If
                 Dim raices = Certificados(DV.Raices)
-                Dim conocidos = c.Cadena.Concat(raices).Concat(Certificados(DV.Intermedios)).ToList()
+                Dim conocidos = c.Cadena.Concat(raices).ToList()
                 ' The chain up to a root, each certificate in force and signed by the next one.
                 Dim cadena As New List(Of X509Certificate) From {c.Certificado}
                 Do
@@ -189,8 +189,8 @@ Namespace PKICOAS
                 Dim crl = If(DV.CRLs, New DatosCRL() {}).Where(Function(x) x IsNot Nothing).Select(Function(x) New X509CrlParser().ReadCrl(x.ContenedorCRLbin)).
                     Where(Function(l) l.IssuerDN.Equivalent(Emisor.SubjectDN) AndAlso Prueba(Sub() l.Verify(Emisor.GetPublicKey()))).
                     OrderByDescending(Function(l) l.ThisUpdate).FirstOrDefault()
-                If crl Is Nothing Then Return If(DV.ModoValidacion = ModoValidacionEnum.SoloCache, "", "No hay lista de revocación de " & Nombre(Emisor))
-                If DV.ModoValidacion = ModoValidacionEnum.Normal AndAlso crl.NextUpdate.HasValue AndAlso crl.NextUpdate.Value < Fecha Then
+                If crl Is Nothing Then Return "No hay lista de revocación de " & Nombre(Emisor)
+                If crl.NextUpdate.HasValue AndAlso crl.NextUpdate.Value < Fecha Then
                     Return "La lista de revocación de " & Nombre(Emisor) & " está caducada"
                 End If
                 Dim e = crl.GetRevokedCertificate(Cert.SerialNumber)
@@ -414,18 +414,16 @@ Namespace PKICOAS
             Public FechaReferencia As Date
             Public Raices As DatosCertificado()
             Public CRLs As DatosCRL()
-            ''' <summary>Intermediate certificates besides the chains kept in the containers.</summary>
-            Public Intermedios As DatosCertificado()
             ''' <summary>The certificate must carry at least one of these policies; none set admits any.</summary>
             Public Property FlagsPoliticasCertPermitidas As PoliticasCertEnum
             Public Property ModoValidacion As ModoValidacionEnum
 
+            ''' <summary>Intermedios is not kept: the program passes none, and the chains come with the containers.</summary>
             Public Sub New(FechaReferencia As Date, Raices As DatosCertificado(), CRLs As DatosCRL(), Optional Intermedios As DatosCertificado() = Nothing,
                            Optional Politicas As PoliticasCertEnum = 0, Optional Modo As ModoValidacionEnum = ModoValidacionEnum.Normal)
                 Me.FechaReferencia = FechaReferencia
                 Me.Raices = Raices
                 Me.CRLs = CRLs
-                Me.Intermedios = Intermedios
                 FlagsPoliticasCertPermitidas = Politicas
                 ModoValidacion = Modo
             End Sub

@@ -1,4 +1,4 @@
-' Stand-in for PKICOAS.PKI_SOLDEREL: the college's PKI (shared settings, password cache, hashes and the file formats' common parts).
+' Stand-in for the PKI library PKIcoas: PKI_SOLDEREL, the college's PKI (shared settings, password cache, hashes and the file formats' common parts).
 Imports System.Globalization
 Imports System.IO
 Imports System.Security.Cryptography
@@ -28,7 +28,7 @@ Namespace PKICOAS
         Public Enum ModoValidacionEnum
             ''' <summary>Each issuer needs a current revocation list.</summary>
             Normal = 0
-            ''' <summary>The lists given are used as they are; a missing or old one is accepted.</summary>
+            ''' <summary>Only the lists given (the cached ones) are used: each issuer needs a current one among them.</summary>
             SoloCache = 1
             ''' <summary>No revocation check.</summary>
             SinCRL = 2
