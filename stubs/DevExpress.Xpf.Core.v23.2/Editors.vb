@@ -28,6 +28,7 @@ Namespace DevExpress.Xpf.Editors
         End Sub
         Public Property IsCancel As Boolean
     End Class
+    Public Delegate Sub EditValueChangingEventHandler(sender As Object, e As EditValueChangingEventArgs)
 
     ''' <summary>Datos de la validación de un valor: el manejador pone IsValid y ErrorContent.</summary>
     Public Class ValidationEventArgs
@@ -69,6 +70,15 @@ Namespace DevExpress.Xpf.Editors
 
         Public Event EditValueChanged As EditValueChangedEventHandler
         Public Event Validate As ValidationEventHandler
+        ''' <summary>Antes de que el usuario cambie el valor; con IsCancel el valor no cambia.</summary>
+        Public Event EditValueChanging As EditValueChangingEventHandler
+
+        ''' <summary>Lanza EditValueChanging; False si el manejador cancela el cambio.</summary>
+        Protected Function PermiteCambio(nuevo As Object) As Boolean
+            Dim e As New EditValueChangingEventArgs(nuevo)
+            RaiseEvent EditValueChanging(Me, e)
+            Return Not e.IsCancel
+        End Function
 
         Private _pendiente As Boolean
 
@@ -425,7 +435,14 @@ Namespace DevExpress.Xpf.Editors
         Public Event Unchecked As RoutedEventHandler
 
         Private Sub MarcaCambiada()
-            If Not Equals(EditValue, IsChecked) Then EditValue = IsChecked
+            If Not Equals(EditValue, IsChecked) Then
+                ' Un cambio cancelado devuelve la casilla al valor que tenía.
+                If Not PermiteCambio(IsChecked) Then
+                    IsChecked = If(EditValue Is Nothing, CType(Nothing, Boolean?), CBool(EditValue))
+                    Exit Sub
+                End If
+                EditValue = IsChecked
+            End If
             If IsChecked = True Then
                 RaiseEvent Checked(Me, New RoutedEventArgs)
             ElseIf IsChecked = False Then

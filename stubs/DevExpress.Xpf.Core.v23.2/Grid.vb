@@ -53,6 +53,7 @@ Namespace DevExpress.Xpf.Grid
 
     Public Enum TreeDerivationMode
         Selfreference
+        ChildNodesSelector
     End Enum
 
     ''' <summary>El programa compara estos valores como números (1, 2 y 4).</summary>
@@ -63,7 +64,7 @@ Namespace DevExpress.Xpf.Grid
         InsertRowsIntoNode = 4
     End Enum
 
-    ''' <summary>Da los hijos de un elemento; el programa lo implementa, la rejilla no lo consulta.</summary>
+    ''' <summary>Da los hijos de un elemento cuando el árbol se deriva con ChildNodesSelector.</summary>
     Public Interface IChildNodesSelector
         Function SelectChildren(item As Object) As IEnumerable
     End Interface
@@ -237,7 +238,7 @@ Namespace DevExpress.Xpf.Grid
             End Set
         End Property
 
-        Public Property FieldName As String
+        Public Property FieldName As String = ""
         Public Property Header As Object
         Public Property Width As GridLength
         Public Property MinWidth As Double = 20
@@ -918,6 +919,17 @@ Namespace DevExpress.Xpf.Grid
 
         Private ReadOnly _visibles As New ObservableCollection(Of TreeListNode)
 
+        Public Shared ReadOnly ChildNodesSelectorProperty As DependencyProperty = Reg(Of IChildNodesSelector)("ChildNodesSelector", GetType(TreeListView), cambio:=Sub(d, e) CType(d, TreeListView).DataControl?.RefreshData())
+        ''' <summary>Con TreeDerivationMode ChildNodesSelector, da los hijos de cada nodo; se le piden al mostrarse el nodo.</summary>
+        Public Property ChildNodesSelector As IChildNodesSelector
+            Get
+                Return CType(GetValue(ChildNodesSelectorProperty), IChildNodesSelector)
+            End Get
+            Set(value As IChildNodesSelector)
+                SetValue(ChildNodesSelectorProperty, value)
+            End Set
+        End Property
+
         Public ReadOnly Property Nodes As New TreeListNodeCollection(Nothing)
         Public Property KeyFieldName As String
         Public Property ParentFieldName As String
@@ -992,7 +1004,7 @@ Namespace DevExpress.Xpf.Grid
             Dim expandidos As New HashSet(Of Object)
             Dim it As New TreeListNodeIterator(Nodes, False)
             Do While it.MoveNext
-                If it.Current.IsExpanded Then expandidos.Add(it.Current.Content)
+                If it.Current.IsExpanded Then expandidos.Add(Clave(it.Current))
             Loop
             Nodes.Clear()
             Dim filas = DataControl.FilasFuente().Cast(Of Object).ToList
@@ -1019,9 +1031,26 @@ Namespace DevExpress.Xpf.Grid
             End If
             Dim itr As New TreeListNodeIterator(Nodes, True)
             Do While itr.MoveNext
-                If expandidos.Contains(itr.Current.Content) Then itr.Current.EstableceExpandido(True)
+                CargaHijos(itr.Current)
+                If expandidos.Contains(Clave(itr.Current)) Then itr.Current.EstableceExpandido(True)
             Loop
             ActualizaVisibles()
+        End Sub
+
+        ''' <summary>Con ChildNodesSelector los nodos se rehacen, así que los desplegados se recuerdan por KeyFieldName.</summary>
+        Private Function Clave(n As TreeListNode) As Object
+            Return If(TreeDerivationMode = TreeDerivationMode.ChildNodesSelector AndAlso Not String.IsNullOrEmpty(KeyFieldName), LeeCampo(n.Content, KeyFieldName), n.Content)
+        End Function
+
+        ''' <summary>Con ChildNodesSelector, pide una sola vez los hijos de un nodo que se muestra.</summary>
+        Private Sub CargaHijos(n As TreeListNode)
+            If TreeDerivationMode <> TreeDerivationMode.ChildNodesSelector OrElse ChildNodesSelector Is Nothing OrElse n.Cargado Then Exit Sub
+            n.Cargado = True
+            Dim hijos = ChildNodesSelector.SelectChildren(n.Content)
+            If hijos Is Nothing Then Exit Sub
+            For Each h In hijos
+                n.Nodes.Add(New TreeListNode(h) With {.Vista = Me})
+            Next
         End Sub
 
         ''' <summary>Rehace la lista de filas visibles sin cambiar la fila actual del control.</summary>
@@ -1031,6 +1060,7 @@ Namespace DevExpress.Xpf.Grid
             _visibles.Clear()
             Dim it As New TreeListNodeIterator(Nodes, True)
             Do While it.MoveNext
+                CargaHijos(it.Current)
                 _visibles.Add(it.Current)
             Loop
             Dim actual = If(DataControl Is Nothing, Nothing, DataControl.CurrentItem)
@@ -1062,6 +1092,7 @@ Namespace DevExpress.Xpf.Grid
         Private _expandido As Boolean
         Friend Vista As TreeListView
         Friend Padre As TreeListNode
+        Friend Cargado As Boolean
 
         Public Sub New()
             Nodes = New TreeListNodeCollection(Me)
