@@ -24,15 +24,9 @@ Partial Public Class ucDocumento
 
 #Region " Variables de clase"
 
-    Friend WithEvents Documento As ucDocumento
-    Friend WithEvents teDescripcionOtros As TextEdit
-    Friend WithEvents beDocumentoExterno As ButtonEdit
-    Friend WithEvents beDocumentoExternoAdjunto As ButtonEdit
-    Friend WithEvents teReferenciaPagoAnticipado As TextEdit
-    Friend WithEvents teImportePagoAnticipado As TextEdit
 #End Region
 #Region " Métodos privados de formulario "
-    Public Sub RellenaEstructura()
+    Public Sub RellenaEstructura() Handles btTablon.ItemClick
         Try
             Dim dc As Documentos = apCL.DataContext
             Dim nd As DesgloseDocumento

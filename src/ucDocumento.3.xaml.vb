@@ -16,10 +16,6 @@ Partial Public Class ucDocumento
     Inherits System.Windows.Controls.UserControl
     Implements IApCabLin
 
-    Friend WithEvents DragDropManagerOrigen As TreeListDragDropManager
-    Friend WithEvents DragDropManagerDestino As TreeListDragDropManager
-    Friend WithEvents gcFirmas As tsGridControl
-
     Private Sub HabilitaDeshabilitaBotones(ra As Documentos, Optional FuerzaDeshabilitar As Boolean = False)
         Try
             Dim btGuardar As BarItem = apCL.ContenedorCL.BarraBotones.Items.Where(Function(mi) mi.Name = "btGuardar").First

@@ -22,16 +22,6 @@ Partial Class ucDocumento
     Inherits UserControl
     Implements tsWPF.IApCabLin
 
-    Friend WithEvents lgDatosPago As DevExpress.Xpf.LayoutControl.LayoutGroup
-    Friend WithEvents btCalcularGastos As System.Windows.Controls.Button
-    Friend WithEvents liReferenciaPagoAnticipado As tsWPF.tsLayoutItem
-    Friend WithEvents liImportePagoAnticipado As tsWPF.tsLayoutItem
-    Friend WithEvents btPagarViaWeb As tsWPF.tsGridColumn
-    Friend WithEvents tvFirmas As tsWPF.tsTableView
-    Friend WithEvents gcficheroscolegiados As tsWPF.tsGridControl
-    Friend WithEvents tvficheroscolegiados As tsWPF.tsTableView
-    Friend WithEvents gcFicherosColegio As tsWPF.tsGridControl
-
     Public Function ObtieneDataContext(ValorCampoIndice As Object, Optional BackGround As Boolean = False) As Object Implements tsWPF.IApCabLin.ObtieneDataContext
         Dim ndoc As Documentos = Nothing
         Dim Trabajo As Trabajos

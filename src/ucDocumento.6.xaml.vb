@@ -32,10 +32,6 @@ Imports PelroNix.ExploradorOrigen
 Partial Public Class ucDocumento
     Inherits System.Windows.Controls.UserControl
 
-#Region "declaraciones"
-    Friend WithEvents beDirectorioManual As DevExpress.Xpf.Editors.ButtonEdit
-#End Region
-
 #Region "botones bandeja herramientas"
     Private Sub btPagarViaWeb_Click(sender As Object, e As RoutedEventArgs)
         Try

@@ -5,43 +5,6 @@ Partial Public Class ucDocumento
     Inherits System.Windows.Controls.UserControl
     Implements tsWPF.IApCabLin
 
-    Friend WithEvents contenido As System.Windows.Controls.Grid
-
-    Friend WithEvents LayoutControl1 As DevExpress.Xpf.LayoutControl.LayoutControl
-
-    Friend WithEvents lgDatosDocumento As DevExpress.Xpf.LayoutControl.LayoutGroup
-
-    Friend WithEvents tbEstado As System.Windows.Controls.TextBlock
-
-    Friend WithEvents liVisadoUrgente As tsWPF.tsLayoutItem
-
-    Friend WithEvents lgDatosIdentificativos As DevExpress.Xpf.LayoutControl.LayoutGroup
-
-    Friend WithEvents teNRL As DevExpress.Xpf.Editors.TextEdit
-
-    Friend WithEvents liExpedienteDoc As tsWPF.tsLayoutItem
-
-    Friend WithEvents teNED As DevExpress.Xpf.Editors.TextEdit
-
-    Friend WithEvents teClaveDescarga As DevExpress.Xpf.Editors.TextEdit
-
-    Friend WithEvents lgLocalizacion As DevExpress.Xpf.LayoutControl.LayoutGroup
-
-    Friend WithEvents LayoutItem8 As tsWPF.tsLayoutItem
-
-    Friend WithEvents TextEdit3 As DevExpress.Xpf.Editors.TextEdit
-
-    Friend WithEvents teCodigoPostal As DevExpress.Xpf.Editors.TextEdit
-
-    Friend WithEvents LayoutItem5 As tsWPF.tsLayoutItem
-
-    Friend WithEvents teProvincia As DevExpress.Xpf.Editors.TextEdit
-
-    Friend WithEvents DXTab As DevExpress.Xpf.Core.DXTabControl
-
-
-    Friend WithEvents biVerDirectorio As DevExpress.Xpf.Editors.ButtonInfo
-
 #Region " Validaciones "
 
     ''' <summary>
