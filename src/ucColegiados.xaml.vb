@@ -78,7 +78,7 @@ Public Class ucColegiados
     End Function
 
     Public Function ObtieneCampoIndice() As String Implements IApLineas.ObtieneCampoIndice
-        Return "idColegiado"
+        Return "idRelacion"
     End Function
 
     ''' <summary>
