@@ -7,7 +7,7 @@ Class Application
         End Get
     End Property
 
-    Private Sub Application_Startup(sender As Object, e As System.Windows.StartupEventArgs) Handles Me.Startup
+    Private Sub Application_Startup(sender As Object, e As System.Windows.StartupEventArgs)
         Try
             ' Only the UI thread gets es-ES; threads created later keep the system culture.
             Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.CreateSpecificCulture("es-ES")

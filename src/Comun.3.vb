@@ -64,6 +64,7 @@ Partial Public Class Comun
             Dim MostrarFichero As Boolean = True
             If Not File.Exists(cap.RutaDatos + "NOTAS_VISADO\" + nf.NombreFichero + ".pdf") Then
                 Dim rutaF As String = cap.RutaDatos + "NOTAS_VISADO\" + nf.NombreFichero + ".nvf"
+                c = rutaF
                 If File.Exists(rutaF) Then
                     ' The signed .nvf copy is extracted to the PDF path, so later opens find the
                     ' PDF directly. An exception raised here lands in the Catch below.
@@ -143,6 +144,7 @@ Partial Public Class Comun
         Try
 
             Dim rutaFicheroPDF As String = cap.RutaDatos + "AVISOS_COBRO\" + nf.NombreFichero + ".pdf"
+            c = rutaFicheroPDF
             Dim MostrarFichero As Boolean = True
             If Not File.Exists(cap.RutaDatos + "AVISOS_COBRO\" + nf.NombreFichero + ".pdf") Then
                 If (From x In bd.FicherosColegioSolicitados Where x.idFicheroColegio = idFicheroColegio And

@@ -56,7 +56,7 @@ Partial Public Class Comun
 
             If TipoDocumento.PorcentajeSubvencionSucesivos > 0 Then
                 Dim conta As Integer = Contextoc.Documentos.Where(Function(d) d.idTrabajo = Documento.idTrabajo And d.idDocumento <> Documento.idDocumento And d.ImporteGastos > 0).Count
-                If conta > 0 Then porcgratis = (100 - TipoDocumento.PorcentajeSubvencionSucesivos)
+                If conta > 0 Then porcgratis = (100 - TipoDocumento.PorcentajeSubvencionSucesivos) / 100
             End If
 
             Dim importedetrabajadores As Double = 0

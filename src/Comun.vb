@@ -124,9 +124,8 @@ Partial Public Class Comun
                 Dim Aviso = True
                 Dim r As String
                 If fc.Documentos.NRL.NothingAVacio = "" Then
-                    ' Without an NRL the file name uses the document id. The file number is padded
-                    ' to three digits, so 7 becomes "007".
-                    r = cap.RutaDatos + "DOCUMENTOS_COLEGIADOS\" & fc.Documentos.idDocumento.ToString & "_" & fc.NumeroFichero.ToString.PadLeft(3, "0")
+                    ' Without an NRL the file is named by the document id alone, as the generators name it.
+                    r = cap.RutaDatos + "DOCUMENTOS_COLEGIADOS\" & fc.Documentos.idDocumento.ToString
                 Else
                     r = cap.RutaDatos + "DOCUMENTOS_COLEGIADOS\" & fc.Documentos.NRL & "_" & fc.NumeroFichero.ToString.PadLeft(3, "0")
                 End If

@@ -129,7 +129,7 @@ Partial Public Class Comun
                 If b.Sociedades Is Nothing = False Then
                     If b.PorcentajeDIREOBRA > 0 AndAlso dctit.Contains("S1-DirObr") = False Then dctit.Add("S1-DirObr", "Sí")
                     If b.PorcentajeDIREEJEC > 0 AndAlso dctit.Contains("S1-DirEje") = False Then dctit.Add("S1-DirEje", "Sí")
-                    If b.PorcentajePBASICO > 0 Or b.PorcentajePEJECUCION > 0 Or b.PorcentajePROYECTO > 0 AndAlso dctit.Contains("S1-Proyec") = False Then dctit.Add("S1-Proyec", "Sí")
+                    If (b.PorcentajePBASICO > 0 Or b.PorcentajePEJECUCION > 0 Or b.PorcentajePROYECTO > 0) AndAlso dctit.Contains("S1-Proyec") = False Then dctit.Add("S1-Proyec", "Sí")
                     If dctit.Contains("NumSoc") = False Then
                         dctit.Add("NumSoc", b.Sociedades.NumeroRegistro.ToString)
                     End If

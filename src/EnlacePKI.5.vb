@@ -214,8 +214,8 @@ Partial Public Class EnlacePKI
             ' against this signed version rather than the unsigned original.
             Firmante.FicherosColegiados.HashFichBase1 = CalcularHashSHA1(rutaPDF)
 
-            ' True while at least one signer still lacks a signature, as FaltaFirmar reports.
-            Dim EsUltimaFirma As Boolean = Firmante.FicherosColegiados.Firmantes.Where(Function(x) x.FaltaFirmar()).Count > 0
+            ' True while a signer other than the current one still lacks a signature, as FaltaFirmar reports.
+            Dim EsUltimaFirma As Boolean = Firmante.FicherosColegiados.Firmantes.Where(Function(x) x IsNot Firmante AndAlso x.FaltaFirmar()).Count > 0
 
             ' *** Firmando el paquete a firmar
             Dim rutaZip As String = Comun.cap.RutaDatos & "DOCUMENTOS_COLEGIADOS\" & NombreCAE & ".zip"

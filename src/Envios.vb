@@ -142,7 +142,7 @@ Public Class Envios
             If FicherosEnvios Is Nothing Then FicherosEnvios = New List(Of FicheroEnvio)
             Dim Pendientes As IEnumerable(Of FicheroEnvio)
             If IncluirPausados = True Then
-                Pendientes = FicherosEnvios.Where(Function(x) x.Estado = Estados.EstadoEnvio.EnCurso Or x.Estado = Estados.EstadoEnvio.ConError)
+                Pendientes = FicherosEnvios.Where(Function(x) x.Pausado Or x.Estado = Estados.EstadoEnvio.EnCurso Or x.Estado = Estados.EstadoEnvio.ConError)
             Else
                 Pendientes = FicherosEnvios.Where(Function(x) x.Pausado = False And (x.Estado = Estados.EstadoEnvio.EnCurso Or x.Estado = Estados.EstadoEnvio.ConError))
             End If

@@ -629,7 +629,7 @@ Public Class dxwInicio
                                 Try
                                     IO.File.Move(bdLocal.Fichero, bdLocal.Fichero & ".IMPORTADO")
                                 Catch ex2 As Exception
-                                    Debug.Write(ex.Message)
+                                    Debug.Write(ex2.Message)
                                 End Try
 
                             End Try
@@ -691,7 +691,7 @@ Public Class dxwInicio
         Dim rowsRutaDatos As DataRow() = dsCFGGeneral.Tables("Configuracion").Select("NombreParametro='RutaDatos' AND Usuario='" & System.Environment.UserName.Replace("'", "''") & "'")
         If rowsRutaDatos.Length > 0 Then
             Dim i As Integer
-            While rowsRutaDatos(0)("Valor").ToString().StartsWith("=") Or i > 10
+            While rowsRutaDatos(0)("Valor").ToString().StartsWith("=") AndAlso i <= 10
                 i += 1
                 rowsRutaDatos = dsCFGGeneral.Tables("Configuracion").Select("NombreParametro='RutaDatos' AND Usuario='" & rowsRutaDatos(0)("Valor").ToString.Substring(1).Replace("'", "''") & "'")
             End While

@@ -24,7 +24,7 @@ Public Class pkiprogreso
             Return _fe.Progreso
         End Get
         Set(value As Double)
-            Debug.WriteLine("Progreso: " & Valor.ToString)
+            Debug.WriteLine("Progreso: " & value.ToString)
             ' Minimo is ignored; Maximo 0 yields infinity or NaN.
             _fe.Progreso = (value * 100) / Maximo
         End Set

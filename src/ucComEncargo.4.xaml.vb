@@ -249,7 +249,7 @@ Partial Public Class ucComEncargo
                             End If
 
                             ' Miramos si hay que generar la comunicación de encargo para que el proceso CompruebaNTLyNRL pueda usarlo.
-                            If Not File.Exists(Comun.cap.RutaDatos & "DOCUMENTOS_COLEGIADOS\" & mDoc.idDocumento.ToString & ".pdf") And curDoc.FicherosColegiados.OrderBy(Function(x) x.idFicheroColegiado).Last.HashFichBase1 = "" Then
+                            If Not File.Exists(Comun.cap.RutaDatos & "DOCUMENTOS_COLEGIADOS\" & mDoc.idDocumento.ToString & ".pdf") And curDoc.FicherosColegiados.OrderBy(Function(x) x.NumeroFichero).Last.HashFichBase1 = "" Then
                                 GeneraComEncargo(False)
                             End If
 

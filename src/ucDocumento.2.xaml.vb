@@ -56,9 +56,9 @@ Partial Public Class ucDocumento
 
                 Estructura.Elementos.Add(nodo)
 
-                ' Saved entries are matched to this section by section id; each one becomes a
-                ' file row under it.
-                Dim nodos As List(Of Nodo) = nd.Elementos.Where(Function(x) x.id = est.idEstructura).ToList
+                ' Saved entries are matched to this section by their parent section (idPadre); each
+                ' one becomes a file row under it.
+                Dim nodos As List(Of Nodo) = nd.Elementos.Where(Function(x) x.idPadre = est.idEstructura).ToList
 
                 If nodos.Count > 0 Then
                     Dim pad As Nodo

@@ -124,10 +124,10 @@ Partial Public Class ucDocumento
                         If Not (ra.idEstado = 10 Or ra.idEstado = 11) Then
                             Dim ficheros As IOrderedEnumerable(Of FicherosColegiados) = ra.FicherosColegiados.OrderBy(Function(f) f.NumeroFichero)
                             If ficheros.Count > 0 Then
-                                ' The signer is matched by grid row index against Firma, and only
-                                ' the file with the highest NumeroFichero counts. A signature on
-                                ' an earlier file shows as not signed.
-                                Dim loq As IEnumerable(Of Firmantes) = ficheros.Last.Firmantes.Where(Function(fi) fi.Firma = e.ListSourceRowIndex)   '  Obtenemos el ultimo colegiado que se le ha enviado
+                                ' The signer is matched by the row's idColegiado, and only the file
+                                ' with the highest NumeroFichero counts. A signature on an earlier
+                                ' file shows as not signed.
+                                Dim loq As IEnumerable(Of Firmantes) = ficheros.Last.Firmantes.Where(Function(fi) fi.idColegiado = DirectCast(e.GetListSourceFieldValue("idColegiado"), Integer))   '  Obtenemos el ultimo colegiado que se le ha enviado
                                 If loq.Count > 0 Then
                                     e.Value = loq.First.HaFirmado
                                 Else

@@ -265,9 +265,9 @@ Partial Public Class ucDocumento
 
     Private Sub gcDestino_SelectedItemChanged(sender As Object, e As DevExpress.Xpf.Grid.SelectedItemChangedEventArgs) Handles gcDestino.SelectedItemChanged
         Dim doc = CType(apCL.DataContext, Documentos)
-        ' Removal is enabled only for idEstado 2, 6, 10 or 11, and only while the current row is a
+        ' Removal is enabled only for idEstado 2, 10 or 11, and only while the current row is a
         ' file.
-        Me.btEliminaFichero.IsEnabled = (doc.idEstado = 2 Or doc.idEstado = 10 Or doc.idEstado = 6 Or doc.idEstado = 11) And CType(Me.gcDestino.CurrentItem, Nodo).NombreFichero <> ""
+        Me.btEliminaFichero.IsEnabled = (doc.idEstado = 2 Or doc.idEstado = 10 Or doc.idEstado = 11) AndAlso TryCast(Me.gcDestino.CurrentItem, Nodo)?.NombreFichero <> ""
 
     End Sub
 
@@ -460,6 +460,7 @@ Partial Public Class ucDocumento
                                 ' Without an external annex, the urgent request alone becomes the
                                 ' annex file.
                                 GeneraPDFVisadoUrgente(d, FicheroDocumentosAdjuntosFinales)
+                                FicheroPDFDocumentacionAdjunta = FicheroDocumentosAdjuntosFinales
                             End If
                         End If
                     End If

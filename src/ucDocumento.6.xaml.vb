@@ -270,7 +270,7 @@ Partial Public Class ucDocumento
                                 Dim ref = documento.ReferenciaPagoAnticipado.NothingAVacio.Split("-"c)
                                 If ref.Length <> 2 Then Throw New Exception("Referencia de pago incorrecta.")
                                 If EnlacePKI.DigitoControlSOLDEREL(ref(0)).ToUpper <> ref(1).ToUpper Then Throw New Exception("Referencia de pago incorrecta")
-                                If gastos <> documento.ImporteGastos Then DXMessageBox.Show("El importe de gastos calculado no coincide, puede que no sea admitido a registro en el SOLDEREL.", "Atención")
+                                If gastos <> documento.ImportePagoAnticipado Then DXMessageBox.Show("El importe de gastos calculado no coincide, puede que no sea admitido a registro en el SOLDEREL.", "Atención")
                             Else
                                 Dim wcfSolderelExterno = Comun.ObtieneWCFSolderelExterno()
                                 Dim autenticador = EnlacePKI.ObtieneAutenticador(wcfSolderelExterno, 1)
@@ -318,7 +318,7 @@ Partial Public Class ucDocumento
             If item.GetType Is GetType(FileSystemItemModel) AndAlso gcDestino.ItemsSource IsNot Nothing Then
                 Dim destinos As List(Of Nodo) = gcDestino.ItemsSource
                 Dim fichero As FileSystemItemModel = item
-                fichero.Resaltar = destinos.Any(Function(x) x.NombreFichero = fichero.FullName)
+                fichero.Resaltar = destinos.Any(Function(x) x.RutaFichero.ToUpper = fichero.FullName.ToUpper)
             End If
         End If
     End Sub

@@ -367,14 +367,14 @@ Public Class ucDocumentoCFO
     Private Sub dt_tick(sender As Object, e As EventArgs) '
         ' Each tick reads the state through a fresh connection. The entity held in bd keeps its
         ' cached values, so it would never show a change. A difference reloads the control on the
-        ' UI dispatcher, and states 5 and 6 stop the polling.
+        ' UI dispatcher, and any state but 5 and 6 (sending) stops the polling.
         SyncLock Bloqueo
             Dim bdt = bdCOASVD.Utilidades.NuevaConexion(bdCOASVD.Utilidades.bdSOLDEREL, False)
             Dim r1 = (From d In bdt.Documentos Where d.idDocumento = ra.idDocumento).First
             If r1.idEstado <> ra.idEstado Then
                 disp.Invoke(New Action(AddressOf RecargaDocumento), DispatcherPriority.Send)
             End If
-            If r1.idEstado <> 5 AndAlso r1.idEstado <> 6 Then
+            If r1.idEstado = 5 OrElse r1.idEstado = 6 Then
                 'ejecutando envío
             Else
                 dt.Stop()

@@ -395,7 +395,7 @@ Public Class ucEnvios
         If Not Recibiendo Then
             Try
                 Recibiendo = True
-                Dim rlEliminar As New List(Of String)
+                Dim rlEliminar As New List(Of Integer)
 
                 ' A file seen for the first time is copied field by field into the grid's list.
                 ' Later passes copy only DescripcionError, Progreso and Estado, so other fields
@@ -425,7 +425,7 @@ Public Class ucEnvios
                     ' Limpiado is set on the grid's copy by limpiarEnvios_ItemClick. The file is
                     ' dropped from both lists on this pass.
                     If feView.Limpiado Then
-                        rlEliminar.Add(feView.NRL)
+                        rlEliminar.Add(feView.idFichero)
                         Actualiza = True
                     ElseIf feView.DescripcionError <> fe.DescripcionError Or feView.Progreso <> fe.Progreso Or feView.Estado <> fe.Estado Then
                         feView.DescripcionError = fe.DescripcionError
@@ -438,8 +438,8 @@ Public Class ucEnvios
                 ' Removal waits until after the loop because removing from FicherosEnvios while
                 ' iterating over it would throw.
                 For Each rl In rlEliminar
-                    FicherosEnvios.Remove(FicherosEnvios.First(Function(x) x.NRL = rl))
-                    FicherosEnviosPendientes.Remove(FicherosEnviosPendientes.First(Function(x) x.NRL = rl))
+                    FicherosEnvios.Remove(FicherosEnvios.First(Function(x) x.idFichero = rl))
+                    FicherosEnviosPendientes.Remove(FicherosEnviosPendientes.First(Function(x) x.idFichero = rl))
                 Next
 
                 ' The grid is bound to a plain List, which raises no change events.
