@@ -7,7 +7,7 @@ Imports PelroNix.ServicioWCFSolderelExterno
 
 ''' <summary>
 ''' The college's stand-in (stubs/ServidorColegio) started in this process on free ports of 127.0.0.1, over a database and a
-''' folder of its own, which the program's code reaches through bdSOLDEREL as after the login.
+''' folder of its own (the tests point bdSOLDEREL at it, as the login does).
 ''' </summary>
 Public Class Colegio
     Implements IDisposable
@@ -25,7 +25,6 @@ Public Class Colegio
             {"Servidor", BaseDatos.Servidor}, {"BaseDatos", BaseDatos.DataBase},
             {"FicheroRaiz", "raiz_g2.pfx"}, {"ContraseñaRaiz", "raizg2"},
             {"Usuario." & NIF, Contraseña}, {"ClaveCertificado." & NIF, "CLAVE-1234"}})
-        bdCOASVD.Utilidades.bdSOLDEREL = BaseDatos
     End Sub
 
     Private Shared Function PuertoLibre() As Integer

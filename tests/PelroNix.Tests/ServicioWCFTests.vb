@@ -12,6 +12,7 @@ Public Class ServicioWCFTests
 
     Public Sub New(Colegio As Colegio)
         Me.Colegio = Colegio
+        bdCOASVD.Utilidades.bdSOLDEREL = Colegio.BaseDatos
     End Sub
 
     ' The login loop (dxwInicio) tells an unreachable service apart by its CommunicationException.
