@@ -271,7 +271,8 @@ Namespace DevExpress.Mvvm.UI.Interactivity
     Public NotInheritable Class Interaction
         Private Sub New()
         End Sub
-        Private Shared ReadOnly BehaviorsPropertyKey As DependencyPropertyKey = DependencyProperty.RegisterAttachedReadOnly("Behaviors", GetType(BehaviorCollection), GetType(Interaction), New PropertyMetadata(Nothing))
+        ' Registrada con otro nombre para que el lector de XAML no la lea directamente y pase por GetBehaviors, que crea la colección.
+        Private Shared ReadOnly BehaviorsPropertyKey As DependencyPropertyKey = DependencyProperty.RegisterAttachedReadOnly("BehaviorsInterno", GetType(BehaviorCollection), GetType(Interaction), New PropertyMetadata(Nothing))
         Public Shared ReadOnly BehaviorsProperty As DependencyProperty = BehaviorsPropertyKey.DependencyProperty
 
         Public Shared Function GetBehaviors(d As DependencyObject) As BehaviorCollection

@@ -905,7 +905,15 @@ Namespace DevExpress.Xpf.Grid
         Public Property ShowTotalSummary As Boolean
         Public Property ShowAutoFilterRow As Boolean
         Public Property FadeSelectionOnLostFocus As Boolean
+        Public Shared ReadOnly CellStyleProperty As DependencyProperty = Reg(Of Style)("CellStyle", GetType(TableView))
         Public Property CellStyle As Style
+            Get
+                Return CType(GetValue(CellStyleProperty), Style)
+            End Get
+            Set(value As Style)
+                SetValue(CellStyleProperty, value)
+            End Set
+        End Property
 
         Friend Overrides Function FilasVista() As IEnumerable
             Return TryCast(DataControl.ItemsSource, IEnumerable)

@@ -131,14 +131,14 @@ Namespace PKICOAS
         End Function
 
         ''' <summary>
-        ''' Checks that the block is over content with this hash. Verificar: there must be at least one signer, none
-        ''' still pending, and each signature must verify and (with DV) its certificate be valid.
+        ''' Checks that the block is over content with this hash. Verificar: there must be at least one signature, each
+        ''' signature must verify and (with DV) its certificate be valid; a co-signer still pending is allowed.
         ''' </summary>
         Private Shared Sub ComprobarBloque(b As Bloque, Hash As String, DV As DatosValidacion, Verificar As Boolean)
             If b.Hash <> Hash Then Throw New TSException("El bloque de firma no corresponde al contenido del fichero", "ERROR.FIRMA_NO_VALIDA")
             If Not Verificar Then Return
-            For Each f In b.Firmas
-                If f.Valor.Length = 0 Then Throw New TSException("La firma de " & f.Titulo & " está pendiente", "ERROR.FIRMA_PENDIENTE")
+            Dim firmadas = b.Firmas.Where(Function(x) x.Valor.Length > 0).ToList()
+            For Each f In firmadas
                 Dim dc = ContenedorClavesBinAdatosCertificado(f.Contenedor)
                 Dim s = SignerUtilities.GetSigner(Algoritmo)
                 s.Init(False, dc.Partes().Certificado.GetPublicKey())
@@ -147,7 +147,7 @@ Namespace PKICOAS
                 If dc.CertIDhex <> f.CertID OrElse Not s.VerifySignature(f.Valor) Then Throw New TSException("La firma de " & f.Titulo & " no es válida", "ERROR.FIRMA_NO_VALIDA")
                 If DV IsNot Nothing Then Validar(dc, DV)
             Next
-            If b.Firmas.Count = 0 Then Throw New TSException("El fichero no tiene ninguna firma", "ERROR.FIRMA_NO_VALIDA")
+            If firmadas.Count = 0 Then Throw New TSException("El fichero no tiene ninguna firma", "ERROR.FIRMA_NO_VALIDA")
         End Sub
 
         Private Shared Sub Validar(dc As DatosCertificado, DV As DatosValidacion)

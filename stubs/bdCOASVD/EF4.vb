@@ -292,6 +292,7 @@ Namespace System.Data.Objects
                 e.Estado = EntityState.Unchanged
                 d.Add(clave, e)
                 Originales(e) = m.Valores(e)
+                e.AlLeer()
             End If
             Return e
         End Function
@@ -732,6 +733,10 @@ Namespace System.Data.Objects.DataClasses
         ' Objects set through a navigation property, by foreign key; a new one has no key yet.
         Friend ReadOnly Referencias As New Dictionary(Of String, EntityObject)(StringComparer.OrdinalIgnoreCase)
         Friend ReadOnly Colecciones As New Dictionary(Of String, IColeccion)
+
+        ''' <summary>Runs when a stored row becomes an object of a context.</summary>
+        Protected Friend Overridable Sub AlLeer()
+        End Sub
 
         Friend Function Referencia(fk As String) As EntityObject
             Dim r As EntityObject = Nothing

@@ -199,8 +199,21 @@ Namespace bdCOASVD
         Public Property Domicilio As String
         Public Property CodigoPostal As String
         Public Property CodigoMunicipio As String
-        Public Property NombrePoblacion As String
-        Public Property NombreProvincia As String
+        ' The names of the work's municipality and its province, which the database gives from CodigoMunicipio; what is written to them is not kept.
+        <NotMapped> Public Property NombrePoblacion As String
+            Get
+                Return Municipios?.Nombre
+            End Get
+            Set(value As String)
+            End Set
+        End Property
+        <NotMapped> Public Property NombreProvincia As String
+            Get
+                Return Municipios?.Provincias?.Nombre
+            End Get
+            Set(value As String)
+            End Set
+        End Property
         Public Property NumeroExpediente As String
         Public Property ReferenciaCatastral As String
         Public Property EntidadConvocante As String
@@ -273,9 +286,14 @@ Namespace bdCOASVD
         Public Property PorcentajePBASICO As Double
         Public Property PorcentajePEJECUCION As Double
         Public Property PorcentajePROYECTO As Double
-        ' The design firm as the screens show and type it; the row keeps only idSdad.
+        ' The design firm as the screens show and type it; the row keeps only idSdad, so a row read starts from its firm.
         <NotMapped> Public Property NIFSdadTmp As String
         <NotMapped> Public Property RazonSocialSdadTmp As String
+
+        Protected Friend Overrides Sub AlLeer()
+            NIFSdadTmp = Sociedades?.NIF
+            RazonSocialSdadTmp = Sociedades?.RazonSocial
+        End Sub
 
         Public Property Documentos As Documentos
             Get

@@ -70,6 +70,17 @@ Public Class CertificadosTests
         Assert.Equal("%PDF acuse", File.ReadAllText(Path.ChangeExtension(ar, "pdf")))
     End Sub
 
+    ' EnlacePKI.FirmarClick signs a co-signed document one signer at a time: a block with one signature and a co-signer still pending is read.
+    <Fact>
+    Public Sub ExtraeContenidoDeFicheroArAceptaUnCofirmantePendiente()
+        Dim acuse = Path.GetTempFileName()
+        File.WriteAllText(acuse, "%PDF firmado por uno")
+        Dim ar = Firmado(acuse, Emite("García López, Ana DI=" & Colegio.NIF & " N=1234", PoliticasCertEnum.ARQUITECTO), "ACUSE_RECIBO_1",
+                         Emite("Pérez Ruiz, Luis DI=87654321X N=5678", PoliticasCertEnum.ARQUITECTO))
+        EnlacePKI.ExtraeContenidoDeFicheroAr(ar)
+        Assert.Equal("%PDF firmado por uno", File.ReadAllText(Path.ChangeExtension(ar, "pdf")))
+    End Sub
+
     ' A receipt signed with a revoked certificate, or with one of another root, is refused and nothing is extracted.
     <Fact>
     Public Sub ExtraeContenidoDeFicheroArRechazaFirmasRevocadasOAjenas()

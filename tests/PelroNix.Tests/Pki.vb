@@ -38,10 +38,11 @@ Friend Module Pki
         bd.SaveChanges()
     End Sub
 
-    ''' <summary>A new file: Base signed by Firmante, as the college signs what it returns.</summary>
-    Friend Function Firmado(Base As String, Firmante As DatosCertificado, Tipo As String) As String
+    ''' <summary>A new file: Base signed by Firmante, as the college signs what it returns; Pendientes are listed as co-signers who have not signed yet.</summary>
+    Friend Function Firmado(Base As String, Firmante As DatosCertificado, Tipo As String, ParamArray Pendientes As DatosCertificado()) As String
         Dim Fichero = IO.Path.GetTempFileName()
-        Dim Bloque = Firmar(Base, "PRUEBA", "Fichero de prueba", {New DatosFirmante(Firmante, True, False, True)}, Nothing, Nothing)
+        Dim Firmantes = {New DatosFirmante(Firmante, True, False, True)}.Concat(Pendientes.Select(Function(p) New DatosFirmante(p, False, False, False))).ToArray()
+        Dim Bloque = Firmar(Base, "PRUEBA", "Fichero de prueba", Firmantes, Nothing, Nothing)
         CrearFichFirmado(Base, Tipo, Bloque, Nothing, Nothing, Nothing, Fichero, Nothing, Nothing, True)
         Return Fichero
     End Function
