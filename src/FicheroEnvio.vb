@@ -80,7 +80,7 @@ Public Class FicheroEnvio
     Public Property TipoDocumento As String
     Public Property CodigoTipoDocumento As String
     Public Property Poblacion As String
-    Public Property Cancelar As CancellationTokenSource
+    Public Property Cancelar As New CancellationTokenSource
     Public Property NumerosErrores As Integer
     Public Property Hash As String
     Public Property Reiniciar As Boolean

@@ -55,9 +55,9 @@ Public Class FicheroRecepcion
     Public Property Reiniciar As Boolean
     ''' <summary>
     ''' Each file carries its own source, so one file can be cancelled without touching the others.
-    ''' It stays Nothing until something assigns it.
+    ''' It has one from the start, and each download replaces it with a new one.
     ''' </summary>
-    Public Property Cancelar As CancellationTokenSource
+    Public Property Cancelar As New CancellationTokenSource
     Public Property Pausado As Boolean
     Public Property Limpiado As Boolean
 
