@@ -728,11 +728,15 @@ Namespace System.Data.Objects.DataClasses
 
     ''' <summary>Base of the entity classes: the context it belongs to, its state and its navigation properties, which resolve through the keys.</summary>
     Public MustInherit Class EntityObject
+        Implements ComponentModel.INotifyPropertyChanged
         Friend Contexto As ObjectContext
         Friend Estado As EntityState = EntityState.Detached
         ' Objects set through a navigation property, by foreign key; a new one has no key yet.
         Friend ReadOnly Referencias As New Dictionary(Of String, EntityObject)(StringComparer.OrdinalIgnoreCase)
         Friend ReadOnly Colecciones As New Dictionary(Of String, IColeccion)
+
+        ''' <summary>Raised by each property's setter, which the build weaves (PropertyChanged.Fody).</summary>
+        Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
 
         ''' <summary>Runs when a stored row becomes an object of a context.</summary>
         Protected Friend Overridable Sub AlLeer()
@@ -786,9 +790,9 @@ Namespace System.Data.Objects.DataClasses
         Function Objetos() As List(Of EntityObject)
     End Interface
 
-    ''' <summary>The rows related to an object through a foreign key of theirs (the "many" side).</summary>
+    ''' <summary>The rows related to an object through a foreign key of theirs (the "many" side); as a list, a grid can add and remove rows.</summary>
     Public Class EntityCollection(Of T As EntityObject)
-        Implements ICollection(Of T), IColeccion
+        Implements ICollection(Of T), IList, IColeccion
 
         Private ReadOnly Dueño As EntityObject
         Private ReadOnly _Fk As String
@@ -835,10 +839,12 @@ Namespace System.Data.Objects.DataClasses
             If Not Elementos.Contains(item) Then Return False
             _Pendientes.Remove(item)
             item.FijaReferencia(_Fk, Nothing)
+            ' A new row that leaves the collection is not saved.
+            If item.Estado = EntityState.Added Then item.Contexto.CambiaEstado(item, EntityState.Deleted)
             Return True
         End Function
 
-        Public Sub Clear() Implements ICollection(Of T).Clear
+        Public Sub Clear() Implements ICollection(Of T).Clear, IList.Clear
             For Each x In Elementos()
                 Remove(x)
             Next
@@ -852,13 +858,63 @@ Namespace System.Data.Objects.DataClasses
             Elementos.CopyTo(array, arrayIndex)
         End Sub
 
-        Public ReadOnly Property Count As Integer Implements ICollection(Of T).Count
+        Public ReadOnly Property Count As Integer Implements ICollection(Of T).Count, ICollection.Count
             Get
                 Return Elementos.Count
             End Get
         End Property
 
-        Public ReadOnly Property IsReadOnly As Boolean Implements ICollection(Of T).IsReadOnly
+        Public ReadOnly Property IsReadOnly As Boolean Implements ICollection(Of T).IsReadOnly, IList.IsReadOnly, IList.IsFixedSize
+            Get
+                Return False
+            End Get
+        End Property
+
+        Private Property Item(index As Integer) As Object Implements IList.Item
+            Get
+                Return Elementos()(index)
+            End Get
+            Set(value As Object)
+                Throw New NotSupportedException
+            End Set
+        End Property
+
+        Private Function Add1(value As Object) As Integer Implements IList.Add
+            Add(CType(value, T))
+            Return IndexOf(value)
+        End Function
+
+        Private Sub Insert(index As Integer, value As Object) Implements IList.Insert
+            Throw New NotSupportedException
+        End Sub
+
+        Private Function Contains1(value As Object) As Boolean Implements IList.Contains
+            Return IndexOf(value) >= 0
+        End Function
+
+        Private Function IndexOf(value As Object) As Integer Implements IList.IndexOf
+            Return Elementos.IndexOf(TryCast(value, T))
+        End Function
+
+        Private Sub Remove1(value As Object) Implements IList.Remove
+            Remove(CType(value, T))
+        End Sub
+
+        Private Sub RemoveAt(index As Integer) Implements IList.RemoveAt
+            Remove(Elementos()(index))
+        End Sub
+
+        Private Sub CopyTo1(array As Array, index As Integer) Implements ICollection.CopyTo
+            CType(Elementos(), ICollection).CopyTo(array, index)
+        End Sub
+
+        Private ReadOnly Property SyncRoot As Object Implements ICollection.SyncRoot
+            Get
+                Return Me
+            End Get
+        End Property
+
+        Private ReadOnly Property IsSynchronized As Boolean Implements ICollection.IsSynchronized
             Get
                 Return False
             End Get
