@@ -381,8 +381,9 @@ Namespace DevExpress.Xpf.Grid
         Public Sub RefreshData()
             If _actualizando = 0 AndAlso GetValue(ViewProperty) IsNot Nothing Then Vista.RefrescaDatos()
         End Sub
+        ''' <summary>Muestra los valores actuales de la fila sin cerrar su edición.</summary>
         Public Sub RefreshRow(rowHandle As Integer)
-            RefreshData()
+            If GetValue(ViewProperty) IsNot Nothing Then Vista.RedibujaFila(rowHandle)
         End Sub
         Public Sub BeginDataUpdate()
             _actualizando += 1
@@ -685,6 +686,15 @@ Namespace DevExpress.Xpf.Grid
             End If
         End Sub
 
+        Friend Sub RedibujaFila(h As Integer)
+            If h < 0 Then Exit Sub
+            Dim fila = TryCast(Rejilla.ItemContainerGenerator.ContainerFromIndex(h), DataGridRow)
+            If fila Is Nothing Then Exit Sub
+            For Each c In Rejilla.Columns.OfType(Of ColumnaRejilla)
+                c.Redibuja(fila)
+            Next
+        End Sub
+
         Friend Sub ReconstruyeColumnas()
             If _control Is Nothing Then Exit Sub
             Rejilla.Columns.Clear()
@@ -740,7 +750,13 @@ Namespace DevExpress.Xpf.Grid
                 ed.ToolTip = v.ErrorContent
                 Return False
             End If
-            EscribeValor(c, fila, valor)
+            ' Un valor que no se convierte al tipo del campo deja el editor abierto y marcado.
+            Try
+                EscribeValor(c, fila, valor)
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
+                ed.ToolTip = ex.Message
+                Return False
+            End Try
             If Not Equals(anterior, valor) Then RaiseEvent CellValueChanged(Me, New CellValueChangedEventArgs(fila, c))
             Return True
         End Function
@@ -915,8 +931,17 @@ Namespace DevExpress.Xpf.Grid
             End Set
         End Property
 
+        ' Cada rejilla tiene su propia vista de las filas: dos rejillas sobre la misma colección no comparten la fila nueva.
+        Private _fuente As IEnumerable
+        Private _filas As IEnumerable
+
         Friend Overrides Function FilasVista() As IEnumerable
-            Return TryCast(DataControl.ItemsSource, IEnumerable)
+            Dim fuente = TryCast(DataControl.ItemsSource, IEnumerable)
+            If fuente IsNot _fuente Then
+                _fuente = fuente
+                _filas = If(fuente Is Nothing, Nothing, New CollectionViewSource With {.Source = fuente}.View)
+            End If
+            Return _filas
         End Function
     End Class
 
@@ -1237,8 +1262,15 @@ Namespace DevExpress.Xpf.Grid
         End Function
         Protected Overrides Function PrepareCellForEdit(editingElement As FrameworkElement, editingEventArgs As RoutedEventArgs) As Object
             editingElement.Focus()
+            ' Como la columna de texto de WPF: lo que se escribe sustituye al texto.
+            TryCast(editingElement, TextEdit)?.Caja.SelectAll()
             Return TryCast(editingElement, BaseEdit)?.EditValue
         End Function
+        ''' <summary>Vuelve a crear el contenido de la celda de la fila, si no se está editando.</summary>
+        Friend Sub Redibuja(fila As DataGridRow)
+            Dim celda = TryCast(GetCellContent(fila)?.Parent, DataGridCell)
+            If celda IsNot Nothing AndAlso Not celda.IsEditing Then celda.Content = GenerateElement(celda, fila.Item)
+        End Sub
         Protected Overrides Function CommitCellEdit(editingElement As FrameworkElement) As Boolean
             Dim ed = TryCast(editingElement, BaseEdit)
             If ed Is Nothing Then Return True
