@@ -208,6 +208,8 @@ Partial Public Class Comun
                 End If
             End If
 
+        Finally
+            If bd IsNot Nothing Then bd.Dispose()
         End Try
 
     End Sub

@@ -73,6 +73,7 @@ Partial Public Class Comun
 
             ftpClient.Config.TransferChunkSize = 524288   ' Máxima velocidad de transferencia 
 
+            cnx.Dispose()
             Return ftpClient
 
         Catch ex As Exception
@@ -153,6 +154,7 @@ Partial Public Class Comun
 
             ftpClient.Config.TransferChunkSize = 524288   ' Máxima velocidad de transferencia 
 
+            cnx.Dispose()
             Return ftpClient
 
         Catch ex As Exception

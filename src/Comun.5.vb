@@ -113,7 +113,7 @@ Partial Public Class Comun
         Catch ex As Exception
             DXMessageBox.Show(ex.Message, "Error")
         End Try
-
+        ConexionLocal.Dispose()
 
     End Sub
 
@@ -142,7 +142,7 @@ Partial Public Class Comun
         Catch ex As Exception
             DXMessageBox.Show(ex.Message, "Error")
         End Try
-
+        ConexionLocal.Dispose()
 
     End Sub
 

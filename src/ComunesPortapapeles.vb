@@ -65,7 +65,7 @@ Partial Public Class Comun
             Dim i, c As Integer, acb As String
 
 
-            Dim bd As New bdCOASVD.COASVDEntities
+            Dim bd As bdCOASVD.COASVDEntities
             bd = bdCOASVD.Utilidades.NuevaConexion(bdCOASVD.Utilidades.bdSOLDEREL)
 
             ' First throws when no document has this id, and the wrapper below rethrows it.
@@ -249,6 +249,7 @@ Partial Public Class Comun
                 PKICOAS.UtilsBArray.Array2Fichero(TSpdfUtils.pdf.RellenaFormularioPDF(My.Resources.COMENCARGO, dctit, True), "", DocumentoDestinoCE, False)
                 PKICOAS.UtilsBArray.Array2Fichero(TSpdfUtils.pdf.RellenaFormularioPDF(My.Resources.SOLVISADO, dctit, True), "", DocumentoDestinoSV, False)
             End If
+            bd.Dispose()
 
         Catch ex As Exception
             ' The message is kept and the original exception is attached as the inner

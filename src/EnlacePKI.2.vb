@@ -56,8 +56,9 @@ Partial Public Class EnlacePKI
                 Throw New Exception("No se encuentra CRL RAIZ para la fecha de referencia " & FechaReferencia.ToLongDateString)
             End If
             punto = 4
-            ' G2 lists are optional; the lookup is skipped when none was created by the reference
-            ' date.
+            ' G2 lists are optional; the field stays Nothing when none was created by the
+            ' reference date.
+            drRaizG2 = Nothing : drColegioG2 = Nothing : drColegiadosG2 = Nothing : drExternosG2 = Nothing
             If ConexionCRL.CRL.Any(Function(x) x.Codigo = "RAIZ-G2" And x.Fecha_Creacion <= FechaReferencia) Then
                 drRaizG2 = ObtieneDatosCRL((From c In ConexionCRL.CRL Where c.Codigo = "RAIZ-G2" And c.Fecha_Creacion <= FechaReferencia
                     Order By c.Fecha_Proxima_Actualizacion Descending).First)
@@ -96,6 +97,7 @@ Partial Public Class EnlacePKI
             punto = 11
             ' Uses the database server clock rather than the local machine clock.
             FechaUltActCert = bdCOASVD.Utilidades.AhoraSqlServer(Conexion)
+            FechaReferenciaCert = FechaReferencia
             dvResultado = New PKI_SOLDEREL.DatosValidacion(FechaReferencia, raices, crls, Nothing, Nothing, Nothing)
 
 

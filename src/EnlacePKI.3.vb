@@ -36,11 +36,10 @@ Partial Public Class EnlacePKI
             Dim CertRaiz_Cur As PKI_SOLDEREL.DatosCertificado
             Dim CertRaiz_Nue As PKI_SOLDEREL.DatosCertificado
             Dim ft As DateTime = AhoraSqlServer(bd)
-            ' Reload only when nothing is cached or over five hours have passed, e.g. after a load
-            ' at 08:00 a call at 13:00 (exactly 5.0) reuses the cache and one at 13:01 reloads.
-            ' Calls within that window reuse roots and CRLs chosen for the FechaReferencia of the
-            ' loading call.
-            If (Not FechaUltActCert.HasValue) OrElse (ft.Subtract(FechaUltActCert.Value).TotalHours > 5) Then
+            ' Reload when nothing is cached, when over five hours have passed, e.g. after a load
+            ' at 08:00 a call at 13:00 (exactly 5.0) reuses the cache and one at 13:01 reloads,
+            ' or when the cache was chosen for another FechaReferencia.
+            If (Not FechaUltActCert.HasValue) OrElse (ft.Subtract(FechaUltActCert.Value).TotalHours > 5) OrElse Not FechaReferenciaCert.Equals(FechaReferencia) Then
                 ' Newest RAIZ certificate by FechaValidez; First throws if the table has none.
                 CertRaiz_Cur = ObtieneDC(
                     (From c In bd.CertificadosPublicos
@@ -73,8 +72,8 @@ Partial Public Class EnlacePKI
                      Order By c.Fecha_Proxima_Actualizacion Descending
                      Select c).First())
                 Num = 3
-                ' G2 CRLs are optional; when none match, the shared field is not reassigned and
-                ' keeps whatever it held before.
+                ' G2 CRLs are optional; when none match, the shared field stays Nothing.
+                drRaizG2 = Nothing : drColegioG2 = Nothing : drColegiadosG2 = Nothing : drExternosG2 = Nothing
                 If bd.CRL.Any(
                     Function(x) x.Codigo = CertRaizG2 And x.Fecha_Creacion <= FechaReferencia) Then
                     drRaizG2 = ObtieneDatosCRL(
@@ -138,14 +137,14 @@ Partial Public Class EnlacePKI
                 ' Set only after every query succeeds, so a failed reload is tried again on the
                 ' next call.
                 FechaUltActCert = ft
+                FechaReferenciaCert = FechaReferencia
             End If
             Dim R As New PKI_SOLDEREL.DatosValidacion(FechaReferencia, raices, crls)
             Num = 12
             R.FlagsPoliticasCertPermitidas = Politica
-            ' Without ForzarCRL the CRLs are still loaded and passed, but validation runs in
-            ' SinCRL mode.
+            ' Without ForzarCRL validation is limited to the CRLs loaded here.
             If Not ForzarCRL Then
-                R.ModoValidacion = PKI_SOLDEREL.ModoValidacionEnum.SinCRL
+                R.ModoValidacion = PKI_SOLDEREL.ModoValidacionEnum.SoloCache
             End If
             Num = 12
             Return R

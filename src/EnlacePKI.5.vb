@@ -169,7 +169,7 @@ Partial Public Class EnlacePKI
                             MaxMinutosInactividadContraseñasEnCache = 420
                             ModoInteractivo = False
                             TSpdfUtils.Firmas.FirmaPDF(New IO.MemoryStream(bytes), password, "", rutaDA, PDFFirmadoDA, "FIRMA DOCUMENTACIÓN ANEXA R.L.: " & Documento.NRL, "informatica@colegio.example", "SEVILLA", False, True, "", False, False)
-                            PDFFirmado.Close()
+                            PDFFirmadoDA.Close()
                             File.Delete(rutaDA)
                             File.Move(rutaDA & ".tmp", rutaDA)
                             ' The attachments hash is refreshed after signing so later comparisons
@@ -196,8 +196,8 @@ Partial Public Class EnlacePKI
                             Dim PDFFirmadoDA As New FileStream(rutaDA & ".tmp", FileMode.Create)
                             MaxMinutosInactividadContraseñasEnCache = 420
                             ModoInteractivo = False
-                            tsUtilsPDF.pdf.FirmaPDF(Certificado, "", rutaPDF, PDFFirmado, "SOLICITUD VISADO/REGISTRO DOCUMENTO R.L.: " & Documento.NRL, "informatica@colegio.example", "SEVILLA", carpetaTemp, False, False)
-                            PDFFirmado.Close()
+                            tsUtilsPDF.pdf.FirmaPDF(Certificado, "", rutaDA, PDFFirmadoDA, "FIRMA DOCUMENTACIÓN ANEXA R.L.: " & Documento.NRL, "informatica@colegio.example", "SEVILLA", carpetaTemp, False, False)
+                            PDFFirmadoDA.Close()
                             File.Delete(rutaDA)
                             File.Move(rutaDA & ".tmp", rutaDA)
                             Firmante.FicherosColegiados.HashFichBase2 = CalcularHashSHA1(rutaDA)

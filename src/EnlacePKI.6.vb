@@ -178,12 +178,15 @@ Partial Public Class EnlacePKI
             Dim extensiones As String = ".pdf"
             Dim Archiver As New ZipForge()
             Archiver.FileName = FicheroDestino
-            Archiver.OpenArchive()
-            Archiver.BaseDir = Path.GetDirectoryName(FicheroDestino)
-            Archiver.ExtractFiles("*" & extensiones)
-            Archiver.CloseArchive()
-            Archiver.Dispose()
-            System.IO.File.Delete(FicheroDestino)
+            Try
+                Archiver.OpenArchive()
+                Archiver.BaseDir = Path.GetDirectoryName(FicheroDestino)
+                Archiver.ExtractFiles("*" & extensiones)
+                Archiver.CloseArchive()
+            Finally
+                Archiver.Dispose()
+                System.IO.File.Delete(FicheroDestino)
+            End Try
             Rta = IO.Path.ChangeExtension(FicheroDestino, extensiones)
             Return Rta
         Else

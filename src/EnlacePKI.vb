@@ -21,6 +21,7 @@ Partial Public Class EnlacePKI
 
     Friend Shared crls() As DatosCRL
     Friend Shared FechaUltActCert As DateTime? = Nothing
+    Friend Shared FechaReferenciaCert As DateTime? = Nothing
 
 
     Public Shared Sub aColegiado()

@@ -93,8 +93,11 @@ Public Class Envios
                 Dim FichTrans = d.FicherosColegiados.Last
                 FichTrans.idEstado = Estados.EstadosFicheros.ComunicadoColegio
                 d.idEstado = Estados.EstadosDocumento.ComunicadoColegio
-                ' A new entry is added only when the list already holds a file with the same NRL.
-                If FicherosEnvios.Any(Function(z) z.NRL = d.NRL) Then 'Para este trabajo hay algun fichero añadido al UC de Envios.
+                ' A file already in the list is resumed rather than added again. Otherwise a new
+                ' entry is added only when the list already holds a file with the same NRL.
+                If FicherosEnvios.Any(Function(z) z.idFichero = FichTrans.idFicheroColegiado) Then
+                    FicherosEnvios.First(Function(z) z.idFichero = FichTrans.idFicheroColegiado).Estado = Estados.EstadoEnvio.EnCurso
+                ElseIf FicherosEnvios.Any(Function(z) z.NRL = d.NRL) Then 'Para este trabajo hay algun fichero añadido al UC de Envios.
                     Dim New_Fichero_Envio As New FicheroEnvio
                     With New_Fichero_Envio
                         .idFichero = FichTrans.idFicheroColegiado

@@ -5,8 +5,8 @@ Imports DevExpress.Xpf.Grid
 Imports System
 
 ''' <summary>
-''' One queued incoming file. Estado and Progreso keep their own backing fields, and the readable
-''' label is built from Estado.
+''' One queued incoming file. Estado and Progreso keep their own backing fields and notify their
+''' changes, and the readable label is built from Estado.
 ''' </summary>
 Public Class FicheroRecepcion
     Inherits BindableBase
@@ -23,6 +23,8 @@ Public Class FicheroRecepcion
         End Get
         Set(value As Recepcion.EstadoRecepcion)
             _Estado = value
+            RaisePropertyChanged("Estado")
+            RaisePropertyChanged("DescripcionEstado")
         End Set
     End Property
     ''' <summary>
@@ -40,6 +42,7 @@ Public Class FicheroRecepcion
         End Get
         Set(value As Integer)
             _Progreso = value
+            RaisePropertyChanged("Progreso")
         End Set
     End Property
     Public Property DescripcionError As String

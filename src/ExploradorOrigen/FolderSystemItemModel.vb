@@ -47,11 +47,17 @@ Public Class FolderSystemItemModel
     End Sub
     Private Sub InitFiles(ByVal items As List(Of FileSystemItemModelBase))
         Try
-            ' Only PDF files are listed; on any error no files are added.
-            Dim files = Directory.GetFiles(Me.FullName, "*.pdf")
+            ' Only PDF files are listed, from the drive's root for a bare drive name as in
+            ' InitFolders; if the folder can't be read no files are added.
+            Dim files = Directory.GetFiles(If(Me.FullName.EndsWith(":"), Me.FullName & "\", Me.FullName), "*.pdf")
             For Each filePath In files
-                Dim info As New FileInfo(filePath)
-                items.Add(New FileSystemItemModel(Me.GetFileName(filePath), "Fichero", info.Length, filePath, info.LastWriteTime))
+                ' Caught per file so one unreadable file does not drop the others.
+                Try
+                    Dim info As New FileInfo(filePath)
+                    items.Add(New FileSystemItemModel(Me.GetFileName(filePath), "Fichero", info.Length, filePath, info.LastWriteTime))
+                Catch ex As Exception
+                    Debug.WriteLine(ex.Message)
+                End Try
             Next
         Catch ex As Exception
         End Try

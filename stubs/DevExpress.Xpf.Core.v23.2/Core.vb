@@ -211,6 +211,9 @@ Namespace DevExpress.Mvvm
     Public MustInherit Class BindableBase
         Implements ComponentModel.INotifyPropertyChanged
         Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
+        Protected Sub RaisePropertyChanged(propertyName As String)
+            RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs(propertyName))
+        End Sub
     End Class
 
 End Namespace

@@ -95,6 +95,26 @@ Public Class CertificadosTests
         Assert.Contains("no procede de una raíz de confianza", Assert.ThrowsAny(Of Exception)(Sub() EnlacePKI.ExtraeContenidoDeFicheroAr(ar)).Message)
     End Sub
 
+    ' dv validates with the lists of each reference date, a G2 list only once it exists; without ForzarCRL, with the lists it loads.
+    <Fact>
+    Public Sub DvValidaConLasListasDeSuFecha()
+        Dim bd = Colegio.Conexion()
+        Dim revocado = Emite("Revocado mañana (pruebas)", PoliticasCertEnum.ARQUITECTO)
+        Dim l = Raiz.EmitirCRL(98, Date.Now.AddDays(1), Date.Now.AddDays(61), {revocado})
+        For Each Codigo In {"RAIZ", "CA-COLEGIO-G2"}
+            bd.CRL.AddObject(New bdCOASVD.CRL With {.Codigo = Codigo, .CERT_ID = l.CertIDemisorHex, .Titulo = l.TituloEmisor, .Numero_CRL = 98,
+                .Fecha_Creacion = l.FechaCreacion, .Fecha_Proxima_Actualizacion = l.ProximaActualizacion, .Contenedor_CRL = l.ContenedorCRLbin})
+        Next
+        bd.SaveChanges()
+        Dim Motivo As String = Nothing
+        For Each dv As Func(Of Date, DatosValidacion) In {Function(f) EnlacePKI.dv(PoliticasCertEnum.ARQUITECTO, f), Function(f) EnlacePKI.dv(bd, PoliticasCertEnum.ARQUITECTO, f, False)}
+            Assert.True(revocado.EsValido(dv(Date.Now), Motivo), Motivo)
+            Assert.False(revocado.EsValido(dv(Date.Now.AddDays(2)), Motivo))
+            Assert.Contains("está revocado", Motivo)
+            Assert.Equal(5, dv(Date.Now).CRLs.Count(Function(c) c IsNot Nothing))
+        Next
+    End Sub
+
     ' dv without a revocation list of the root in the database refuses to validate anything.
     <Fact>
     Public Sub DvSinListaDeLaRaizFalla()
