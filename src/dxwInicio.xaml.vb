@@ -438,10 +438,6 @@ Public Class dxwInicio
                                     End If
                                 End If
 
-                                Temporizador_Elapsed(Nothing, Nothing) ' Ejecuta la primera ejecución.
-
-                                Temporizador.Interval = 30000
-                                Temporizador.Start()
                                 Exit While
 
                             Else
@@ -492,6 +488,11 @@ Public Class dxwInicio
 
                         NIFColegiado = cv.First.NIF
                         idColegiado = cv.First.idColegiado
+
+                        Temporizador_Elapsed(Nothing, Nothing) ' Ejecuta la primera ejecución.
+
+                        Temporizador.Interval = 30000
+                        Temporizador.Start()
                         If UsuarioSOLDEREL <> "" Then
                             NumeroInstalacion = "0000"
                         Else
@@ -534,95 +535,96 @@ Public Class dxwInicio
 
                                 IO.File.Move(cap.RutaDatos & "LocalVD.mdf", cap.RutaDatos & "LocalVD_ANT.mdf")
 
-                                Dim cl = bdLocalVD.Utilidades.NuevaConexion(bdLocal)
+                                Using cl = bdLocalVD.Utilidades.NuevaConexion(bdLocal)
 
-                                cl.Connection.Open()
+                                    cl.Connection.Open()
 
-                                Dim colegiados As List(Of bdLocalVD.Colegiados) = cl.Colegiados.ToList
+                                    Dim colegiados As List(Of bdLocalVD.Colegiados) = cl.Colegiados.ToList
 
-                                For Each colg In colegiados
+                                    For Each colg In colegiados
 
-                                    If Not cn.colegiadosrelacionados.Any(Function(x) x.idColegiadoPadre = idColegiado AndAlso x.NIFColegiadoHijo = colg.NIF) AndAlso cn.Colegiados.Any(Function(x) x.NIF = colg.NIF) Then
+                                        If Not cn.colegiadosrelacionados.Any(Function(x) x.idColegiadoPadre = idColegiado AndAlso x.NIFColegiadoHijo = colg.NIF) AndAlso cn.Colegiados.Any(Function(x) x.NIF = colg.NIF) Then
 
-                                        ' Lo inserta en la BBDD conectada del SOLDEREL.
-                                        colRelacionado = New bdCOASVD.colegiadosrelacionados
-                                        With colRelacionado
-                                            .idColegiadoPadre = idColegiado
-                                            .NIFColegiadoHijo = colg.NIF
-                                            .idColegiadoHijo = colg.idColegiado
-                                        End With
-                                        cn.colegiadosrelacionados.AddObject(colRelacionado)
+                                            ' Lo inserta en la BBDD conectada del SOLDEREL.
+                                            colRelacionado = New bdCOASVD.colegiadosrelacionados
+                                            With colRelacionado
+                                                .idColegiadoPadre = idColegiado
+                                                .NIFColegiadoHijo = colg.NIF
+                                                .idColegiadoHijo = colg.idColegiado
+                                            End With
+                                            cn.colegiadosrelacionados.AddObject(colRelacionado)
 
-                                        cn.SaveChanges()
-                                    End If
-
-                                Next
-
-                                'Colegiados relacionandos
-                                Dim certificados As List(Of bdLocalVD.Certificados) = cl.Certificados.Where(Function(x) x.TipoContenido.Contains("<COLEGIADO>")).ToList
-
-                                For Each cert In certificados
-                                    If Not cn.certificadosrelacionados.Any(Function(x) x.colegiadosrelacionados.idColegiadoPadre = idColegiado AndAlso x.CERT_ID = cert.CERT_ID) AndAlso cn.Colegiados.Any(Function(x) x.NIF = cert.CIF) Then
-
-                                        Dim colegiado = cn.Colegiados.FirstOrDefault(Function(x) x.NIF = cert.CIF AndAlso Not x.FechaBaja.HasValue)
-                                        ' Si no lo ha encontrado cogemos el último que está dado de baja.
-                                        If colegiado Is Nothing Then
-                                            colegiado = cn.Colegiados.OrderByDescending(Function(x) x.FechaBaja).FirstOrDefault(Function(x) x.NIF = cert.CIF)
+                                            cn.SaveChanges()
                                         End If
-                                        If Not colegiado Is Nothing Then
 
-                                            ' Comprueba si está ya la relación relacionada .
-                                            Dim cValidado = cn.colegiadosrelacionados.FirstOrDefault(Function(x) x.idColegiadoPadre = idColegiado AndAlso x.NIFColegiadoHijo = cert.CIF)
+                                    Next
 
-                                            If cValidado Is Nothing Then
-                                                ' Sino lo ha validado lo valida, pero recuerda que estamso dentro de una instrucción while.
+                                    'Colegiados relacionandos
+                                    Dim certificados As List(Of bdLocalVD.Certificados) = cl.Certificados.Where(Function(x) x.TipoContenido.Contains("<COLEGIADO>")).ToList
 
-                                                cValidado = New bdCOASVD.colegiadosrelacionados
-                                                With cValidado
-                                                    .idColegiadoPadre = idColegiado
-                                                    .NIFColegiadoHijo = cert.CIF
-                                                    .idColegiadoHijo = colegiado.idColegiado
+                                    For Each cert In certificados
+                                        If Not cn.certificadosrelacionados.Any(Function(x) x.colegiadosrelacionados.idColegiadoPadre = idColegiado AndAlso x.CERT_ID = cert.CERT_ID) AndAlso cn.Colegiados.Any(Function(x) x.NIF = cert.CIF) Then
+
+                                            Dim colegiado = cn.Colegiados.FirstOrDefault(Function(x) x.NIF = cert.CIF AndAlso Not x.FechaBaja.HasValue)
+                                            ' Si no lo ha encontrado cogemos el último que está dado de baja.
+                                            If colegiado Is Nothing Then
+                                                colegiado = cn.Colegiados.OrderByDescending(Function(x) x.FechaBaja).FirstOrDefault(Function(x) x.NIF = cert.CIF)
+                                            End If
+                                            If Not colegiado Is Nothing Then
+
+                                                ' Comprueba si está ya la relación relacionada .
+                                                Dim cValidado = cn.colegiadosrelacionados.FirstOrDefault(Function(x) x.idColegiadoPadre = idColegiado AndAlso x.NIFColegiadoHijo = cert.CIF)
+
+                                                If cValidado Is Nothing Then
+                                                    ' Sino lo ha validado lo valida, pero recuerda que estamso dentro de una instrucción while.
+
+                                                    cValidado = New bdCOASVD.colegiadosrelacionados
+                                                    With cValidado
+                                                        .idColegiadoPadre = idColegiado
+                                                        .NIFColegiadoHijo = cert.CIF
+                                                        .idColegiadoHijo = colegiado.idColegiado
+                                                    End With
+                                                    cn.colegiadosrelacionados.AddObject(cValidado)
+                                                    cn.SaveChanges()
+
+                                                End If
+                                                Dim cc As New bdCOASVD.certificadosrelacionados
+                                                With cc
+                                                    .colegiadosrelacionados = cValidado
+                                                    .CERT_ID = cert.CERT_ID
+                                                    .Apellidos = cert.Apellidos
+                                                    .CausaRevocacion = cert.CausaRevocacion
+                                                    .CERT_ID_Relacionado = cert.CERT_ID_Relacionado
+                                                    .CIF = cert.CIF
+                                                    .Codigo = cert.Codigo
+                                                    .CodigoPersonal = cert.CodigoPersonal
+                                                    .Contenedor = cert.ContenedorClaves
+                                                    .FechaCaducidad = cert.FechaCaducidad
+                                                    .FechaCreacion = cert.FechaCreacion
+                                                    .FechaPeticionRevocacion = cert.FechaPeticionRevocacion
+                                                    .FechaRevocacion = cert.FechaRevocacion
+                                                    .FechaValidez = cert.FechaValidez
+                                                    .Nombre = cert.Nombre
+                                                    .Observaciones = cert.Observaciones
+                                                    .Tipo = cert.Tipo
+                                                    .TipoContenido = cert.TipoContenido
+                                                    .Titulo = cert.Titulo
                                                 End With
-                                                cn.colegiadosrelacionados.AddObject(cValidado)
+                                                Dim pathCertificado As String = cap.RutaDatos & "CERTS\" & cert.CIF & "_" & cert.CERT_ID & ".bin"
+                                                System.IO.File.WriteAllBytes(pathCertificado, cc.Contenedor) ' alamgarem el fihcero en la ruta de datos.
+
                                                 cn.SaveChanges()
 
                                             End If
-                                            Dim cc As New bdCOASVD.certificadosrelacionados
-                                            With cc
-                                                .colegiadosrelacionados = cValidado
-                                                .CERT_ID = cert.CERT_ID
-                                                .Apellidos = cert.Apellidos
-                                                .CausaRevocacion = cert.CausaRevocacion
-                                                .CERT_ID_Relacionado = cert.CERT_ID_Relacionado
-                                                .CIF = cert.CIF
-                                                .Codigo = cert.Codigo
-                                                .CodigoPersonal = cert.CodigoPersonal
-                                                .Contenedor = cert.ContenedorClaves
-                                                .FechaCaducidad = cert.FechaCaducidad
-                                                .FechaCreacion = cert.FechaCreacion
-                                                .FechaPeticionRevocacion = cert.FechaPeticionRevocacion
-                                                .FechaRevocacion = cert.FechaRevocacion
-                                                .FechaValidez = cert.FechaValidez
-                                                .Nombre = cert.Nombre
-                                                .Observaciones = cert.Observaciones
-                                                .Tipo = cert.Tipo
-                                                .TipoContenido = cert.TipoContenido
-                                                .Titulo = cert.Titulo
-                                            End With
-                                            Dim pathCertificado As String = cap.RutaDatos & "CERTS\" & cert.CIF & "_" & cert.CERT_ID & ".bin"
-                                            System.IO.File.WriteAllBytes(pathCertificado, cc.Contenedor) ' alamgarem el fihcero en la ruta de datos.
-
-                                            cn.SaveChanges()
 
                                         End If
 
+                                    Next
+
+                                    If cl.Connection.State <> ConnectionState.Closed Then
+                                        cl.Connection.Close()
                                     End If
-
-                                Next
-
-                                If cl.Connection.State <> ConnectionState.Closed Then
-                                    cl.Connection.Close()
-                                End If
+                                End Using
 
                             Catch ex As Exception
                                 Debug.Write(ex.Message)
@@ -691,11 +693,11 @@ Public Class dxwInicio
         Dim rowsRutaDatos As DataRow() = dsCFGGeneral.Tables("Configuracion").Select("NombreParametro='RutaDatos' AND Usuario='" & System.Environment.UserName.Replace("'", "''") & "'")
         If rowsRutaDatos.Length > 0 Then
             Dim i As Integer
-            While rowsRutaDatos(0)("Valor").ToString().StartsWith("=") AndAlso i <= 10
+            While rowsRutaDatos.Length > 0 AndAlso rowsRutaDatos(0)("Valor").ToString().StartsWith("=") AndAlso i <= 10
                 i += 1
                 rowsRutaDatos = dsCFGGeneral.Tables("Configuracion").Select("NombreParametro='RutaDatos' AND Usuario='" & rowsRutaDatos(0)("Valor").ToString.Substring(1).Replace("'", "''") & "'")
             End While
-            rutaDatos = rowsRutaDatos(0)("Valor")
+            If rowsRutaDatos.Length > 0 AndAlso Not rowsRutaDatos(0)("Valor").ToString().StartsWith("=") Then rutaDatos = rowsRutaDatos(0)("Valor")
         End If
 
         Return rutaDatos

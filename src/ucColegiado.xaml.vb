@@ -220,15 +220,20 @@ Public Class ucColegiado
     End Sub
 
     Private Sub Exportar_Click(sender As Object, e As System.Windows.RoutedEventArgs)
-        Dim rc As certificadosrelacionados = Me.gcCertificados.CurrentItem
-        Dim dc As PKICOAS.PKI_SOLDEREL.DatosCertificado = EnlacePKI.ObtieneDC(rc, True)
-        Dim sfd As New Microsoft.Win32.SaveFileDialog
-        sfd.FileName = dc.DocIdentidad
-        sfd.Filter = "Certificados de la organización (.CCER)|*.CCER"
-        sfd.DefaultExt = ".CCER"
-        If sfd.ShowDialog = True Then
-            dc.ExportarAfichGeneral(sfd.FileName, bdCOASVD.Utilidades.AhoraSqlServer(Nothing), "EXPORTACION_ESTANDAR", "", Nothing, True, False)
-        End If
+        Try
+            Dim rc As certificadosrelacionados = Me.gcCertificados.CurrentItem
+            Dim dc As PKICOAS.PKI_SOLDEREL.DatosCertificado = EnlacePKI.ObtieneDC(rc, True)
+            Dim sfd As New Microsoft.Win32.SaveFileDialog
+            sfd.FileName = dc.DocIdentidad
+            sfd.Filter = "Certificados de la organización (.CCER)|*.CCER"
+            sfd.DefaultExt = ".CCER"
+            If sfd.ShowDialog = True Then
+                dc.ExportarAfichGeneral(sfd.FileName, bdCOASVD.Utilidades.AhoraSqlServer(Nothing), "EXPORTACION_ESTANDAR", "", Nothing, True, False)
+            End If
+        Catch ex As Exception
+            ' As in CambiarContrasenna_Click, a cancelled password prompt is not shown.
+            If Not ex.Message.ToLower.Contains("cancelado") Then DXMessageBox.Show(ex.Message, "Error")
+        End Try
 
     End Sub
 

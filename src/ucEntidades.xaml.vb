@@ -60,9 +60,14 @@ Partial Public Class ucEntidades
             End If
             Me.DataContext = lEnt
             gc.ItemsSource = lEnt
+        Catch ex As Exception
+            ' Shown here: an Async Sub hands no exception back to its caller.
+            DXMessageBox.Show(ex.Message, "Error")
         Finally
-            ' Runs on both paths, so the container is re-enabled even when loading fails.
+            ' Runs on both paths, so the container is re-enabled and the splash closed even when
+            ' loading fails.
             ApLineas.ContenedorL.IsEnabled = True
+            If DXSplashScreen.IsActive Then DXSplashScreen.Close()
         End Try
     End Sub
 

@@ -303,9 +303,11 @@ Public Class ucEnvios
 
                         doc = bd.Documentos.FirstOrDefault(Function(x) x.NRL = ft.NRL)
                         'Cancelamos el envio
-                        doc.idEstado = EstadosDocumentos.NuevoEnvio
-                        doc.FicherosColegiados.Last.idEstado = EstadosFicherosColegiados.RegistroCancelado
-                        bd.SaveChanges()
+                        If doc IsNot Nothing Then
+                            doc.idEstado = EstadosDocumentos.NuevoEnvio
+                            doc.FicherosColegiados.Last.idEstado = EstadosFicherosColegiados.RegistroCancelado
+                            bd.SaveChanges()
+                        End If
                         ft.Estado = EstadoEnvio.Confirmacion_Pendiente
                         ft.Reiniciar = True
                         ft.Cancelar.Cancel()

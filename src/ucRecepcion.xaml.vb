@@ -204,7 +204,7 @@ Public Class ucRecepcion
 
         bIniciar = New DevExpress.Xpf.Bars.BarButtonItem With {.Name = "btIniciarRecepcion", .Glyph = New BitmapImage(New Uri("pack://application:,,,/Resources/Symbols_Play_32xLG.png")), .Hint = "Inicia la recepción de documentos pendientes"}
         ApLineas.ContenedorL.BarraBotones.Items.Add(bIniciar)
-        il = New DevExpress.Xpf.Bars.BarButtonItemLink With {.Name = "ilDetenerRecepcion", .BarItemName = bIniciar.Name}
+        il = New DevExpress.Xpf.Bars.BarButtonItemLink With {.Name = "ilIniciarRecepcion", .BarItemName = bIniciar.Name}
         ApLineas.ContenedorL.BarraBotones.Bars(0).ItemLinks.Insert(1, il)
         AddHandler bIniciar.ItemClick, AddressOf IniciarRecepcion_ItemClick
 

@@ -492,7 +492,7 @@ Partial Public Class ucTrabajo
                     End If
 
                 Case bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum.CFO, bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum.DevolucionCFO
-                    If ra.Documentos.Any(Function(x) x.idTipoDocumento IsNot Nothing AndAlso x.idTipoDocumento = Tipo.idTipoDocumento AndAlso (x.idEstado <> 1 AndAlso x.idEstado <> 9 AndAlso x.idEstado <> 12) OrElse x.idEstado = 10) Then
+                    If ra.Documentos.Any(Function(x) x.idTipoDocumento IsNot Nothing AndAlso x.idTipoDocumento = Tipo.idTipoDocumento AndAlso (x.idEstado <> 1 AndAlso x.idEstado <> 9 AndAlso x.idEstado <> 12 OrElse x.idEstado = 10)) Then
                         DXMessageBox.Show($"Atención, ya existe un {Tipo.Descripcion} pendiente.", "Atención")
                     Else
                         Dim ConfiguracionGuma As String
@@ -507,10 +507,10 @@ Partial Public Class ucTrabajo
                         End If
 
                         If GrupoCfo IsNot Nothing AndAlso ConfiguracionGuma.Contains("," & GrupoCfo.Codigo & ",") Then
-                            ' Checks the most recently created document. When it has ArqInter
-                            ' rows, at least one must carry a DIRECCION DE OBRA percentage above
-                            ' 0.
-                            Dim UltimoDocumento As bdCOASVD.Documentos = ra.Documentos.OrderByDescending(Function(x) x.FechaCreacion).FirstOrDefault
+                            ' Checks the most recently created comunicación de encargo. When it
+                            ' has ArqInter rows, at least one must carry a DIRECCION DE OBRA
+                            ' percentage above 0.
+                            Dim UltimoDocumento As bdCOASVD.Documentos = ra.Documentos.Where(Function(x) x.idTipoDocumento IsNot Nothing AndAlso x.TiposDocumentos.Clase = bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum.ComunicacionEncargo).OrderByDescending(Function(x) x.FechaCreacion).FirstOrDefault
                             If UltimoDocumento IsNot Nothing AndAlso UltimoDocumento.ArqInter.Any Then
                                 If Not UltimoDocumento.ArqInter.Any(Function(x) x.PorcentajeDIREOBRA > 0) Then
                                     Throw New PKICOAS.TSException("La comunicación de encargo no tiene definido ningún % de intervención para la fase DIRECCION DE OBRA", "ERROR_COMUN", Nothing)
@@ -624,26 +624,28 @@ Partial Public Class ucTrabajo
 
         eliminarBd = bdCOASVD.Utilidades.NuevaConexion(dcn.BasesDatos(0), False)
 
-        If ra IsNot Nothing AndAlso ra.idTrabajo > 0 Then
-            Tr = (From x In eliminarBd.Trabajos Where x.idTrabajo = ra.idTrabajo).FirstOrDefault
-            If Tr IsNot Nothing Then
-                Dim listDocs As List(Of bdCOASVD.Documentos) = Tr.Documentos.ToList
-                ' A job cannot be deleted once any file of any document has a send date.
-                If listDocs.Any(Function(x) x.FicherosColegiados.Any(Function(y) y.FechaEnvio IsNot Nothing)) Then
-                    Cancelar = True
-                    DXMessageBox.Show("No se puede eliminar un trabajo que ya tiene un documento ya enviado al SOLDEREL", "Atención")
-                End If
-                ' The payment check runs only if the first check passed, so at most one message is
-                ' shown.
-                If Not Cancelar Then
-                    Dim lisDocs2 As List(Of bdCOASVD.Documentos) = Tr.Documentos.ToList
-                    If lisDocs2.Any(Function(x) StringExtensions.NothingAVacio(x.ReferenciaPagoAnticipado) <> "") Then
+        Using eliminarBd
+            If ra IsNot Nothing AndAlso ra.idTrabajo > 0 Then
+                Tr = (From x In eliminarBd.Trabajos Where x.idTrabajo = ra.idTrabajo).FirstOrDefault
+                If Tr IsNot Nothing Then
+                    Dim listDocs As List(Of bdCOASVD.Documentos) = Tr.Documentos.ToList
+                    ' A job cannot be deleted once any file of any document has a send date.
+                    If listDocs.Any(Function(x) x.FicherosColegiados.Any(Function(y) y.FechaEnvio IsNot Nothing)) Then
                         Cancelar = True
-                        DXMessageBox.Show("No se puede eliminar un trabajo con referencia de pago asignada. Quítela primero", "Atención")
+                        DXMessageBox.Show("No se puede eliminar un trabajo que ya tiene un documento ya enviado al SOLDEREL", "Atención")
+                    End If
+                    ' The payment check runs only if the first check passed, so at most one message is
+                    ' shown.
+                    If Not Cancelar Then
+                        Dim lisDocs2 As List(Of bdCOASVD.Documentos) = Tr.Documentos.ToList
+                        If lisDocs2.Any(Function(x) StringExtensions.NothingAVacio(x.ReferenciaPagoAnticipado) <> "") Then
+                            Cancelar = True
+                            DXMessageBox.Show("No se puede eliminar un trabajo con referencia de pago asignada. Quítela primero", "Atención")
+                        End If
                     End If
                 End If
             End If
-        End If
+        End Using
     End Sub
 
     ''' <summary>
@@ -659,53 +661,55 @@ Partial Public Class ucTrabajo
         End If
         Dim eliminarBd As bdCOASVD.COASVDEntities
         eliminarBd = bdCOASVD.Utilidades.NuevaConexion(dcn.BasesDatos(0), False)
-        Dim doc As bdCOASVD.Documentos
-        ' Reloaded through its own context so the checks and the delete use stored data. First
-        ' throws if the row is already gone.
-        doc = (From x In eliminarBd.Documentos Where x.idDocumento = ce.idDocumento).First
+        Using eliminarBd
+            Dim doc As bdCOASVD.Documentos
+            ' Reloaded through its own context so the checks and the delete use stored data. First
+            ' throws if the row is already gone.
+            doc = (From x In eliminarBd.Documentos Where x.idDocumento = ce.idDocumento).First
 
-        If doc.FicherosColegiados.Any(Function(y) y.FechaEnvio IsNot Nothing) Then
-            DXMessageBox.Show("No se puede eliminar un documento ya enviado al SOLDEREL", "Atención")
-            Exit Sub
-        ElseIf StringExtensions.NothingAVacio(doc.ReferenciaPagoAnticipado) <> "" Then
-            DXMessageBox.Show("No se puede eliminar un trabajo con referencia de pago asignada. Quítela primero", "Atención")
-            Exit Sub
-        End If
-        If DXMessageBox.Show("¿Está seguro de querer eliminar el Documento?", "Atención", MessageBoxButton.YesNo) = MessageBoxResult.Yes Then
-            Dim NombrePanel = ""
-            ' The panel Tag is built from the editor prefix plus idDocumento, matching the names
-            ' the editors use, so any open editor for this document closes before the row is
-            ' deleted.
-            Select Case CType(ce.TiposDocumentos.Clase, bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum)
+            If doc.FicherosColegiados.Any(Function(y) y.FechaEnvio IsNot Nothing) Then
+                DXMessageBox.Show("No se puede eliminar un documento ya enviado al SOLDEREL", "Atención")
+                Exit Sub
+            ElseIf StringExtensions.NothingAVacio(doc.ReferenciaPagoAnticipado) <> "" Then
+                DXMessageBox.Show("No se puede eliminar un trabajo con referencia de pago asignada. Quítela primero", "Atención")
+                Exit Sub
+            End If
+            If DXMessageBox.Show("¿Está seguro de querer eliminar el Documento?", "Atención", MessageBoxButton.YesNo) = MessageBoxResult.Yes Then
+                Dim NombrePanel = ""
+                ' The panel Tag is built from the editor prefix plus idDocumento, matching the names
+                ' the editors use, so any open editor for this document closes before the row is
+                ' deleted.
+                Select Case CType(If(ce.TiposDocumentos Is Nothing, 0, ce.TiposDocumentos.Clase), bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum)
 
-                Case bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum.ComunicacionEncargo
-                    NombrePanel = "ucComEncargo." & ce.idDocumento.ToString
-                Case bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum.SolicitudRegistro
-                    NombrePanel = "ucSolRegistro." & ce.idDocumento.ToString
-                Case bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum.DocumentoDesglosado
-                    NombrePanel = "DocumentoDesglosado." & ce.idDocumento.ToString
-                Case bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum.CFO, bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum.DevolucionCFO
-                    NombrePanel = "DocumentoCFO." & ce.idDocumento.ToString
-                Case Else
-                    NombrePanel = "ucDocumento." & ce.idDocumento.ToString
-            End Select
-            Dim ListaCop = From p In apCL.GrupoDocumentos.Items Select CType(p, DocumentPanel)
-            Dim ListaPanels = ListaCop.Where(Function(p) p.Tag = NombrePanel).ToList
-            For Each doc2 In ListaPanels
-                apCL.GrupoDocumentos.Remove(doc2)
-            Next
-            Dim CampoIdIPanelContent = ""
-            ' Deleted through eliminarBd, not bd, so RefrescaUC has to run afterwards to reload
-            ' the list.
-            eliminarBd.Documentos.DeleteObject(doc)
-            eliminarBd.SaveChanges()
-            apCL.RefrescaUC(True, False)
-            Dim gr As LayoutGroup
-            gr = apCL.GrupoDocumentos.Parent
-            ' Refreshes the other open panels in the parent group so they stop showing the deleted
-            ' document.
-            tsWPF.Comun.RefrescaAplicaciones(gr, Nothing, apCL.DocPanel.Tag, Nothing)
-        End If
+                    Case bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum.ComunicacionEncargo
+                        NombrePanel = "ucComEncargo." & ce.idDocumento.ToString
+                    Case bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum.SolicitudRegistro
+                        NombrePanel = "ucSolRegistro." & ce.idDocumento.ToString
+                    Case bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum.DocumentoDesglosado
+                        NombrePanel = "DocumentoDesglosado." & ce.idDocumento.ToString
+                    Case bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum.CFO, bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum.DevolucionCFO
+                        NombrePanel = "DocumentoCFO." & ce.idDocumento.ToString
+                    Case Else
+                        NombrePanel = "ucDocumento." & ce.idDocumento.ToString
+                End Select
+                Dim ListaCop = From p In apCL.GrupoDocumentos.Items Select CType(p, DocumentPanel)
+                Dim ListaPanels = ListaCop.Where(Function(p) p.Tag = NombrePanel).ToList
+                For Each doc2 In ListaPanels
+                    apCL.GrupoDocumentos.Remove(doc2)
+                Next
+                Dim CampoIdIPanelContent = ""
+                ' Deleted through eliminarBd, not bd, so RefrescaUC has to run afterwards to reload
+                ' the list.
+                eliminarBd.Documentos.DeleteObject(doc)
+                eliminarBd.SaveChanges()
+                apCL.RefrescaUC(True, False)
+                Dim gr As LayoutGroup
+                gr = apCL.GrupoDocumentos.Parent
+                ' Refreshes the other open panels in the parent group so they stop showing the deleted
+                ' document.
+                tsWPF.Comun.RefrescaAplicaciones(gr, Nothing, apCL.DocPanel.Tag, Nothing)
+            End If
+        End Using
     End Sub
 
 End Class

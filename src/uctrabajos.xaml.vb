@@ -337,6 +337,7 @@ Public Class ucTrabajos
         Catch ex As Exception
             lgDocumentos.Header = "Documentos del trabajo"
             gcDocumentos.ItemsSource = Nothing
+            DXMessageBox.Show(ex.Message, "Error")
         End Try
     End Sub
 
@@ -489,7 +490,7 @@ Public Class ucTrabajos
                                 DXMessageBox.Show("Este servicio no está disponible para este tipo de trabajo", "Atención")
                             End If
                         Case TiposDocumentos.ClaseTipoDocumentoEnum.CertificadoEConOk, TiposDocumentos.ClaseTipoDocumentoEnum.CertificadoEConObservaciones
-                            If _Trabajo.Documentos.Any(Function(x) x.idTipoDocumento IsNot Nothing AndAlso x.idTipoDocumento = TipoDocumento.idTipoDocumento AndAlso x.idEstado <> 1 AndAlso x.idEstado <> 9 AndAlso x.idEstado <> 12 OrElse x.idEstado = 10) Then
+                            If _Trabajo.Documentos.Any(Function(x) x.idTipoDocumento IsNot Nothing AndAlso x.idTipoDocumento = TipoDocumento.idTipoDocumento AndAlso (x.idEstado <> 1 AndAlso x.idEstado <> 9 AndAlso x.idEstado <> 12 OrElse x.idEstado = 10)) Then
                                 DXMessageBox.Show("Atención, ya existe un " & TipoDocumento.Descripcion & " pendiente.", "Atención")
                             Else
                                 ' This is the same whole-code comma match as for CONF.GTGUMA, here
@@ -503,7 +504,7 @@ Public Class ucTrabajos
                                 If GTCFO IsNot Nothing AndAlso TiposDocumentosRestringidos.Contains("," & GTCFO.Codigo & ",") Then
 
                                     'Comprobar Porcentaje de intervencion
-                                    Dim objComunEncargo As Documentos = _Trabajo.Documentos.OrderByDescending(Function(x) x.FechaCreacion).FirstOrDefault
+                                    Dim objComunEncargo As Documentos = _Trabajo.Documentos.Where(Function(x) x.idTipoDocumento IsNot Nothing AndAlso x.TiposDocumentos.Clase = TiposDocumentos.ClaseTipoDocumentoEnum.Visado).OrderByDescending(Function(x) x.FechaCreacion).FirstOrDefault
                                     If objComunEncargo IsNot Nothing AndAlso objComunEncargo.ArqInter.Any Then
                                         If Not objComunEncargo.ArqInter.Any(Function(x) x.PorcentajeDIREOBRA > 0) Then
                                             Throw New PKICOAS.TSException("La comunicación de encargo no tiene definido ningún % de intervención para la fase DIRECCION DE OBRA", "ERROR_COMUN", Nothing)
@@ -599,6 +600,9 @@ Public Class ucTrabajos
             ' the old list.
             gcTrabajos_CurrentItemChanged(Nothing, Nothing)
             Me.DataContext = lTrabajos
+        Catch ex As Exception
+            ' Shown here: an Async Sub hands no exception back to its caller.
+            DXMessageBox.Show(ex.Message, "Error")
         Finally
             ApLineas.ContenedorL.IsEnabled = True
             If DXSplashScreen.IsActive Then
