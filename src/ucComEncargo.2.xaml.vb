@@ -48,44 +48,45 @@ Partial Public Class ucComEncargo
                 Dim nM As Integer = 0
                 ' This is a separate context, so the stored group of the job is read from the
                 ' database rather than from the edited doc.
-                Dim bdE As COASVDEntities = bdCOASVD.Utilidades.NuevaConexion(Comun.dcn.BasesDatos(0), False)
+                Using bdE As COASVDEntities = bdCOASVD.Utilidades.NuevaConexion(Comun.dcn.BasesDatos(0), False)
 
-                idTIntervencion = bd.Enumeraciones.First(Function(x) x.Codigo = "TI.TRYOTD").idEnumeracion
-                ' These two checks add at most one message each, however many rows fail.
-                If doc.ArqInter.Any(AddressOf PRyTIntervencion) Then
-                    If nM = 0 Then MensajesError = New Hashtable
-                    nM += 1
-                    MensajesError.Add(nM.ToString, "Si interviene como Técnico Redactor o Técnico Director debe especificar la Sociedad Proyectista para la que trabaja")
-                    Cancelar = True
-                End If
+                    idTIntervencion = bd.Enumeraciones.First(Function(x) x.Codigo = "TI.TRYOTD").idEnumeracion
+                    ' These two checks add at most one message each, however many rows fail.
+                    If doc.ArqInter.Any(AddressOf PRyTIntervencion) Then
+                        If nM = 0 Then MensajesError = New Hashtable
+                        nM += 1
+                        MensajesError.Add(nM.ToString, "Si interviene como Técnico Redactor o Técnico Director debe especificar la Sociedad Proyectista para la que trabaja")
+                        Cancelar = True
+                    End If
 
-                If doc.ArqInter.Any(AddressOf noPRyTIntervencion) Then
-                    If nM = 0 Then MensajesError = New Hashtable
-                    nM += 1
-                    MensajesError.Add(nM.ToString, "Rellene el campo de 'Sociedad Proyectista' sólo cuando se intervenga como 'Técnico Redactor o Director'")
-                    Cancelar = True
-                End If
+                    If doc.ArqInter.Any(AddressOf noPRyTIntervencion) Then
+                        If nM = 0 Then MensajesError = New Hashtable
+                        nM += 1
+                        MensajesError.Add(nM.ToString, "Rellene el campo de 'Sociedad Proyectista' sólo cuando se intervenga como 'Técnico Redactor o Director'")
+                        Cancelar = True
+                    End If
 
-                ' A postal code starting with "41" counts as inside Sevilla province. An empty
-                ' code is rejected too, so a cross-provincial job needs a postal code from another
-                ' province.
-                If doc.Trabajos.ServicioInterterritorial And (doc.Trabajos.CodigoPostal.NothingAVacio = "" OrElse doc.Trabajos.CodigoPostal.StartsWith("41")) Then
-                    If nM = 0 Then MensajesError = New Hashtable
-                    nM += 1
-                    MensajesError.Add(nM.ToString, "Marque 'Tramitar el visado de los documentos por el Procedimiento de Cooperación Intercolegial' solo para trabajos fuera de la provincia de Sevilla")
-                    Cancelar = True
-                End If
+                    ' A postal code starting with "41" counts as inside Sevilla province. An empty
+                    ' code is rejected too, so a cross-provincial job needs a postal code from another
+                    ' province.
+                    If doc.Trabajos.ServicioInterterritorial And (doc.Trabajos.CodigoPostal.NothingAVacio = "" OrElse doc.Trabajos.CodigoPostal.StartsWith("41")) Then
+                        If nM = 0 Then MensajesError = New Hashtable
+                        nM += 1
+                        MensajesError.Add(nM.ToString, "Marque 'Tramitar el visado de los documentos por el Procedimiento de Cooperación Intercolegial' solo para trabajos fuera de la provincia de Sevilla")
+                        Cancelar = True
+                    End If
 
 
-                If doc.Trabajos.idGrupoTrabajo <> bdE.Trabajos.First(Function(x) x.idTrabajo = doc.idTrabajo).idGrupoTrabajo Then
-                    If nM = 0 Then MensajesError = New Hashtable
-                    nM += 1
-                    MensajesError.Add(nM.ToString, "El grupo de trabajo ha cambiado. No se puede almacenar este documento")
-                    Cancelar = True
-                    ' Leaves at once, keeping only the messages gathered so far. None of the later
-                    ' checks or summaries run.
-                    Exit Sub
-                End If
+                    If doc.Trabajos.idGrupoTrabajo <> bdE.Trabajos.First(Function(x) x.idTrabajo = doc.idTrabajo).idGrupoTrabajo Then
+                        If nM = 0 Then MensajesError = New Hashtable
+                        nM += 1
+                        MensajesError.Add(nM.ToString, "El grupo de trabajo ha cambiado. No se puede almacenar este documento")
+                        Cancelar = True
+                        ' Leaves at once, keeping only the messages gathered so far. None of the later
+                        ' checks or summaries run.
+                        Exit Sub
+                    End If
+                End Using
 
                 Dim SumaCoste As Double = 0
 
@@ -318,7 +319,7 @@ Partial Public Class ucComEncargo
                         porcInt = 0
                         For Each Fase In TotFases
                             If Double.Parse(arq.GetType.GetProperty("Porcentaje" & Fase.CodigoFase).GetValue(arq, Nothing).ToString) > 0 Then
-                                If Not CStr(", " & sFSe).Contains(CStr(", " & Fase.DescripcionAbreviada & ",")) Then
+                                If Not CStr(", " & sFSe & ",").Contains(CStr(", " & Fase.DescripcionAbreviada & ",")) Then
                                     sFSe &= ", " & Fase.DescripcionAbreviada
                                 End If
                                 If Porc1 = 0 Then

@@ -162,63 +162,67 @@ Partial Public Class ucComEncargo
                 (x.idEstado = 2 Or x.idEstado = 10 Or x.idEstado = 11 Or x.idEstado = 3 Or x.idEstado = 4 Or x.idEstado = 6)) _
                 ).ToList
 
-            For Each da In docsAnteriores
-                ' These deletes run at once against the store, not at SaveChanges. Each target's
-                ' lists are replaced wholesale rather than merged. Only files with no FechaEnvio
-                ' are removed, so files already sent are kept, and no files are copied in their
-                ' place.
-                bd.ExecuteStoreCommand("DELETE FROM ArqInter WHERE idDocumento={0}", da.idDocumento)
-                bd.ExecuteStoreCommand("DELETE FROM Colaboradores WHERE idDocumento={0}", da.idDocumento)
-                bd.ExecuteStoreCommand("DELETE FROM Propiedades WHERE idDocumento={0}", da.idDocumento)
-                bd.ExecuteStoreCommand("DELETE FROM FicherosColegiados WHERE idDocumento={0} and FechaEnvio is null", da.idDocumento)
+            ' The deletes and saves of every target document run in one transaction.
+            Using ts As New Transactions.TransactionScope
+                For Each da In docsAnteriores
+                    ' These deletes run at once against the store, not at SaveChanges. Each target's
+                    ' lists are replaced wholesale rather than merged. Only files with no FechaEnvio
+                    ' are removed, so files already sent are kept, and no files are copied in their
+                    ' place.
+                    bd.ExecuteStoreCommand("DELETE FROM ArqInter WHERE idDocumento={0}", da.idDocumento)
+                    bd.ExecuteStoreCommand("DELETE FROM Colaboradores WHERE idDocumento={0}", da.idDocumento)
+                    bd.ExecuteStoreCommand("DELETE FROM Propiedades WHERE idDocumento={0}", da.idDocumento)
+                    bd.ExecuteStoreCommand("DELETE FROM FicherosColegiados WHERE idDocumento={0} and FechaEnvio is null", da.idDocumento)
 
-                'Soy el padre del trabajo ha sido el redactor
-                For Each arq In d.ArqInter
-                    Dim nuevaArqi As New ArqInter
-                    nuevaArqi.idColegiado = arq.idColegiado
-                    nuevaArqi.idDocumento = da.idDocumento
-                    nuevaArqi.idSdad = arq.idSdad
-                    nuevaArqi.idTipoIntervencion = arq.idTipoIntervencion
-                    nuevaArqi.PorcentajeCOOSS = arq.PorcentajeCOOSS
-                    nuevaArqi.PorcentajeDIREEJEC = arq.PorcentajeDIREEJEC
-                    nuevaArqi.PorcentajeDIREOBRA = arq.PorcentajeDIREOBRA
-                    nuevaArqi.PorcentajeESSEBSS = arq.PorcentajeESSEBSS
-                    nuevaArqi.PorcentajeFUNICA = arq.PorcentajeFUNICA
-                    nuevaArqi.PorcentajeIntervencion = arq.PorcentajeIntervencion
-                    nuevaArqi.PorcentajePBASICO = arq.PorcentajePBASICO
-                    nuevaArqi.PorcentajePEJECUCION = arq.PorcentajePEJECUCION
-                    nuevaArqi.PorcentajePROYECTO = arq.PorcentajePROYECTO
-                    nuevaArqi.TipoIntervencionHP = arq.TipoIntervencionHP
+                    'Soy el padre del trabajo ha sido el redactor
+                    For Each arq In d.ArqInter
+                        Dim nuevaArqi As New ArqInter
+                        nuevaArqi.idColegiado = arq.idColegiado
+                        nuevaArqi.idDocumento = da.idDocumento
+                        nuevaArqi.idSdad = arq.idSdad
+                        nuevaArqi.idTipoIntervencion = arq.idTipoIntervencion
+                        nuevaArqi.PorcentajeCOOSS = arq.PorcentajeCOOSS
+                        nuevaArqi.PorcentajeDIREEJEC = arq.PorcentajeDIREEJEC
+                        nuevaArqi.PorcentajeDIREOBRA = arq.PorcentajeDIREOBRA
+                        nuevaArqi.PorcentajeESSEBSS = arq.PorcentajeESSEBSS
+                        nuevaArqi.PorcentajeFUNICA = arq.PorcentajeFUNICA
+                        nuevaArqi.PorcentajeIntervencion = arq.PorcentajeIntervencion
+                        nuevaArqi.PorcentajePBASICO = arq.PorcentajePBASICO
+                        nuevaArqi.PorcentajePEJECUCION = arq.PorcentajePEJECUCION
+                        nuevaArqi.PorcentajePROYECTO = arq.PorcentajePROYECTO
+                        nuevaArqi.TipoIntervencionHP = arq.TipoIntervencionHP
 
-                    bd.ArqInter.AddObject(nuevaArqi)
+                        bd.ArqInter.AddObject(nuevaArqi)
+                    Next
+
+                    'Colaboradores
+                    For Each col In d.Colaboradores
+                        Dim nuevoCol As New Colaboradores
+                        nuevoCol.DescripcionTrabajo = col.DescripcionTrabajo
+                        nuevoCol.idDocumento = da.idDocumento
+                        nuevoCol.idEntidad = col.idEntidad
+
+                        bd.Colaboradores.AddObject(nuevoCol)
+                    Next
+
+                    'Promotores
+                    For Each prop In d.Propiedades
+                        Dim nuevaProp As New Propiedades
+                        nuevaProp.idEntidad = prop.idEntidad
+                        nuevaProp.Participacion = prop.Participacion
+                        nuevaProp.idDocumento = da.idDocumento
+
+                        bd.Propiedades.AddObject(nuevaProp)
+                    Next
+
+                    ' Changes are saved once per target document. If one save throws, the loop stops,
+                    ' the transaction is not completed, so no target document keeps the deletes or
+                    ' saves above, and the message box shows the error.
+                    bd.SaveChanges()
+
                 Next
-
-                'Colaboradores
-                For Each col In d.Colaboradores
-                    Dim nuevoCol As New Colaboradores
-                    nuevoCol.DescripcionTrabajo = col.DescripcionTrabajo
-                    nuevoCol.idDocumento = da.idDocumento
-                    nuevoCol.idEntidad = col.idEntidad
-
-                    bd.Colaboradores.AddObject(nuevoCol)
-                Next
-
-                'Promotores
-                For Each prop In d.Propiedades
-                    Dim nuevaProp As New Propiedades
-                    nuevaProp.idEntidad = prop.idEntidad
-                    nuevaProp.Participacion = prop.Participacion
-                    nuevaProp.idDocumento = da.idDocumento
-
-                    bd.Propiedades.AddObject(nuevaProp)
-                Next
-
-                ' Changes are saved once per target document. If one save throws, the loop stops
-                ' and the message box shows the error. Documents handled before it stay saved, and
-                ' the failing one has already lost its rows to the deletes above.
-                bd.SaveChanges()
-
-            Next
+                ts.Complete()
+            End Using
 
         Catch ex As Exception
             DXMessageBox.Show(ex.Message)

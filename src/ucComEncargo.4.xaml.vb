@@ -123,7 +123,9 @@ Partial Public Class ucComEncargo
                         Process.Start(sFich)
                     End If
                 End If
-            Catch ex As Exception
+                ' While signing (no question to view), a failure goes to Firmar_Click, which stops
+                ' the signing and reports it.
+            Catch ex As Exception When PreguntarVisualizacion
                 ErrorNoControladoApCL(apCL, ex)
                 DXMessageBox.Show(ex.Message, "Error")
             End Try

@@ -193,32 +193,34 @@ Partial Public Class ucComEncargo
                 Dim ra = CType(apCL.DataContext, bdCOASVD.Documentos)
                 ' A fresh context reads the stored state. The screen's own context would hand back
                 ' its already tracked entity and miss changes made elsewhere.
-                Dim bd = bdCOASVD.Utilidades.NuevaConexion(bdCOASVD.Utilidades.bdSOLDEREL, False)
+                Using bd = bdCOASVD.Utilidades.NuevaConexion(bdCOASVD.Utilidades.bdSOLDEREL, False)
 
-                Dim doc = bd.Documentos.FirstOrDefault(Function(d) d.idDocumento = ra.idDocumento)
+                    Dim doc = bd.Documentos.FirstOrDefault(Function(d) d.idDocumento = ra.idDocumento)
 
-                If Not doc Is Nothing Then
+                    If Not doc Is Nothing Then
 
-                    ' Reloads only when the stored state differs from the bound document's state,
-                    ' so a tick with no change leaves the screen untouched.
-                    If doc.idEstado <> ra.idEstado Then
-                        disp.Invoke(AddressOf RecargaDocumento, System.Windows.Threading.DispatcherPriority.Send)
+                        ' Reloads only when the stored state differs from the bound document's state,
+                        ' so a tick with no change leaves the screen untouched.
+                        If doc.idEstado <> ra.idEstado Then
+                            disp.Invoke(AddressOf RecargaDocumento, System.Windows.Threading.DispatcherPriority.Send)
+                        End If
+
+                        ' Polling goes on only while the stored state is 5 or 6. If the document row
+                        ' is not found, nothing stops the timer and it keeps querying every second.
+                        If doc.idEstado <> 5 AndAlso doc.idEstado <> 6 Then
+                            dt.Stop()
+                        End If
+
                     End If
-
-                    ' Polling goes on only while the stored state is 5 or 6. If the document row
-                    ' is not found, nothing stops the timer and it keeps querying every second.
-                    If doc.idEstado <> 5 AndAlso doc.idEstado <> 6 Then
-                        dt.Stop()
-                    End If
-
-                End If
+                End Using
 
             End SyncLock
 
         Catch ex As Exception
 
-            ' The error is reported and shown but the timer is not stopped, so the next tick tries
-            ' again.
+            ' The error is reported and shown once: the timer stops, and opening the document again
+            ' while it is being sent, or sending it, starts it again.
+            dt.Stop()
             Comun.ErrorNoControladoApCL(apCL, ex)
             DXMessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Exclamation)
         End Try

@@ -29,9 +29,10 @@ Partial Public Class ucComEncargo
     Private Sub tvArqInter_ValidateCell(sender As Object, e As DevExpress.Xpf.Grid.GridCellValidationEventArgs) Handles tvArqInter.ValidateCell
         If e.Cell.Property = "NIFSdadTmp" Then
             Dim nifSociedad As String = CStr(e.Value)
-            ' A company NIF is accepted only if a row in Sociedades has exactly that NIF.
-            ' Otherwise the cell stays invalid and shows the error until it is corrected.
-            If bd.Sociedades.Any(Function(x) x.NIF = nifSociedad) = False Then
+            ' A blank NIF is accepted (it removes the company); any other company NIF is accepted
+            ' only if a row in Sociedades has exactly that NIF. Otherwise the cell stays invalid
+            ' and shows the error until it is corrected.
+            If nifSociedad.NothingAVacio.Trim <> "" AndAlso bd.Sociedades.Any(Function(x) x.NIF = nifSociedad) = False Then
                 e.ErrorContent = "No existe la sociedad con ese cif"
                 e.IsValid = False
             End If

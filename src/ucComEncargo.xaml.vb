@@ -66,22 +66,23 @@ Partial Public Class ucComEncargo
     ''' </summary>
     Private Sub apCL_AntesEliminar(sender As Object, e As ItemClickEventArgs, ByRef Cancelar As Boolean, ByRef MensajesError As Hashtable) Handles apCL.AntesEliminar
         'No se puede eliminar una comunicación ya enviada
-        Dim bd As COASVDEntities = bdCOASVD.Utilidades.NuevaConexion(dcn.BasesDatos(0), False)
+        Using bd As COASVDEntities = bdCOASVD.Utilidades.NuevaConexion(dcn.BasesDatos(0), False)
 
-        ' The header's data context is the document being deleted.
-        Dim documento As Documentos = apCL.DataContext
+            ' The header's data context is the document being deleted.
+            Dim documento As Documentos = apCL.DataContext
 
-        ' Queries a separate connection opened just for this check, so the sent state comes from
-        ' the database and not from unsaved edits on screen. The document must already be stored,
-        ' because First throws when no row matches. One file with FechaEnvio set is enough to
-        ' block the delete; a document with no files passes.
-        If bd.Documentos.First(Function(x) x.idDocumento = documento.idDocumento).FicherosColegiados.Any(Function(y) y.FechaEnvio.HasValue) Then
-            ' Cancelar is ByRef, so the caller raising AntesEliminar sees this value;
-            ' MensajesError is left untouched.
-            Cancelar = True
+            ' Queries a separate connection opened just for this check, so the sent state comes from
+            ' the database and not from unsaved edits on screen. The document must already be stored,
+            ' because First throws when no row matches. One file with FechaEnvio set is enough to
+            ' block the delete; a document with no files passes.
+            If bd.Documentos.First(Function(x) x.idDocumento = documento.idDocumento).FicherosColegiados.Any(Function(y) y.FechaEnvio.HasValue) Then
+                ' Cancelar is ByRef, so the caller raising AntesEliminar sees this value;
+                ' MensajesError is left untouched.
+                Cancelar = True
 
-            DXMessageBox.Show("No se puede eliminar un comunicación ya enviada al SOLDEREL", "Atención")
-        End If
+                DXMessageBox.Show("No se puede eliminar un comunicación ya enviada al SOLDEREL", "Atención")
+            End If
+        End Using
     End Sub
 
 End Class

@@ -27,13 +27,18 @@ Partial Public Class ucSolRegistro
     If NothingAVacio(sr.NRL) <> "" AndAlso
        sr.FicherosColegiados.Count > 0 Then
       ' With an NRL and at least one file, the PDF is named after the last file, for example
-      ' NRL_007.pdf. A failed delete here is not caught.
+      ' NRL_007.pdf. A failed delete stops here as the one above does.
       Dim NombreFich As String = sr.NRL & "_" & sr.FicherosColegiados.Last.NumeroFichero.ToString.PadLeft(3, "0"c)
       ruta = Comun.cap.RutaDatos & "DOCUMENTOS_COLEGIADOS\" & NombreFich & ".pdf"
-      'Elimina el archivo si existe
-      If File.Exists(ruta) Then
-        File.Delete(ruta)
-      End If
+      Try
+        'Elimina el archivo si existe
+        If File.Exists(ruta) Then
+          File.Delete(ruta)
+        End If
+      Catch ex As Exception
+        DXMessageBox.Show("No se ha podido eliminar la solicitud de registro anterior, probablemente porque está abierta. Ciérrela y vuélvalo a intentar.", "Atención")
+        Exit Sub
+      End Try
     End If
 
     Comun.CreaSolRegistro(sr, ruta, bdCOASVD.Utilidades.AhoraSqlServer(bd))

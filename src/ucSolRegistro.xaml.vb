@@ -81,15 +81,15 @@ Partial Public Class ucSolRegistro
     Dim solR As Documentos = apCL.DataContext
     ' Reads through a separate connection, not bd, so the sent-file check runs against the stored
     ' rows.
-    With bdCOASVD.Utilidades.NuevaConexion(Comun.dcn.BasesDatos(0), False)
+    Using bdE = bdCOASVD.Utilidades.NuevaConexion(Comun.dcn.BasesDatos(0), False)
       ' First throws if the document is not in the database.
-      Dim sr As Documentos = (From x As Documentos In .Documentos Where x.idDocumento = solR.idDocumento).First
+      Dim sr As Documentos = (From x As Documentos In bdE.Documentos Where x.idDocumento = solR.idDocumento).First
       ' Any file with FechaEnvio set blocks the delete; files never sent do not.
       If sr.FicherosColegiados.Any(Function(y) y.FechaEnvio.HasValue = True) Then
         Cancelar = True
         DXMessageBox.Show("No se puede eliminar una solicitud ya enviada al Colegio Ejemplo", "Atención")
       End If
-    End With
+    End Using
   End Sub
 
   ''' <summary>
@@ -262,70 +262,75 @@ Partial Public Class ucSolRegistro
       Dim solR As Documentos = DirectCast(apCL.DataContext, Documentos)
       Dim idTrab As String = ""
 
-      ' The architect set is fingerprinted as ids joined in ascending order. For example, ids 12
-      ' and 7 give "712". Shares and societies are not part of it, so changing only those does not
-      ' replicate.
+      ' The architect set is fingerprinted as ids each followed by "|", in ascending order. For
+      ' example, ids 12 and 7 give "7|12|". Shares and societies are not part of it, so changing
+      ' only those does not replicate.
       For Each idCP As ArqInter In solR.ArqInter.OrderBy(Function(x) x.idColegiado)
-        idTrab &= idCP.idColegiado.ToString
+        idTrab &= idCP.idColegiado.ToString & "|"
       Next
 
-      ' This covers the other typed documents of the same work, whose type code is not the
-      ' registration request, in the listed states. ToList fixes the list before rows are deleted
-      ' and added.
-      For Each sr As Documentos In solR.Trabajos.Documentos.Where(Function(x) x.idTipoDocumento.HasValue AndAlso
-                                                                    x.TiposDocumentos.Codigo.ToLower <> "solicitud de registro" AndAlso
-                                                                    (x.idEstado = 2 Or
-                                                                     x.idEstado = 10 Or
-                                                                     x.idEstado = 11 Or
-                                                                     x.idEstado = 3 Or
-                                                                     x.idEstado = 4 Or
-                                                                     x.idEstado = 6)).ToList
-        Dim idTrab2 As String = ""
-        For Each idCP As ArqInter In sr.ArqInter.OrderBy(Function(x) x.idColegiado)
-          idTrab2 &= idCP.idColegiado.ToString
+      ' The deletes and saves of every target document run in one transaction.
+      Using ts As New Transactions.TransactionScope
+        ' This covers the other typed documents of the same work, whose type code is not the
+        ' registration request, in the listed states. ToList fixes the list before rows are deleted
+        ' and added.
+        For Each sr As Documentos In solR.Trabajos.Documentos.Where(Function(x) x.idTipoDocumento.HasValue AndAlso
+                                                                      x.TiposDocumentos.Codigo.ToLower <> "solicitud de registro" AndAlso
+                                                                      (x.idEstado = 2 Or
+                                                                       x.idEstado = 10 Or
+                                                                       x.idEstado = 11 Or
+                                                                       x.idEstado = 3 Or
+                                                                       x.idEstado = 4 Or
+                                                                       x.idEstado = 6)).ToList
+          Dim idTrab2 As String = ""
+          For Each idCP As ArqInter In sr.ArqInter.OrderBy(Function(x) x.idColegiado)
+            idTrab2 &= idCP.idColegiado.ToString & "|"
+          Next
+          ' Replication happens only when the architect sets differ.
+          If idTrab <> idTrab2 Then
+            'Actualiza los arquitectos
+            bd.ExecuteStoreCommand("DELETE FROM ArqInter WHERE idDocumento={0}", sr.idDocumento)
+            bd.ExecuteStoreCommand("DELETE FROM Propiedades WHERE idDocumento={0}", sr.idDocumento)
+            bd.ExecuteStoreCommand("DELETE FROM FicherosColegiados WHERE idDocumento={0} and FechaEnvio is null", sr.idDocumento)
+
+            For Each a In solR.ArqInter
+              Dim arqInterNuevo As New ArqInter
+              arqInterNuevo.idColegiado = a.idColegiado
+              arqInterNuevo.idDocumento = sr.idDocumento
+              arqInterNuevo.idSdad = a.idSdad
+              arqInterNuevo.idTipoIntervencion = a.idTipoIntervencion
+              arqInterNuevo.PorcentajeFUNICA = a.PorcentajeFUNICA
+              arqInterNuevo.TipoIntervencionHP = a.TipoIntervencionHP
+              bd.ArqInter.AddObject(arqInterNuevo)
+            Next
+
+            For Each col In solR.Colaboradores
+              Dim colaboradorNuevo As New Colaboradores
+              colaboradorNuevo.DescripcionTrabajo = col.DescripcionTrabajo
+              colaboradorNuevo.idDocumento = sr.idDocumento
+              colaboradorNuevo.idEntidad = col.idEntidad
+              bd.Colaboradores.AddObject(colaboradorNuevo)
+            Next
+
+            'Actualiza las propiedades
+            For Each p In solR.Propiedades
+              Dim PropiedadesNuevo As New Propiedades
+              PropiedadesNuevo.idEntidad = p.idEntidad
+              PropiedadesNuevo.Participacion = p.Participacion
+              PropiedadesNuevo.idDocumento = sr.idDocumento
+              bd.Propiedades.AddObject(PropiedadesNuevo)
+            Next
+
+            ' Saves each target document on its own. A failure stops the remaining documents and
+            ' the transaction is not completed, so none of them keeps its changes, but the main save
+            ' has already completed.
+            bd.SaveChanges()
+
+          End If
+
         Next
-        ' Replication happens only when the architect sets differ.
-        If idTrab <> idTrab2 Then
-          'Actualiza los arquitectos
-          bd.ExecuteStoreCommand("DELETE FROM ArqInter WHERE idDocumento={0}", sr.idDocumento)
-          bd.ExecuteStoreCommand("DELETE FROM Propiedades WHERE idDocumento={0}", sr.idDocumento)
-          bd.ExecuteStoreCommand("DELETE FROM FicherosColegiados WHERE idDocumento={0} and FechaEnvio is null", sr.idDocumento)
-
-          For Each a In solR.ArqInter
-            Dim arqInterNuevo As New ArqInter
-            arqInterNuevo.idColegiado = a.idColegiado
-            arqInterNuevo.idDocumento = sr.idDocumento
-            arqInterNuevo.idSdad = a.idSdad
-            arqInterNuevo.idTipoIntervencion = a.idTipoIntervencion
-            arqInterNuevo.PorcentajeFUNICA = a.PorcentajeFUNICA
-            arqInterNuevo.TipoIntervencionHP = a.TipoIntervencionHP
-            bd.ArqInter.AddObject(arqInterNuevo)
-          Next
-
-          For Each col In solR.Colaboradores
-            Dim colaboradorNuevo As New Colaboradores
-            colaboradorNuevo.DescripcionTrabajo = col.DescripcionTrabajo
-            colaboradorNuevo.idDocumento = sr.idDocumento
-            colaboradorNuevo.idEntidad = col.idEntidad
-            bd.Colaboradores.AddObject(colaboradorNuevo)
-          Next
-
-          'Actualiza las propiedades
-          For Each p In solR.Propiedades
-            Dim PropiedadesNuevo As New Propiedades
-            PropiedadesNuevo.idEntidad = p.idEntidad
-            PropiedadesNuevo.Participacion = p.Participacion
-            PropiedadesNuevo.idDocumento = sr.idDocumento
-            bd.Propiedades.AddObject(PropiedadesNuevo)
-          Next
-
-          ' Saves each target document on its own. A failure stops the remaining documents, but
-          ' the main save has already completed.
-          bd.SaveChanges()
-
-        End If
-
-      Next
+        ts.Complete()
+      End Using
 
     Catch ex As Exception
       DXMessageBox.Show(ex.Message)
@@ -694,17 +699,19 @@ Partial Public Class ucSolRegistro
     SyncLock Bloqueo
       Dim controlTrabajoSeleccionado = DirectCast(apCL.DataContext, Documentos)
       ' A new connection on every tick reads the stored state instead of the entity cached in bd.
-      Dim encontrado = (From d In bdCOASVD.Utilidades.NuevaConexion(bdCOASVD.Utilidades.bdSOLDEREL, False).Documentos Where d.idDocumento = controlTrabajoSeleccionado.idDocumento).First
+      Using bdT = bdCOASVD.Utilidades.NuevaConexion(bdCOASVD.Utilidades.bdSOLDEREL, False)
+        Dim encontrado = (From d In bdT.Documentos Where d.idDocumento = controlTrabajoSeleccionado.idDocumento).First
 
-      If encontrado.idEstado <> controlTrabajoSeleccionado.idEstado Then
-        ' Invoke waits for the reload; Send is the highest dispatcher priority.
-        disp.Invoke(New Action(AddressOf RecargaDocumento), DispatcherPriority.Send)
-      End If
-      ' Polling continues only while the stored idEstado is 5 or 6. Any other value stops the
-      ' timer, even on the first tick.
-      If encontrado.idEstado <> 5 And encontrado.idEstado <> 6 Then
-        dt.Stop()
-      End If
+        If encontrado.idEstado <> controlTrabajoSeleccionado.idEstado Then
+          ' Invoke waits for the reload; Send is the highest dispatcher priority.
+          disp.Invoke(New Action(AddressOf RecargaDocumento), DispatcherPriority.Send)
+        End If
+        ' Polling continues only while the stored idEstado is 5 or 6. Any other value stops the
+        ' timer, even on the first tick.
+        If encontrado.idEstado <> 5 And encontrado.idEstado <> 6 Then
+          dt.Stop()
+        End If
+      End Using
     End SyncLock
   End Sub
 
@@ -1014,7 +1021,9 @@ Partial Public Class ucSolRegistro
   Private Sub tvArqInter_ValidateCell(sender As Object, e As GridCellValidationEventArgs) Handles tvArqInter.ValidateCell
     If e.Cell.Property = "NIFSdadTmp" Then
       Dim valor As String = CStr(e.Value)
-      If Not (From x In bd.Sociedades Where x.NIF = valor).Any Then
+      ' A blank NIF removes the society (AntesGuardar clears its ids), so only a typed NIF is
+      ' looked up.
+      If valor.NothingAVacio.Trim <> "" AndAlso Not (From x In bd.Sociedades Where x.NIF = valor).Any Then
         e.ErrorContent = "No existe la sociedad con ese cif"
         e.IsValid = False
       End If

@@ -45,6 +45,8 @@ Namespace ServidorColegio
             s.Host = New ServiceHost(New ServicioColegio(Ajustes, Carpeta, BaseDatos, Raiz, Crl), New Uri(Ajustes("Direccion")))
             s.Host.AddServiceEndpoint(GetType(IWCFSolderelExterno), New BasicHttpBinding With {.MaxReceivedMessageSize = 2097152}, "")
             s.Host.Open()
+            ' Mono's ServiceHost.Open leaves a transaction of its own as the thread's ambient one; the stand-in's callers have none.
+            Transactions.Transaction.Current = Nothing
 
             Dim Raices = Path.Combine(Carpeta, "FTP")
             For Each Usuario In Ajustes.AllKeys.Where(Function(k) k.StartsWith("Usuario.")).Select(Function(k) k.Substring(8))

@@ -8,6 +8,7 @@ Imports System.IO
 Imports System.Linq.Expressions
 Imports System.Reflection
 Imports System.Text.RegularExpressions
+Imports System.Transactions
 Imports System.Xml
 
 Namespace System.Data
@@ -201,17 +202,70 @@ Namespace System.Data.Objects
             SyncLock Me
                 If Fichero Is Nothing Then Return
                 Directory.CreateDirectory(Path.GetDirectoryName(Fichero))
-                Dim filas = Tablas.Values.SelectMany(Function(t) t.Filas.Values.Select(Function(e) t.Meta.AXml(e))).
-                    Concat(Leidas.Values.SelectMany(Function(l) l))
-                Call New XDocument(New XElement("BaseDatos", filas)).Save(Fichero)
+                Documento().Save(Fichero)
                 Fecha = File.GetLastWriteTimeUtc(Fichero)
             End SyncLock
         End Sub
+
+        ''' <summary>Every row of the database, as its file holds them.</summary>
+        Private Function Documento() As XDocument
+            Return New XDocument(New XElement("BaseDatos", Tablas.Values.SelectMany(Function(t) t.Filas.Values.Select(Function(e) t.Meta.AXml(e))).
+                Concat(Leidas.Values.SelectMany(Function(l) l))))
+        End Function
+
+        ' The transactions that have written to the database and have not ended.
+        Private ReadOnly Transacciones As New HashSet(Of String)
+
+        ''' <summary>Inside a TransactionScope, as the server does: the rows as they were before the transaction's first write come back if it rolls back.</summary>
+        Friend Sub Enlista()
+            Dim t = Transaction.Current
+            If t Is Nothing Then Return
+            SyncLock Me
+                If Transacciones.Add(t.TransactionInformation.LocalIdentifier) Then
+                    t.EnlistVolatile(New Deshacer With {.Almacen = Me, .Id = t.TransactionInformation.LocalIdentifier, .Antes = Documento()}, EnlistmentOptions.None)
+                End If
+            End SyncLock
+        End Sub
+
+        Private Sub Termina(id As String, antes As XDocument)
+            SyncLock Me
+                Transacciones.Remove(id)
+                If antes IsNot Nothing Then
+                    Lee(antes)
+                    Guarda()
+                End If
+            End SyncLock
+        End Sub
+
+        Private Class Deshacer
+            Implements IEnlistmentNotification
+            Friend Almacen As Almacen, Id As String, Antes As XDocument
+
+            Public Sub Prepare(p As PreparingEnlistment) Implements IEnlistmentNotification.Prepare
+                p.Prepared()
+            End Sub
+
+            Public Sub Commit(e As Enlistment) Implements IEnlistmentNotification.Commit
+                Almacen.Termina(Id, Nothing)
+                e.Done()
+            End Sub
+
+            Public Sub Rollback(e As Enlistment) Implements IEnlistmentNotification.Rollback
+                Almacen.Termina(Id, Antes)
+                e.Done()
+            End Sub
+
+            Public Sub InDoubt(e As Enlistment) Implements IEnlistmentNotification.InDoubt
+                Almacen.Termina(Id, Nothing)
+                e.Done()
+            End Sub
+        End Class
     End Class
 
     ''' <summary>
     ''' A unit of work over one database. Rows read are copied into the context (one object per key); changes reach the
-    ''' store, and so the other contexts, only through SaveChanges, and ExecuteStoreCommand runs at once on the store.
+    ''' store, and so the other contexts, only through SaveChanges, and ExecuteStoreCommand runs at once on the store; inside
+    ''' a TransactionScope, what both wrote is undone if it rolls back.
     ''' </summary>
     Public Class ObjectContext
         Implements IDisposable
@@ -405,6 +459,7 @@ Namespace System.Data.Objects
         Public Function SaveChanges() As Integer
             Dim n = 0
             SyncLock Almacen
+                Almacen.Enlista()
                 Dim leidas = Cargadas.Values.SelectMany(Function(d) d.Values).ToList
                 For Each e In leidas.Where(Function(x) x.Estado = EntityState.Deleted)
                     Dim m = Meta.De(e.GetType)
@@ -516,6 +571,7 @@ Namespace System.Data.Objects
                 End If
             Next
             SyncLock Almacen
+                Almacen.Enlista()
                 Dim claves = Almacen.Tabla(m).Filas.Where(Function(f) condiciones.All(Function(c) c(f.Value))).Select(Function(f) f.Key).ToList
                 claves.ForEach(Sub(k) BorraFila(m.Conjunto, k))
                 Almacen.Guarda()
