@@ -241,7 +241,8 @@ Partial Public Class ucDocumento
     End Sub
     Private Sub EliminaFirmas_ItemClick(sender As Object, e As ItemClickEventArgs)
         Dim doc As Documentos = CType(apCL.DataContext, Documentos)
-        Dim fic As FicherosColegiados = doc.FicherosColegiados.Last
+        ' The latest file is the one with the highest NumeroFichero, whatever the collection's order.
+        Dim fic As FicherosColegiados = doc.FicherosColegiados.OrderBy(Function(x) x.NumeroFichero).Last
         ' The file goes back to 47 and the document to 2, which HabilitaDeshabilitaBotones treats
         ' as editable.
         fic.idEstado = 47 'ficherogenerado
@@ -257,7 +258,7 @@ Partial Public Class ucDocumento
         doc.idEstado = 2
 
         ' Every signer of the latest file must sign again.
-        For Each frm As Firmantes In doc.FicherosColegiados.Last.Firmantes
+        For Each frm As Firmantes In fic.Firmantes
             frm.HaFirmado = False
         Next
         apCL.Guardar(Nothing, Nothing, False, True)

@@ -400,11 +400,11 @@ Partial Public Class ucDocumento
                 'para que se creen uno sobre el fichero que se acaba de generar
                 If d.NRL.NothingAVacio <> "" AndAlso d.FicherosColegiados.Count > 0 Then
                     EnlacePKI.GenerarRegistroFicheroAFirmar(d, bd)
-                    ' The name is built after GenerarRegistroFicheroAFirmar runs, from whatever
-                    ' FicherosColegiados record is last after that call. A NumeroFichero of 7
-                    ' gives <NRL>_007.pdf and <NRL>_007_DA.pdf. PadLeft never truncates, so 1234
-                    ' stays 1234.
-                    Dim rfValor As String = d.NRL & "_" & d.FicherosColegiados.Last.NumeroFichero.ToString.PadLeft(3, "0"c)
+                    ' The name is built after GenerarRegistroFicheroAFirmar runs, from the
+                    ' FicherosColegiados record with the highest NumeroFichero after that call. A
+                    ' NumeroFichero of 7 gives <NRL>_007.pdf and <NRL>_007_DA.pdf. PadLeft never
+                    ' truncates, so 1234 stays 1234.
+                    Dim rfValor As String = d.NRL & "_" & d.FicherosColegiados.OrderBy(Function(x) x.NumeroFichero).Last.NumeroFichero.ToString.PadLeft(3, "0"c)
 
                     FicheroPDF = cap.RutaDatos & "DOCUMENTOS_COLEGIADOS\" & rfValor & ".pdf"
                     FicheroDocumentosAdjuntosFinales = cap.RutaDatos & "DOCUMENTOS_COLEGIADOS\" & rfValor & "_DA.pdf"

@@ -129,10 +129,10 @@ Partial Class ucDocumento
                 ' registered document of the same work. The document itself stays as loaded.
                 If ndoc.ArqInter.Count = 0 Then
 
-                    ' This filters the work's in-memory Documentos collection, so it may include
-                    ' the current document. Only documents with a non-empty NRL count.
+                    ' This filters the work's in-memory Documentos collection, leaving out the
+                    ' current document. Only documents with a non-empty NRL count.
                     Dim ListaDocsOld As List(Of Documentos) = (From d In ndoc.Trabajos.Documentos
-                                                               Where d.idTipoDocumento IsNot Nothing AndAlso (d.NRL IsNot Nothing AndAlso d.NRL <> "" AndAlso (d.TiposDocumentos.Codigo.ToLower = "comun.encargo prof." Or d.TiposDocumentos.Codigo.ToLower = "solicitud de registro"))
+                                                               Where d.idDocumento <> ndoc.idDocumento AndAlso d.idTipoDocumento IsNot Nothing AndAlso (d.NRL IsNot Nothing AndAlso d.NRL <> "" AndAlso (d.TiposDocumentos.Codigo.ToLower = "comun.encargo prof." Or d.TiposDocumentos.Codigo.ToLower = "solicitud de registro"))
                                                                Order By d.idDocumento Descending).ToList
                     If ListaDocsOld.Count > 0 Then
                         'se coge el último completo con registro

@@ -68,7 +68,7 @@ Partial Public Class ucDocumento
                         If documento.ImporteGastos > 0 Then
                             Dim urlNP As String = "&np=1"
                             Dim numPagos As Integer = 1
-                            If documento.FicherosColegiados.Any Then numPagos = documento.FicherosColegiados.Last.NumeroFichero
+                            If documento.FicherosColegiados.Any Then numPagos = documento.FicherosColegiados.Max(Function(x) x.NumeroFichero)
                             ' A second payment (np=2) is requested only when the last file number
                             ' is above 1 and a reference already exists. The old reference goes
                             ' along as rpa.
@@ -241,7 +241,7 @@ Partial Public Class ucDocumento
                     'Se establece la maquetación
                     GeneraPDF(False, NRL, Url)
                     If documento.FicherosColegiados.Count > 0 Then
-                        Dim ftd As FicherosColegiados = documento.FicherosColegiados.Last
+                        Dim ftd As FicherosColegiados = documento.FicherosColegiados.OrderBy(Function(x) x.NumeroFichero).Last
                         ' The layout PDF was just regenerated, so the stored hashes of the last
                         ' file are cleared.
                         ftd.HashFichBase1 = ""
@@ -352,10 +352,11 @@ Partial Public Class ucDocumento
         Select Case idAccion
             Case 1, 2
                 Dim documento As Documentos = apCL.DataContext
-                Dim bd = Utilidades.NuevaConexion(apCL.dcn.BasesDatos(0), False)
-                Dim doc = bd.Documentos.First(Function(x) x.idDocumento = documento.idDocumento)
-                doc.AutorizacionDescargaOrganismos = idAccion = 1
-                bd.SaveChanges()
+                Using bd = Utilidades.NuevaConexion(apCL.dcn.BasesDatos(0), False)
+                    Dim doc = bd.Documentos.First(Function(x) x.idDocumento = documento.idDocumento)
+                    doc.AutorizacionDescargaOrganismos = idAccion = 1
+                    bd.SaveChanges()
+                End Using
                 DXMessageBox.Show("Operación realizada correctamente", "Atención")
         End Select
     End Sub
@@ -380,7 +381,7 @@ Partial Public Class ucDocumento
         GirarPDF(nf, 270)
     End Sub
     Private Sub Actualizar(sender As Object, e As Input.ExecutedRoutedEventArgs)
-        Dim focItemPd = TryCast(tlvOrigen.FocusedNode.Content, FileSystemItemModelBase)
+        Dim focItemPd = TryCast(tlvOrigen.FocusedNode?.Content, FileSystemItemModelBase)
         Dim nf As String = If(focItemPd Is Nothing, "", focItemPd.FullName)
         ' Refresh runs only when a file item is focused. Focus is then restored by full path, the
         ' tree key.

@@ -109,18 +109,19 @@ Partial Public Class ucDocumento
 
     Private Sub BajaFichero_ItemClick(sender As Object, e As ItemClickEventArgs) Handles btBajaOrden.ItemClick
 
-        ' Assumes a row is current in the destination tree, since dr is read without a check.
+        ' Nothing is moved when no row is current in the destination tree.
         Dim dr As DataRow = tvDestino.DataControl.GetDataRow(tvDestino.DataControl.CurrentItem)
+        If dr Is Nothing Then Exit Sub
 
 
-        ' Rows of TIPO "A" hang under a parent row whose id is in their idpadre. This branch takes
-        ' such a row out of the underlying table instead of moving it, then reselects and expands
-        ' the parent.
+        ' Rows of TIPO "A" hang under a parent row whose id is in their idpadre. This branch moves
+        ' such a row in the underlying table past the next row of the same parent, then reselects
+        ' and expands the parent.
         If dr("TIPO") = "A" Then
             Dim posiciondrmaster As Integer = 0
-            ' The parent's position is counted in ItemsSource order. If no id matches, the count
+            ' The parent's position is counted in the table's row order. If no id matches, the count
             ' ends equal to the number of rows.
-            For Each f In tvDestino.DataControl.ItemsSource
+            For Each f In DirectCast(tvDestino.DataControl.ItemsSource, DataTable).Rows
                 If f("id") = dr("idpadre") Then
                     Exit For
                 End If
@@ -130,9 +131,16 @@ Partial Public Class ucDocumento
             ' ItemsSource must be a DataTable, or this cast throws InvalidCastException.
             Dim dtoriginal As DataTable = DirectCast(tvDestino.DataControl.ItemsSource, DataTable)
 
-            dtoriginal.Rows.RemoveAt(tvDestino.DataControl.CurrentItemIndex)
+            ' The parent is read before the move, which may shift its index.
             Dim drmaster As DataRow = dtoriginal.Rows.Item(posiciondrmaster)
-            tvDestino.DataControl.SelectItem(posiciondrmaster)
+            Dim drsiguiente As DataRow = dtoriginal.Rows.Cast(Of DataRow).Skip(dtoriginal.Rows.IndexOf(dr) + 1).FirstOrDefault(Function(r) r("idpadre").Equals(dr("idpadre")))
+            If drsiguiente IsNot Nothing Then
+                Dim drmovida As DataRow = dtoriginal.NewRow
+                drmovida.ItemArray = dr.ItemArray
+                dtoriginal.Rows.Remove(dr)
+                dtoriginal.Rows.InsertAt(drmovida, dtoriginal.Rows.IndexOf(drsiguiente) + 1)
+            End If
+            tvDestino.DataControl.SelectItem(dtoriginal.Rows.IndexOf(drmaster))
             tvDestino.DataControl.RefreshData()
             tvDestino.DataControl.ExpandNode(tvDestino.DataControl.FindRowByValue(drmaster("id")))
         Else
@@ -144,12 +152,13 @@ Partial Public Class ucDocumento
     Private Sub SubeFichero_ItemClick(sender As Object, e As ItemClickEventArgs) Handles btSubeOrden.ItemClick
 
         Dim dr As DataRow = tvDestino.DataControl.GetDataRow(tvDestino.DataControl.CurrentItem)
+        If dr Is Nothing Then Exit Sub
 
-        ' Same handling as in BajaFichero_ItemClick. Rows of TIPO "A" are removed and their parent
-        ' is reselected and expanded rather than moved up.
+        ' Same handling as in BajaFichero_ItemClick. Rows of TIPO "A" move before the previous row
+        ' of the same parent, and their parent is reselected and expanded.
         If dr("TIPO") = "A" Then
             Dim posiciondrmaster As Integer = 0
-            For Each f In tvDestino.DataControl.ItemsSource
+            For Each f In DirectCast(tvDestino.DataControl.ItemsSource, DataTable).Rows
                 If f("id") = dr("idpadre") Then
                     Exit For
                 End If
@@ -158,9 +167,15 @@ Partial Public Class ucDocumento
 
             Dim dtoriginal As DataTable = DirectCast(tvDestino.DataControl.ItemsSource, DataTable)
 
-            dtoriginal.Rows.RemoveAt(tvDestino.DataControl.CurrentItemIndex)
             Dim drmaster As DataRow = dtoriginal.Rows.Item(posiciondrmaster)
-            tvDestino.DataControl.SelectItem(posiciondrmaster)
+            Dim dranterior As DataRow = dtoriginal.Rows.Cast(Of DataRow).Take(dtoriginal.Rows.IndexOf(dr)).LastOrDefault(Function(r) r("idpadre").Equals(dr("idpadre")))
+            If dranterior IsNot Nothing Then
+                Dim drmovida As DataRow = dtoriginal.NewRow
+                drmovida.ItemArray = dr.ItemArray
+                dtoriginal.Rows.Remove(dr)
+                dtoriginal.Rows.InsertAt(drmovida, dtoriginal.Rows.IndexOf(dranterior))
+            End If
+            tvDestino.DataControl.SelectItem(dtoriginal.Rows.IndexOf(drmaster))
             tvDestino.DataControl.RefreshData()
             tvDestino.DataControl.ExpandNode(tvDestino.DataControl.FindRowByValue(drmaster("id")))
         Else
@@ -181,8 +196,8 @@ Partial Public Class ucDocumento
     Private Sub VisualizarDocumento(sender As Object, e As System.Windows.Input.ExecutedRoutedEventArgs)
         If tvDestino.DataControl.CurrentNode Is Nothing Then Exit Sub
 
-        Dim rcurrent As DevExpress.Xpf.Grid.RowData = tvDestino.DataControl.CurrentItem
-        Dim drcurrent As DataRow = CType(rcurrent.Row, DataRowView).Row
+        Dim rcurrent As DataRowView = tvDestino.DataControl.CurrentItem
+        Dim drcurrent As DataRow = rcurrent.Row
 
         If TypeOf sender Is PdfViewer Then
             ' Column 1 of the destination row holds the file path. The file must exist before the
@@ -227,11 +242,13 @@ Partial Public Class ucDocumento
     Private Sub Actualizar(sender As Object, e As System.Windows.Input.ExecutedRoutedEventArgs)
         If TypeOf sender Is PdfViewer Then
             Try
-                ' Setting DocumentSource to its own value makes the viewer load the document
-                ' again. Any error during the reload is ignored.
-                DirectCast(sender, PdfViewer).DocumentSource = DirectCast(sender, PdfViewer).DocumentSource
+                ' The source is cleared and set again so the viewer loads the document again; the
+                ' same value alone raises no change. A failed reload shows VisualizarDocumento's message.
+                Dim Fuente = DirectCast(sender, PdfViewer).DocumentSource
+                DirectCast(sender, PdfViewer).DocumentSource = Nothing
+                DirectCast(sender, PdfViewer).DocumentSource = Fuente
             Catch
-
+                MsgBox("No es posible visualizar el documento seleccionado.", vbOKOnly Or vbInformation, "Información")
             End Try
         End If
     End Sub
@@ -248,7 +265,7 @@ Partial Public Class ucDocumento
             If o.DataControl.CurrentItem IsNot Nothing Then
                 ' Writes the flag on the underlying DataRow, so readers of the table see it as
                 ' well as the grid.
-                DirectCast(o.DataControl.CurrentItem.Row, DataRowView).Row.Item("seleccionado") = True
+                DirectCast(o.DataControl.CurrentItem, DataRowView).Row.Item("seleccionado") = True
             End If
         End If
 
@@ -314,7 +331,8 @@ Partial Public Class ucDocumento
             ' changes the panels without asking.
             Dim ld = MsgBox(SolderelVD.Resources.resSolderel.C_VeriechaDocResrc_001, MsgBoxStyle.YesNo, "Confirmación") 'Se va a proceder a borrar los ficheros que Usted haya aportado, ¿Desea continuar?
 
-            ' On No, the radio buttons are set back so the previous tool stays checked.
+            ' On No, the radio buttons are set back so the previous tool stays checked, and the
+            ' panels are left as they are.
             If ld = MsgBoxResult.No Then
 
                 If rbHerramientaSolderel.IsChecked = True Then
@@ -322,6 +340,7 @@ Partial Public Class ucDocumento
                 Else
                     rbHerramientaSolderel.IsChecked = True
                 End If
+                Exit Sub
 
             ElseIf ld = MsgBoxResult.Yes Then
 
@@ -358,7 +377,8 @@ Partial Public Class ucDocumento
         If _frmCARGADO = True Then
             Dim ld = MsgBox(SolderelVD.Resources.resSolderel.C_VeriechaDocResrc_001, MsgBoxStyle.YesNo, "Confirmación") 'Se va a proceder a borrar los ficheros que Usted haya aportado, ¿Desea continuar?
 
-            ' On No, the radio buttons are set back so the previous tool stays checked.
+            ' On No, the radio buttons are set back so the previous tool stays checked, and the
+            ' panels are left as they are.
             If ld = MsgBoxResult.No Then
 
                 If rbHerramientaExterna.IsChecked = True Then
@@ -366,6 +386,7 @@ Partial Public Class ucDocumento
                 Else
                     rbHerramientaExterna.IsChecked = True
                 End If
+                Exit Sub
 
             ElseIf ld = MsgBoxResult.Yes Then
 

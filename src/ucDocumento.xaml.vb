@@ -98,20 +98,22 @@ Partial Public Class ucDocumento
             ' A second context reads the stored work group, so the edited job's group is compared
             ' with what the database holds now rather than with the copy tracked by bd.
             bdAlternativo = bdCOASVD.Utilidades.NuevaConexion(apCL.dcn.BasesDatos(0), False)
-            If aar.Trabajos.idGrupoTrabajo <> (From x In bdAlternativo.Trabajos Where x.idTrabajo = aar.idTrabajo).First.idGrupoTrabajo Then
-                MensajesError = New System.Collections.Hashtable
-                MensajesError.Add(0, "El grupo de trabajo ha cambiado. No se puede almacenar este documento")
-                Cancelar = True
-                Exit Sub
-            Else
-                'solo se va a almacenar el estructurado
-                Dim ds As New DesgloseDocumento
-                ' Only entries with a file path are serialized, into a new DesgloseDocumento, so
-                ' Estructura itself keeps every entry.
-                ds.Elementos = (From es In Estructura.Elementos Select es Where es.RutaFichero <> "").ToList
+            Using bdAlternativo
+                If aar.Trabajos.idGrupoTrabajo <> (From x In bdAlternativo.Trabajos Where x.idTrabajo = aar.idTrabajo).First.idGrupoTrabajo Then
+                    MensajesError = New System.Collections.Hashtable
+                    MensajesError.Add(0, "El grupo de trabajo ha cambiado. No se puede almacenar este documento")
+                    Cancelar = True
+                    Exit Sub
+                Else
+                    'solo se va a almacenar el estructurado
+                    Dim ds As New DesgloseDocumento
+                    ' Only entries with a file path are serialized, into a new DesgloseDocumento, so
+                    ' Estructura itself keeps every entry.
+                    ds.Elementos = (From es In Estructura.Elementos Select es Where es.RutaFichero <> "").ToList
 
-                aar.Estructura = tsl5.Utilidades.Serializar(ds)
-            End If
+                    aar.Estructura = tsl5.Utilidades.Serializar(ds)
+                End If
+            End Using
         End If
 
     End Sub

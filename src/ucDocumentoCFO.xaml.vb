@@ -190,11 +190,11 @@ Public Class ucDocumentoCFO
             If Not ra.FicherosColegiados.Any AndAlso ra.idEstado = 4 Then ra.idEstado = 2
 
             ' A document with no interveners gets copies of the interveners, collaborators and
-            ' owners of the newest matching document. Each copy is pointed at this document's id.
+            ' owners of the newest other matching document. Each copy points at this document's id.
             If ra.ArqInter.Count = 0 Then
                 ' And binds tighter than Or here. Encargo documents need a non-empty NRL, while
                 ' solicitud de registro documents match with or without one.
-                Dim ListaDocumentos = ra.Trabajos.Documentos.Where(Function(d) d.idTipoDocumento IsNot Nothing AndAlso (d.NRL IsNot Nothing And d.NRL <> "" And d.TiposDocumentos.Codigo.ToLower = "comun.encargo prof." Or d.TiposDocumentos.Codigo.ToLower = "solicitud de registro")).OrderByDescending(Function(x) x.idDocumento).ToList
+                Dim ListaDocumentos = ra.Trabajos.Documentos.Where(Function(d) d.idDocumento <> ra.idDocumento AndAlso d.idTipoDocumento IsNot Nothing AndAlso (d.NRL IsNot Nothing And d.NRL <> "" And d.TiposDocumentos.Codigo.ToLower = "comun.encargo prof." Or d.TiposDocumentos.Codigo.ToLower = "solicitud de registro")).OrderByDescending(Function(x) x.idDocumento).ToList
                 If ListaDocumentos.Count > 0 Then
                     Dim doc = ListaDocumentos.First
                     For Each io As bdCOASVD.ArqInter In doc.ArqInter
@@ -295,9 +295,9 @@ Public Class ucDocumentoCFO
 
 
     Private Sub EliminaFirmas_ItemClick(sender As Object, e As ItemClickEventArgs)
-        ' Last takes the final item of the collection as loaded and throws when there are no sent
-        ' files.
-        Dim fic = ra.FicherosColegiados.Last
+        ' The latest file is the one with the highest NumeroFichero; Last throws when there are no
+        ' sent files.
+        Dim fic = ra.FicherosColegiados.OrderBy(Function(x) x.NumeroFichero).Last
         fic.idEstado = 47
         fic.BloqueFirma = Nothing
         fic.HashFichBase1 = ""
@@ -309,7 +309,7 @@ Public Class ucDocumentoCFO
             System.IO.File.Delete(RutaFichero)
         End If
         ra.idEstado = 2
-        For Each f In ra.FicherosColegiados.Last.Firmantes
+        For Each f In fic.Firmantes
             f.HaFirmado = False
         Next
         ' The cleared signatures are saved before the file is dropped from the pending sends and
@@ -369,16 +369,17 @@ Public Class ucDocumentoCFO
         ' cached values, so it would never show a change. A difference reloads the control on the
         ' UI dispatcher, and any state but 5 and 6 (sending) stops the polling.
         SyncLock Bloqueo
-            Dim bdt = bdCOASVD.Utilidades.NuevaConexion(bdCOASVD.Utilidades.bdSOLDEREL, False)
-            Dim r1 = (From d In bdt.Documentos Where d.idDocumento = ra.idDocumento).First
-            If r1.idEstado <> ra.idEstado Then
-                disp.Invoke(New Action(AddressOf RecargaDocumento), DispatcherPriority.Send)
-            End If
-            If r1.idEstado = 5 OrElse r1.idEstado = 6 Then
-                'ejecutando envío
-            Else
-                dt.Stop()
-            End If
+            Using bdt = bdCOASVD.Utilidades.NuevaConexion(bdCOASVD.Utilidades.bdSOLDEREL, False)
+                Dim r1 = (From d In bdt.Documentos Where d.idDocumento = ra.idDocumento).First
+                If r1.idEstado <> ra.idEstado Then
+                    disp.Invoke(New Action(AddressOf RecargaDocumento), DispatcherPriority.Send)
+                End If
+                If r1.idEstado = 5 OrElse r1.idEstado = 6 Then
+                    'ejecutando envío
+                Else
+                    dt.Stop()
+                End If
+            End Using
         End SyncLock
     End Sub
 
@@ -718,9 +719,9 @@ Public Class ucDocumentoCFO
                 Case Else
                     Dim frm As New dxwNuevoElementoDesglose
                     If frm.ShowDialog = True Then
-                        ' The next section letter follows the last one, so "C" gives "D". "Z" is
-                        ' the last letter allowed.
-                        Dim c = Chr(Asc(ult) + 1)
+                        ' The next section letter follows the last one, so "C" gives "D", and an
+                        ' empty list starts at "A". "Z" is the last letter allowed.
+                        Dim c = If(ult = "", "A"c, Chr(Asc(ult) + 1))
                         Dim fd As New bdCOASVD.FicheroDocumento
                         With fd
                             .Apartado = c

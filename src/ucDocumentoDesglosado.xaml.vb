@@ -172,11 +172,11 @@ Public Class ucDocumentoDesglosado
             End If
             Dim trb = ra.Trabajos
             ' A document with no interveners gets new copies of the interveners, collaborators and
-            ' properties of the latest registration document of its work. Only documents with a
+            ' properties of the latest other registration document of its work. Only documents with a
             ' non-empty NRL count. The copies are tied to this document's id, and the source rows
             ' stay unchanged.
             If ra.ArqInter.Count = 0 Then
-                Dim ldoc = (From d In ra.Trabajos.Documentos Where d.idTipoDocumento IsNot Nothing AndAlso d.NRL IsNot Nothing AndAlso d.NRL <> "" AndAlso (d.TiposDocumentos.Codigo.ToLower = "comun.encargo prof." Or d.TiposDocumentos.Codigo.ToLower = "solicitud de registro") Order By d.idDocumento Descending).ToList
+                Dim ldoc = (From d In ra.Trabajos.Documentos Where d.idDocumento <> ra.idDocumento AndAlso d.idTipoDocumento IsNot Nothing AndAlso d.NRL IsNot Nothing AndAlso d.NRL <> "" AndAlso (d.TiposDocumentos.Codigo.ToLower = "comun.encargo prof." Or d.TiposDocumentos.Codigo.ToLower = "solicitud de registro") Order By d.idDocumento Descending).ToList
                 If ldoc.Count > 0 Then
                     Dim Doc = ldoc.First
                     For Each Interveniente In Doc.ArqInter
@@ -306,13 +306,13 @@ Public Class ucDocumentoDesglosado
     End Sub
 
     ''' <summary>
-    ''' Removing signatures always acts on the last colegiado file, and Last throws when there is
+    ''' Removing signatures always acts on the highest-numbered colegiado file; Last throws when there is
     ''' none. The file goes to state 47, its signature block and hashes are cleared, its .fir file
     ''' is deleted, the document returns to state 2 and every signer of that file is marked as not
     ''' signed.
     ''' </summary>
     Private Sub EliminaFirmas_ItemClick(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs)
-        Dim fichl As FicherosColegiados = ra.FicherosColegiados.Last
+        Dim fichl As FicherosColegiados = ra.FicherosColegiados.OrderBy(Function(x) x.NumeroFichero).Last
         fichl.idEstado = 47
         fichl.BloqueFirma = Nothing
         fichl.HashFichBase1 = ""
@@ -326,7 +326,7 @@ Public Class ucDocumentoDesglosado
 
         ra.idEstado = 2
 
-        For Each f In ra.FicherosColegiados.Last.Firmantes
+        For Each f In fichl.Firmantes
             f.HaFirmado = False
         Next
 
@@ -390,14 +390,15 @@ Public Class ucDocumentoDesglosado
     ''' </summary>
     Private Sub dt_tick(sender As Object, e As EventArgs)
         SyncLock Bloqueo
-            Dim bda = bdCOASVD.Utilidades.NuevaConexion(bdCOASVD.Utilidades.bdSOLDEREL, False)
-            Dim dta = (From d In bda.Documentos Where d.idDocumento = ra.idDocumento).First
-            If dta.idEstado <> ra.idEstado Then
-                disp.Invoke(AddressOf RecargaDocumento, System.Windows.Threading.DispatcherPriority.Send)
-            End If
-            If dta.idEstado <> 5 AndAlso dta.idEstado <> 6 Then
-                dt.Stop()
-            End If
+            Using bda = bdCOASVD.Utilidades.NuevaConexion(bdCOASVD.Utilidades.bdSOLDEREL, False)
+                Dim dta = (From d In bda.Documentos Where d.idDocumento = ra.idDocumento).First
+                If dta.idEstado <> ra.idEstado Then
+                    disp.Invoke(AddressOf RecargaDocumento, System.Windows.Threading.DispatcherPriority.Send)
+                End If
+                If dta.idEstado <> 5 AndAlso dta.idEstado <> 6 Then
+                    dt.Stop()
+                End If
+            End Using
         End SyncLock
     End Sub
 
