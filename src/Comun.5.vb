@@ -20,7 +20,7 @@ Partial Public Class Comun
             Dim NumeroFichero As Integer = 1
             Dim Contextoc As bdCOASVD.COASVDEntities = Documento.ObtieneContexto
             If Documento.FicherosColegiados.Any Then
-                NumeroFichero = Documento.FicherosColegiados.Last.NumeroFichero
+                NumeroFichero = Documento.FicherosColegiados.OrderBy(Function(x) x.NumeroFichero).Last.NumeroFichero
             End If
 
             Dim NRL As String = ""

@@ -317,7 +317,7 @@ Partial Public Class EnlacePKI
             ' Files are named by NRL plus a three-digit file number, with the last file's number
             ' or 1 when there are none. For example, number 5 gives "<NRL>_005.pdf" and
             ' "<NRL>_005_DA.pdf".
-            UltimoNumFich = Documento.FicherosColegiados.Last.NumeroFichero
+            UltimoNumFich = Documento.FicherosColegiados.OrderBy(Function(x) x.NumeroFichero).Last.NumeroFichero
           End If
           Dim IdDocumento As String = Documento.idDocumento.ToString
           Dim NRLF As String = Documento.NRL & "_" & UltimoNumFich.ToString.PadLeft(3, "0"c)

@@ -90,7 +90,7 @@ Public Class Envios
             ' Last throws if a document has no files, and the outer Try logs that to Enviar.log.
             Dim docs As List(Of Documentos) = cn1.Documentos.Where(Function(x) x.idEstado = Estados.EstadosDocumento.Firmado And x.ArqInter.Any(Function(y) y.Colegiados.NIF = Comun.NIFColegiado)).ToList
             For Each d In docs
-                Dim FichTrans = d.FicherosColegiados.Last
+                Dim FichTrans = d.FicherosColegiados.OrderBy(Function(x) x.NumeroFichero).Last
                 FichTrans.idEstado = Estados.EstadosFicheros.ComunicadoColegio
                 d.idEstado = Estados.EstadosDocumento.ComunicadoColegio
                 ' A file already in the list is resumed rather than added again. Otherwise a new

@@ -97,7 +97,7 @@ Partial Public Class ucComEncargo
                 ' With an NRL and colegiado files, the name is the NRL plus the last file number
                 ' padded to three digits, e.g. NRL "X" and file 7 give X_007.pdf. The id-named
                 ' file is still deleted first.
-                Dim NRLFich As String = curDoc.NRL & "_" & curDoc.FicherosColegiados.Last.NumeroFichero.ToString.PadLeft(3, "0")
+                Dim NRLFich As String = curDoc.NRL & "_" & curDoc.FicherosColegiados.OrderBy(Function(x) x.NumeroFichero).Last.NumeroFichero.ToString.PadLeft(3, "0")
                 sFich = Comun.cap.RutaDatos & "DOCUMENTOS_COLEGIADOS\" & NRLFich & ".pdf"
                 ' Retries the delete for as long as the user answers Yes. No throws an ERROR_COMUN
                 ' exception, which callers show without logging it as unhandled.

@@ -248,8 +248,8 @@ Partial Public Class ucComEncargo
                 Throw New Exception("Aún no se ha firmado el documento")
             End If
 
-            ' Takes the last file in collection order, and its signers are the ones reset below.
-            Dim fichero = ra.FicherosColegiados.Last
+            ' Takes the file with the highest NumeroFichero, and its signers are the ones reset below.
+            Dim fichero = ra.FicherosColegiados.OrderBy(Function(x) x.NumeroFichero).Last
             fichero.idEstado = 47
             fichero.BloqueFirma = Nothing
             fichero.HashFichBase1 = ""
@@ -266,7 +266,7 @@ Partial Public Class ucComEncargo
             ' Returns the document to state 2, where Save and remove-signatures are both enabled.
             ra.idEstado = 2
 
-            For Each ff In ra.FicherosColegiados.Last.Firmantes
+            For Each ff In fichero.Firmantes
                 ff.HaFirmado = False
             Next
 

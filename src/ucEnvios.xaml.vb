@@ -264,7 +264,7 @@ Public Class ucEnvios
                     Dim d = bd.Documentos.First(Function(x) x.NRL = ft.NRL)
                     d.idEstado = EstadosDocumentos.NuevoEnvio
                     ' The last FicherosColegiados entry is taken as the current submission.
-                    d.FicherosColegiados.Last.idEstado = EstadosFicherosColegiados.PendienteEnvio
+                    d.FicherosColegiados.OrderBy(Function(x) x.NumeroFichero).Last.idEstado = EstadosFicherosColegiados.PendienteEnvio
                     ft.Estado = EstadoEnvio.Pendiente
                     ' Changes are saved one file at a time. A failure later in the loop does not
                     ' undo files already saved.
@@ -305,7 +305,7 @@ Public Class ucEnvios
                         'Cancelamos el envio
                         If doc IsNot Nothing Then
                             doc.idEstado = EstadosDocumentos.NuevoEnvio
-                            doc.FicherosColegiados.Last.idEstado = EstadosFicherosColegiados.RegistroCancelado
+                            doc.FicherosColegiados.OrderBy(Function(x) x.NumeroFichero).Last.idEstado = EstadosFicherosColegiados.RegistroCancelado
                             bd.SaveChanges()
                         End If
                         ft.Estado = EstadoEnvio.Confirmacion_Pendiente

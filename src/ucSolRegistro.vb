@@ -28,7 +28,7 @@ Partial Public Class ucSolRegistro
        sr.FicherosColegiados.Count > 0 Then
       ' With an NRL and at least one file, the PDF is named after the last file, for example
       ' NRL_007.pdf. A failed delete stops here as the one above does.
-      Dim NombreFich As String = sr.NRL & "_" & sr.FicherosColegiados.Last.NumeroFichero.ToString.PadLeft(3, "0"c)
+      Dim NombreFich As String = sr.NRL & "_" & sr.FicherosColegiados.OrderBy(Function(x) x.NumeroFichero).Last.NumeroFichero.ToString.PadLeft(3, "0"c)
       ruta = Comun.cap.RutaDatos & "DOCUMENTOS_COLEGIADOS\" & NombreFich & ".pdf"
       Try
         'Elimina el archivo si existe

@@ -721,8 +721,8 @@ Partial Public Class ucSolRegistro
 
   Private Sub EliminaFirmas_ItemClick(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs)
     Dim sr As Documentos = apCL.DataContext
-    ' Works on the last file in collection order.
-    Dim fc = sr.FicherosColegiados.Last
+    ' Works on the file with the highest NumeroFichero.
+    Dim fc = sr.FicherosColegiados.OrderBy(Function(x) x.NumeroFichero).Last
     fc.idEstado = 47
     fc.BloqueFirma = Nothing
     ' Empty hashes let Firmar_Click regenerate the PDF when the file is absent.
@@ -736,7 +736,7 @@ Partial Public Class ucSolRegistro
     'Actualiza el estado del trabajo a "Falta de firma colegiada"
     sr.idEstado = 2
     'Elimina los estados de los firmantes
-    For Each f In sr.FicherosColegiados.Last.Firmantes
+    For Each f In fc.Firmantes
       ' Every signer of that file goes back to unsigned.
       f.HaFirmado = False
     Next
