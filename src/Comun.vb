@@ -31,17 +31,15 @@ Partial Public Class Comun
                                Where doc.idDocumento = idDocumento
                                Select doc.Trabajos
                                ).First
-                ' This local hides the shared idColegiado field and is only the loop index. The
-                ' shared field is not changed here.
-                Dim idColegiado As Integer
+                Dim Indice As Integer
                 Dim i = 0
                 ' Each page of the form holds three architects. Page 2 with 5 architects gives Ini
                 ' = 4 and Fin = Min(6, 5) = 5. If the page starts past the list, Ini > Fin and the
                 ' loop does not run.
                 Dim Ini = 1 + (PaginaActual - 1) * 3
                 Dim Fin = Math.Min(3 + (PaginaActual - 1) * 3, ais.Count)
-                For idColegiado = Ini To Fin
-                    Dim Col = ais(idColegiado - 1).Colegiados
+                For Indice = Ini To Fin
+                    Dim Col = ais(Indice - 1).Colegiados
                     Dim COA = If(Col.ColegioResidencia Is Nothing, "", Col.ColegioResidencia.Descripcion)
                     i += 1
                     Campos.Add("Coleg" & Trim(Str(i)), Col.Nombre & " " & Col.Apellidos)
@@ -50,13 +48,13 @@ Partial Public Class Comun
                     ' Only the first architect linked to a company fills the Coleg4 slots.
                     ' Hashtable.Add throws on a duplicate key, so the Contains check is what lets
                     ' later company architects pass.
-                    If ais(idColegiado - 1).Sociedades IsNot Nothing _
+                    If ais(Indice - 1).Sociedades IsNot Nothing _
                             AndAlso Not Campos.Contains("Coleg4Num") Then
-                        Campos.Add("Coleg4Num", ais(idColegiado - 1).Sociedades.NumeroRegistro.ToString)
-                        Campos.Add("Coleg4", ais(idColegiado - 1).Sociedades.RazonSocial)
+                        Campos.Add("Coleg4Num", ais(Indice - 1).Sociedades.NumeroRegistro.ToString)
+                        Campos.Add("Coleg4", ais(Indice - 1).Sociedades.RazonSocial)
                         Dim Colegio = ""
-                        If ais(idColegiado - 1).Sociedades.Enumeraciones1 IsNot Nothing Then
-                            Colegio = ais(idColegiado - 1).Sociedades.Enumeraciones1.Descripcion
+                        If ais(Indice - 1).Sociedades.Enumeraciones1 IsNot Nothing Then
+                            Colegio = ais(Indice - 1).Sociedades.Enumeraciones1.Descripcion
                         End If
                         Campos.Add("Coleg4COA", Colegio)
                     End If
@@ -76,8 +74,8 @@ Partial Public Class Comun
                 Dim Ini2 = 1 + (PaginaActual - 1) * 2
                 Dim Fin2 = Math.Min(2 + (PaginaActual - 1) * 2, Propiedades.Count)
 
-                For idColegiado = Ini2 To Fin2
-                    Dim Prop = Propiedades(idColegiado - 1)
+                For Indice = Ini2 To Fin2
+                    Dim Prop = Propiedades(Indice - 1)
                     i += 1
                     Dim id As String
                     If i = 1 Then id = ""
