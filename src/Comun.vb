@@ -118,7 +118,7 @@ Partial Public Class Comun
             ' A file with no id above zero does nothing.
             If fc.idFicheroColegiado > 0 Then
                 Dim Fichero As String
-                Dim FirmaOmentante As String
+                Dim FicheroFirmado As String
                 Dim Aviso = True
                 Dim r As String
                 If fc.Documentos.NRL.NothingAVacio = "" Then
@@ -148,12 +148,12 @@ Partial Public Class Comun
                             Throw New TSException("El documento actual no dispone de documentación adjunta", "PROCESO_CANCELADO.NO_DISPONE_DOCUMENTACION_ADJUNTA", Nothing)
                         End If
 
-                        FirmaOmentante = r & ".fir"
+                        FicheroFirmado = r & ".fir"
                         ' Aviso stays True on this branch, so Fichero is opened right after this
                         ' call. The flag is False except for ProyectoBasico and
                         ' EstudioDeSeguridadYSalud.
-                        If IO.File.Exists(FirmaOmentante) Then
-                            EnlacePKI.ExtraeContenidoDeFicheroFir(FirmaOmentante, (fc.Documentos.TiposDocumentos.Clase <> TiposDocumentos.ClaseTipoDocumentoEnum.ProyectoBasico) _
+                        If IO.File.Exists(FicheroFirmado) Then
+                            EnlacePKI.ExtraeContenidoDeFicheroFir(FicheroFirmado, (fc.Documentos.TiposDocumentos.Clase <> TiposDocumentos.ClaseTipoDocumentoEnum.ProyectoBasico) _
                                                                                                     AndAlso (fc.Documentos.TiposDocumentos.Clase <> TiposDocumentos.ClaseTipoDocumentoEnum.EstudioDeSeguridadYSalud _
                                                                                                     ))
                         Else
