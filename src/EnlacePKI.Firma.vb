@@ -215,7 +215,7 @@ Partial Public Class EnlacePKI
             Firmante.FicherosColegiados.HashFichBase1 = CalcularHashSHA1(rutaPDF)
 
             ' True while a signer other than the current one still lacks a signature, as FaltaFirmar reports.
-            Dim EsUltimaFirma As Boolean = Firmante.FicherosColegiados.Firmantes.Where(Function(x) x IsNot Firmante AndAlso x.FaltaFirmar()).Count > 0
+            Dim FaltanFirmantes As Boolean = Firmante.FicherosColegiados.Firmantes.Where(Function(x) x IsNot Firmante AndAlso x.FaltaFirmar()).Count > 0
 
             ' *** Firmando el paquete a firmar
             Dim rutaZip As String = Comun.cap.RutaDatos & "DOCUMENTOS_COLEGIADOS\" & NombreCAE & ".zip"
@@ -274,9 +274,9 @@ Partial Public Class EnlacePKI
 
             End If
 
-            ' The states are chosen from EsUltimaFirma: 50/4 when it is False, 62/3 when it is
+            ' The states are chosen from FaltanFirmantes: 50/4 when it is False, 62/3 when it is
             ' True.
-            If Not EsUltimaFirma Then
+            If Not FaltanFirmantes Then
                 Firmante.FicherosColegiados.idEstado = 50
                 Documento.idEstado = 4
             Else
