@@ -149,31 +149,31 @@ Partial Public Class EnlacePKI
 
     Public Shared Sub ExtraeContenidoDeFicheroAr(FicheroFirmado As String)
         Dim FicheroDestino As String = Path.ChangeExtension(FicheroFirmado, "pdf")
-        Dim Fff As PKI_SOLDEREL.InfoFichFirmado = PKI_SOLDEREL.LeerFichFirmado(FicheroFirmado,
+        Dim Info As PKI_SOLDEREL.InfoFichFirmado = PKI_SOLDEREL.LeerFichFirmado(FicheroFirmado,
                                                                 EnlacePKI.dv(PKI_SOLDEREL.PoliticasCertEnum.ARQUITECTO, bdCOASVD.Utilidades.AhoraSqlServer(Nothing), True),
                                                                 FicheroDestino)
     End Sub
 
     Public Shared Sub ExtraeContenidoDeFicheroAvr(FicheroFirmado As String)
         Dim FicheroDestino As String = Path.ChangeExtension(FicheroFirmado, "pdf")
-        Dim Fff As PKI_SOLDEREL.InfoFichFirmado = PKI_SOLDEREL.LeerFichFirmado(FicheroFirmado,
+        Dim Info As PKI_SOLDEREL.InfoFichFirmado = PKI_SOLDEREL.LeerFichFirmado(FicheroFirmado,
                                                                 EnlacePKI.dv(PKI_SOLDEREL.PoliticasCertEnum.FIR_ADMON_USO, bdCOASVD.Utilidades.AhoraSqlServer(Nothing), True),
                                                                 FicheroDestino)
     End Sub
 
     Public Shared Function ExtraeContenidoDeFicheroFir(FicheroFirmado As String, Optional ExtraerFicherosDelZip As Boolean = True) As String
-        Dim Fff As PKI_SOLDEREL.InfoFichFirmado = Nothing
+        Dim Info As PKI_SOLDEREL.InfoFichFirmado = Nothing
         Dim FicheroDestino As String = Path.ChangeExtension(FicheroFirmado, "zip")
         If Path.GetFileName(FicheroFirmado).StartsWith("0000") Then
             'Si es fichero a borrar no firmado.
             System.IO.File.Copy(FicheroFirmado, FicheroDestino)
         Else
-            Fff = PKI_SOLDEREL.LeerFichFirmadoSinValidarFirmas(FicheroFirmado, FicheroDestino, Nothing, Nothing, True)
+            Info = PKI_SOLDEREL.LeerFichFirmadoSinValidarFirmas(FicheroFirmado, FicheroDestino, Nothing, Nothing, True)
         End If
         If ExtraerFicherosDelZip OrElse Path.GetFileName(FicheroFirmado).StartsWith("0000") OrElse
-           Not Fff.TipoFichBase.StartsWith("REGISTRO_ADMON_INTERTERRITORIALIDAD_") AndAlso
-           Not Fff.TipoFichBase.StartsWith("VISADO_ADMON_INTERTERRITORIAL") AndAlso
-           Not Fff.TipoFichBase.StartsWith("SOLICITUD_ADHESION_GMU") Then
+           Not Info.TipoFichBase.StartsWith("REGISTRO_ADMON_INTERTERRITORIALIDAD_") AndAlso
+           Not Info.TipoFichBase.StartsWith("VISADO_ADMON_INTERTERRITORIAL") AndAlso
+           Not Info.TipoFichBase.StartsWith("SOLICITUD_ADHESION_GMU") Then
             Dim Rta As String
             Dim extensiones As String = ".pdf"
             Dim Archiver As New ZipForge()
