@@ -62,7 +62,7 @@ Partial Public Class Comun
 
             Dim dctit As New Hashtable
 
-            Dim i, c As Integer, acb As String
+            Dim i, c As Integer, Colegio As String
 
 
             Dim bd As bdCOASVD.COASVDEntities
@@ -81,11 +81,11 @@ Partial Public Class Comun
                 c = c + 1
                 dctit.Add("ArqCol" & Trim(Str(c)), b.Colegiados.Nombre & " " & b.Colegiados.Apellidos)
                 dctit.Add("NumCol" & Trim(Str(c)), b.Colegiados.NumeroColegiado)
-                acb = ""
+                Colegio = ""
                 If b.Colegiados.ColegioResidencia Is Nothing = False Then
-                    acb = b.Colegiados.ColegioResidencia.Descripcion
+                    Colegio = b.Colegiados.ColegioResidencia.Descripcion
                 End If
-                dctit.Add("ArqCol" & Trim(Str(c)) & "COA", acb)
+                dctit.Add("ArqCol" & Trim(Str(c)) & "COA", Colegio)
                 ' A participation text containing "%" is written as "SF" rather than as the
                 ' value. An empty one leaves the field unset.
                 If b.PorcentajeIntervencion.NothingAVacio.Contains("%") Then
@@ -137,12 +137,12 @@ Partial Public Class Comun
                         dctit.Add("SocProy", b.Sociedades.RazonSocial)
                     End If
                     'UNA solo para el ultimo colegiado
-                    Dim acs As String = ""
+                    Dim ColegioSociedad As String = ""
                     If b.Sociedades.Enumeraciones1 Is Nothing = False Then
-                        acs = b.Sociedades.Enumeraciones1.Descripcion
+                        ColegioSociedad = b.Sociedades.Enumeraciones1.Descripcion
                     End If
                     If dctit.Contains("ArqCol4COA") = False Then
-                        dctit.Add("ArqCol4COA", acs)
+                        dctit.Add("ArqCol4COA", ColegioSociedad)
                     End If
 
                 End If
@@ -176,9 +176,9 @@ Partial Public Class Comun
             dctit.Add("DatProyNom", Doc.NombreProyectistaYODirector.NothingAVacio & ". " & _
                       Doc.TitulacionProyectistaYODirector.NothingAVacio)
             dctit.Add("DatProyTrab", Doc.DescripcionTrabajoProyectistaYODirector.NothingAVacio)
-            Dim acd As String = If(Doc.Trabajos.Enumeraciones3 Is Nothing, "", Doc.Trabajos.Enumeraciones3.Descripcion)
+            Dim TipoVia As String = If(Doc.Trabajos.Enumeraciones3 Is Nothing, "", Doc.Trabajos.Enumeraciones3.Descripcion)
             ' Trim drops the leading space when there is no street type.
-            dctit.Add("TrabEmplaza", Trim(acd & " " & Doc.Trabajos.Domicilio))
+            dctit.Add("TrabEmplaza", Trim(TipoVia & " " & Doc.Trabajos.Domicilio))
             dctit.Add("TrabCodPos", Doc.Trabajos.CodigoPostal.ToString)
             dctit.Add("TrabPoblac", Doc.Trabajos.Municipios.Nombre)
             dctit.Add("TrabProvin", Doc.Trabajos.Municipios.Provincias.Nombre)
@@ -213,17 +213,17 @@ Partial Public Class Comun
             End If
 
             'Texto costes PEM y honos
-            Dim acp As String = ""
+            Dim TextoCostes As String = ""
             ' Example: 60 and 40 give "60% a cargo del/los Arquitecto/s y 40% a cargo del/los
             ' promotor/es". When both are zero the field is empty.
             If Doc.CosteArquitecto > 0 Then
-                acp &= Doc.CosteArquitecto.ToString & "% a cargo del/los Arquitecto/s"
-                If Doc.CostePromotor > 0 Then acp &= " y "
+                TextoCostes &= Doc.CosteArquitecto.ToString & "% a cargo del/los Arquitecto/s"
+                If Doc.CostePromotor > 0 Then TextoCostes &= " y "
             End If
             If Doc.CostePromotor > 0 Then
-                acp &= Doc.CostePromotor.ToString & "% a cargo del/los promotor/es"
+                TextoCostes &= Doc.CostePromotor.ToString & "% a cargo del/los promotor/es"
             End If
-            dctit.Add("ConPreSer1", acp)
+            dctit.Add("ConPreSer1", TextoCostes)
 
 
             ' The total doubles when a request file is also written, since both forms end up
@@ -237,8 +237,8 @@ Partial Public Class Comun
             dctit.Add("Mes", Fecha_Firma.MesCastellano)
             dctit.Add("Año", Fecha_Firma.Year.ToString)
 
-            Dim acj As String = ""
-            If Doc.Trabajos.ServicioInterterritorial = True Then acj = "_INTER"
+            Dim SufijoInter As String = ""
+            If Doc.Trabajos.ServicioInterterritorial = True Then SufijoInter = "_INTER"
             ' Interterritorial jobs use the _INTER templates for both forms. Every other job
             ' uses the standard ones.
             If Doc.Trabajos.ServicioInterterritorial = True Then
