@@ -61,7 +61,7 @@ Partial Public Class Comun
                 Next
 
                 Campos.Add("Descrip", Trabajo.ClaseTrabajo.ToString)
-                If Trabajo.EntidadConvocante.NothingAVacio <> "" Then Campos.Add("EntidadConvocante", Trabajo.EntidadConvocante.ToString)
+                If Trabajo.EntidadConvocante.NothingAVacio <> "" Then Campos.Add("EntidadConvocante", Trabajo.EntidadConvocante)
                 Campos.Add("Empla", If(Trabajo.Enumeraciones3 Is Nothing, "", Trabajo.Enumeraciones3.Descripcion.ToString & " ") & Trabajo.Domicilio.NothingAVacio)
                 Campos.Add("CP", Trabajo.CodigoPostal.NothingAVacio)
                 Campos.Add("Poblac", If(Trabajo.Municipios Is Nothing, "", Trabajo.Municipios.Nombre))

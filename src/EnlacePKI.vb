@@ -63,8 +63,8 @@ Partial Public Class EnlacePKI
             Else
                 ' This branch needs a comma in codigo ("surname, name"), or index 1 throws. Any
                 ' text after a second comma is dropped.
-                reg.Nombre = codigo.Split(","c)(1).ToString.Trim
-                reg.Apellidos = codigo.Split(","c)(0).ToString.Trim
+                reg.Nombre = codigo.Split(","c)(1).Trim
+                reg.Apellidos = codigo.Split(","c)(0).Trim
             End If
             reg.Codigo = "CLG-" & hex_cn
             reg.CodigoPersonal = DC.NumPersonal
