@@ -184,8 +184,7 @@ Partial Public Class Comun
         daBindingLibre.MaxReceivedMessageSize = 2097152
 
         Dim endpointLibre As New EndpointAddress(EndPoint)
-        Dim clientelibre = New ServicioWCFSolderelExterno.WCFSolderelExternoClient(daBindingLibre, endpointLibre)
-        Return clientelibre
+        Return New ServicioWCFSolderelExterno.WCFSolderelExternoClient(daBindingLibre, endpointLibre)
 
     End Function
 

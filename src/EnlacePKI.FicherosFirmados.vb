@@ -174,7 +174,6 @@ Partial Public Class EnlacePKI
            Not Info.TipoFichBase.StartsWith("REGISTRO_ADMON_INTERTERRITORIALIDAD_") AndAlso
            Not Info.TipoFichBase.StartsWith("VISADO_ADMON_INTERTERRITORIAL") AndAlso
            Not Info.TipoFichBase.StartsWith("SOLICITUD_ADHESION_GMU") Then
-            Dim Rta As String
             Dim extensiones As String = ".pdf"
             Dim Archiver As New ZipForge()
             Archiver.FileName = FicheroDestino
@@ -187,8 +186,7 @@ Partial Public Class EnlacePKI
                 Archiver.Dispose()
                 System.IO.File.Delete(FicheroDestino)
             End Try
-            Rta = IO.Path.ChangeExtension(FicheroDestino, extensiones)
-            Return Rta
+            Return IO.Path.ChangeExtension(FicheroDestino, extensiones)
         Else
             Return FicheroDestino
         End If

@@ -366,9 +366,8 @@ Public Class Recepcion
                     End If
 
                 Catch ex As Exception
-                    Dim eError = ex
                     fich.Estado = EstadoRecepcion.ERROR_EN_LA_RECEPCION
-                    fich.DescripcionError = eError.Message
+                    fich.DescripcionError = ex.Message
                 End Try
                 If fich.Estado = EstadoRecepcion.RECIBIDO Then
                     ' File.Move fails when the target exists, so any earlier copy is deleted
@@ -407,7 +406,6 @@ Public Class Recepcion
             Await Cliente.Disconnect()
 
         Catch ex As Exception
-            Dim exE = ex
             Try
                 Cliente.Disconnect()
             Catch ex2 As Exception
@@ -418,7 +416,7 @@ Public Class Recepcion
             ' error count.
             If Descarga Is Nothing OrElse Not Descarga.IsCanceled Then
                 fich.Estado = EstadoRecepcion.ERROR_EN_LA_RECEPCION
-                fich.DescripcionError = exE.Message
+                fich.DescripcionError = ex.Message
                 fich.NumerosErrores += 1
                 If fich.NumerosErrores >= 10 Then
                     fich.Reiniciar = True
