@@ -24,9 +24,9 @@ Partial Public Class Comun
             ' Only the newest notice by idDocumento is checked, so an older notice in state 7, 9
             ' or 12 does not count if a later one is in another state.
             With lstComOE.OrderByDescending(Function(x) x.idDocumento).First
-                If Not (.idEstado = 7 OrElse
-              .idEstado = 9 OrElse
-              .idEstado = 12) Then
+                If Not (.idEstado = Estados.EstadosDocumento.Aprobado OrElse
+              .idEstado = Estados.EstadosDocumento.ConformeSinLegalizacion OrElse
+              .idEstado = Estados.EstadosDocumento.ConformeLegalizado) Then
                     Throw New TSException("Antes de generar un documento con solicitud de visado urgente, debe rellenar completamente una comunicación de encargo, firmarla y enviarla", "ADVERTENCIA.SOLICITUD_URGENTE", Nothing)
                 End If
             End With

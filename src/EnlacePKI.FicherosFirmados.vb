@@ -84,7 +84,7 @@ Partial Public Class EnlacePKI
                 Documento.idEstado = 3
             Else
                 Firmante.FicherosColegiados.idEstado = 50
-                Documento.idEstado = 4
+                Documento.idEstado = Estados.EstadosDocumento.Firmado
             End If
             Firmante.HaFirmado = True
             If Not DXSplashScreen.IsActive Then DXSplashScreen.Show(Of SplashScreenJalberen)()

@@ -278,7 +278,7 @@ Partial Public Class EnlacePKI
             ' True.
             If Not FaltanFirmantes Then
                 Firmante.FicherosColegiados.idEstado = 50
-                Documento.idEstado = 4
+                Documento.idEstado = Estados.EstadosDocumento.Firmado
             Else
                 Firmante.FicherosColegiados.idEstado = 62
                 Documento.idEstado = 3

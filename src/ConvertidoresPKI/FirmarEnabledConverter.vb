@@ -25,7 +25,7 @@ Public Class FirmarEnabledConverter
             End If
             If arq.Documentos.idEstado = 3 Then
                 Select Case ultimofichero.idEstado
-                    Case 52
+                    Case Estados.EstadosFicheros.Enviado
                         Return False
                     Case 50, 62
                         Dim firs As IEnumerable(Of Firmantes) = ultimofichero.Firmantes.Where(Function(fir) fir.Colegiados.idColegiado = arq.idColegiado)

@@ -16,8 +16,8 @@ Public Class HaFirmadoConverter
             ' False even for states 47 and 52.
             Dim fir As Firmantes = ultimofichero.Firmantes.Where(Function(f) f.Colegiados.idColegiado = arq.idColegiado).First
 
-            If ultimofichero.idEstado = 52 Then
-                Return Not ultimofichero.Documentos.idEstado = 7
+            If ultimofichero.idEstado = Estados.EstadosFicheros.Enviado Then
+                Return Not ultimofichero.Documentos.idEstado = Estados.EstadosDocumento.Aprobado
             ElseIf ultimofichero.idEstado = 50 Then
                 Return fir.HaFirmado
             ElseIf ultimofichero.idEstado = 47 Then
