@@ -309,7 +309,7 @@ Public Class Envios
 
             ' Progress posts each report to the context that was current when it was built, so
             ' Progreso is updated there.
-            Dim file As New Progress(Of FtpProgress)(Sub(p) FicheroEnv.Progreso = p.Progress)
+            Dim Progreso As New Progress(Of FtpProgress)(Sub(p) FicheroEnv.Progreso = p.Progress)
 
             ' Reiniciar overwrites the remote file and resets the error count. Otherwise
             ' ResumeNoCheck appends to whatever partial file is already on the server, without
@@ -317,9 +317,9 @@ Public Class Envios
             If FicheroEnv.Reiniciar = True Then
                 FicheroEnv.NumerosErrores = 0
                 FicheroEnv.Reiniciar = False
-                ts = client.UploadFile(FicheroEnv.FicheroAEnviar, Path.GetFileName(FicheroEnv.FicheroAEnviar), FtpRemoteExists.Overwrite, False, FtpVerify.None, file, FicheroEnv.Cancelar.Token)
+                ts = client.UploadFile(FicheroEnv.FicheroAEnviar, Path.GetFileName(FicheroEnv.FicheroAEnviar), FtpRemoteExists.Overwrite, False, FtpVerify.None, Progreso, FicheroEnv.Cancelar.Token)
             Else
-                ts = client.UploadFile(FicheroEnv.FicheroAEnviar, Path.GetFileName(FicheroEnv.FicheroAEnviar), FtpRemoteExists.ResumeNoCheck, False, FtpVerify.None, file, FicheroEnv.Cancelar.Token)
+                ts = client.UploadFile(FicheroEnv.FicheroAEnviar, Path.GetFileName(FicheroEnv.FicheroAEnviar), FtpRemoteExists.ResumeNoCheck, False, FtpVerify.None, Progreso, FicheroEnv.Cancelar.Token)
             End If
 
             Await ts
