@@ -298,7 +298,7 @@ Public Class ucTrabajos
     ''' <summary>
     ''' Both Checked and Unchecked reload, because the Recientes state is passed into the query.
     ''' </summary>
-    Private Sub cbIncluirTodos_Checked(sender As Object, e As RoutedEventArgs)
+    Private Sub cbRecientes_Checked(sender As Object, e As RoutedEventArgs)
         EstableceDataContext(Me.DataContext)
     End Sub
 
