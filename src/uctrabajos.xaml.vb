@@ -375,8 +375,8 @@ Public Class ucTrabajos
                     If d.ShowDialog Then
                         TipoDocumento = d.Tipo
 
-                        ' The chosen type's Clase drives the Select below, including the literal
-                        ' Case 10. Cancelling the dialog leaves idTipoDocumento as Nothing, so
+                        ' The chosen type's Clase drives the Select below, including the
+                        ' DocumentoDesglosado case. Cancelling the dialog leaves idTipoDocumento as Nothing, so
                         ' nothing opens.
                         idTipoDocumento = TipoDocumento.Clase
                     End If
@@ -444,7 +444,7 @@ Public Class ucTrabajos
                             Else
                                 DXMessageBox.Show("El trabajo actual ya tiene una solicitud de registro.", "Atención", System.Windows.MessageBoxButton.OK)
                             End If
-                        Case 10
+                        Case TiposDocumentos.ClaseTipoDocumentoEnum.DocumentoDesglosado
                             ' This only warns and does not stop. Execution goes on to the work
                             ' group and town checks even when a pending document of this type
                             ' exists in state 4 or lower, or state 10.
