@@ -350,40 +350,40 @@ Public Class ucTrabajos
             If gcTrabajos.CurrentItem IsNot Nothing Then
                 Dim Trabajo As Trabajos1Aqr = gcTrabajos.CurrentItem
                 Dim _Trabajo = (From x In bd.Trabajos Where x.idTrabajo = Trabajo.idTrabajo).First
-                Dim idTipoDocumento As Integer?
+                Dim ClaseDocumento As Integer?
                 Dim TipoDocumento As TiposDocumentos = Nothing
 
                 If _Trabajo.Enumeraciones.Codigo = "TIPTRA.VISADO" Then
                     'Miramos si ya está la solicitud de visado.
                     If Not _Trabajo.Documentos.Any(Function(x) x.idTipoDocumento IsNot Nothing AndAlso x.TiposDocumentos.Clase = TiposDocumentos.ClaseTipoDocumentoEnum.Visado) Then
-                        ' idTipoDocumento holds a Clase value, not a type id. The Select below
+                        ' ClaseDocumento holds a Clase value, not a type id. The Select below
                         ' switches on document class, while TipoDocumento carries the actual type
                         ' row.
-                        idTipoDocumento = TiposDocumentos.ClaseTipoDocumentoEnum.Visado
+                        ClaseDocumento = TiposDocumentos.ClaseTipoDocumentoEnum.Visado
                         ' First throws if the job's work group has no type with this code.
                         TipoDocumento = (From td In bd.TiposDocumentos Select td Where td.Codigo = "COMUN.ENCARGO PROF." And td.idGrupoTrabajo = _Trabajo.idGrupoTrabajo).First
                     End If
                 Else
                     If Not _Trabajo.Documentos.Any(Function(x) x.idTipoDocumento IsNot Nothing AndAlso x.TiposDocumentos.Clase = TiposDocumentos.ClaseTipoDocumentoEnum.Registro) Then
-                        idTipoDocumento = TiposDocumentos.ClaseTipoDocumentoEnum.Registro
+                        ClaseDocumento = TiposDocumentos.ClaseTipoDocumentoEnum.Registro
                         TipoDocumento = (From td In bd.TiposDocumentos Select td Where td.Codigo = "SOLICITUD DE REGISTRO" And td.idGrupoTrabajo = _Trabajo.idGrupoTrabajo).First
                     End If
                 End If
 
-                If idTipoDocumento Is Nothing Then
+                If ClaseDocumento Is Nothing Then
                     Dim d As New dxwSeleccionarTipoDocumento(bd, _Trabajo.idGrupoTrabajo)
                     If d.ShowDialog Then
                         TipoDocumento = d.Tipo
 
                         ' The chosen type's Clase drives the Select below, including the
-                        ' DocumentoDesglosado case. Cancelling the dialog leaves idTipoDocumento as Nothing, so
+                        ' DocumentoDesglosado case. Cancelling the dialog leaves ClaseDocumento as Nothing, so
                         ' nothing opens.
-                        idTipoDocumento = TipoDocumento.Clase
+                        ClaseDocumento = TipoDocumento.Clase
                     End If
                 End If
 
-                If idTipoDocumento IsNot Nothing Then
-                    Select Case idTipoDocumento
+                If ClaseDocumento IsNot Nothing Then
+                    Select Case ClaseDocumento
                         Case TiposDocumentos.ClaseTipoDocumentoEnum.Visado
                             ' An endorsement commission cannot start without a municipality code
                             ' on the job.
