@@ -358,7 +358,7 @@ Partial Public Class ucTrabajo
         If apCL.Guardar(sender, e, True, True) Then Exit Sub
 
         Dim Abrir As Boolean = False
-        Dim IndicePosicion As Integer? = Nothing
+        Dim ClaseDocumento As Integer? = Nothing
         Dim TrabajoCreadoEnSesion As Boolean = False
         Dim Tipo As bdCOASVD.TiposDocumentos = Nothing
 
@@ -367,29 +367,29 @@ Partial Public Class ucTrabajo
         ' choose.
         If ra.Enumeraciones.Codigo = "TIPTRA.VISADO" Then
             If Not ra.Documentos.Any(Function(x) x.idTipoDocumento IsNot Nothing AndAlso x.TiposDocumentos.Clase = bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum.ComunicacionEncargo) Then
-                ' IndicePosicion holds the ClaseTipoDocumentoEnum value of the chosen type.
-                IndicePosicion = bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum.ComunicacionEncargo
+                ' ClaseDocumento holds the ClaseTipoDocumentoEnum value of the chosen type.
+                ClaseDocumento = bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum.ComunicacionEncargo
                 ' First requires a type with this code for the job's work group, and throws
                 ' otherwise.
                 Tipo = (From td In bd.TiposDocumentos Where td.Codigo = "COMUN.ENCARGO PROF." And td.idGrupoTrabajo = ra.idGrupoTrabajo).First
             End If
         Else
             If Not ra.Documentos.Any(Function(x) x.idTipoDocumento IsNot Nothing AndAlso x.TiposDocumentos.Clase = bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum.SolicitudRegistro) Then
-                IndicePosicion = bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum.SolicitudRegistro
+                ClaseDocumento = bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum.SolicitudRegistro
                 Tipo = (From td In bd.TiposDocumentos Where td.Codigo = "SOLICITUD DE REGISTRO" And td.idGrupoTrabajo = ra.idGrupoTrabajo).First
             End If
         End If
 
-        If Not IndicePosicion.HasValue Then
+        If Not ClaseDocumento.HasValue Then
             Dim Dx As New dxwSeleccionarTipoDocumento(bd, ra.idGrupoTrabajo)
-            ' Cancelling the dialog leaves IndicePosicion empty, so nothing is created.
+            ' Cancelling the dialog leaves ClaseDocumento empty, so nothing is created.
             If Dx.ShowDialog Then
                 Tipo = Dx.Tipo
-                IndicePosicion = Tipo.Clase
+                ClaseDocumento = Tipo.Clase
             End If
         End If
-        If IndicePosicion.HasValue Then
-            Select Case CType(IndicePosicion.Value, bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum)
+        If ClaseDocumento.HasValue Then
+            Select Case CType(ClaseDocumento.Value, bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum)
 
                 Case bdCOASVD.TiposDocumentos.ClaseTipoDocumentoEnum.ComunicacionEncargo
                     ' A comunicación de encargo needs the municipality set.
