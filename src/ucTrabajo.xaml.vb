@@ -495,9 +495,9 @@ Partial Public Class ucTrabajo
                     If ra.Documentos.Any(Function(x) x.idTipoDocumento IsNot Nothing AndAlso x.idTipoDocumento = Tipo.idTipoDocumento AndAlso (x.idEstado <> 1 AndAlso x.idEstado <> 9 AndAlso x.idEstado <> 12 OrElse x.idEstado = 10)) Then
                         DXMessageBox.Show($"Atención, ya existe un {Tipo.Descripcion} pendiente.", "Atención")
                     Else
-                        Dim ConfiguracionGuma As String
+                        Dim ConfiguracionCfo As String
                         ' Same comma-wrapped list check, but against the CFO setting.
-                        ConfiguracionGuma = "," & ((From x As bdCOASVD.Enumeraciones In bd.Enumeraciones Where x.Codigo = "CONF.GTCFO").First.ValorAlfabetico1) & ","
+                        ConfiguracionCfo = "," & ((From x As bdCOASVD.Enumeraciones In bd.Enumeraciones Where x.Codigo = "CONF.GTCFO").First.ValorAlfabetico1) & ","
                         Dim GrupoCfo As bdCOASVD.GruposTrabajo
                         GrupoCfo = Nothing
                         If ra.idGrupoTrabajo Is Nothing Then
@@ -506,7 +506,7 @@ Partial Public Class ucTrabajo
                             GrupoCfo = (From x As bdCOASVD.GruposTrabajo In bd.GruposTrabajo Where x.idGrupoTrabajo = ra.idGrupoTrabajo).FirstOrDefault
                         End If
 
-                        If GrupoCfo IsNot Nothing AndAlso ConfiguracionGuma.Contains("," & GrupoCfo.Codigo & ",") Then
+                        If GrupoCfo IsNot Nothing AndAlso ConfiguracionCfo.Contains("," & GrupoCfo.Codigo & ",") Then
                             ' Checks the most recently created comunicación de encargo. When it
                             ' has ArqInter rows, at least one must carry a DIRECCION DE OBRA
                             ' percentage above 0.
