@@ -382,11 +382,11 @@ Public Class ucEnvios
 #Region "Cargar envios"
     Private FicherosEnviosPendientes As New List(Of FicheroEnvio)
     Private bloqueo As New Object
-    Private Recibiendo As Boolean
+    Private Refrescando As Boolean
 
 
     ''' <summary>
-    ''' Refreshes the grid's copy from FicherosEnvios. Recibiendo skips a call that arrives while
+    ''' Refreshes the grid's copy from FicherosEnvios. Refrescando skips a call that arrives while
     ''' another is still running, because each timer tick queues one more call. The flag is cleared
     ''' after the Try, so an exception does not leave refreshing off for good.
     ''' </summary>
@@ -394,9 +394,9 @@ Public Class ucEnvios
         Dim FichView As List(Of FicheroEnvio)
         Dim Actualiza As Boolean
 
-        If Not Recibiendo Then
+        If Not Refrescando Then
             Try
-                Recibiendo = True
+                Refrescando = True
                 Dim rlEliminar As New List(Of Integer)
 
                 ' A file seen for the first time is copied field by field into the grid's list.
@@ -454,7 +454,7 @@ Public Class ucEnvios
             Catch ex As Exception
                 Debug.WriteLine(ex.Message)
             End Try
-            Recibiendo = False
+            Refrescando = False
         End If
     End Sub
 
