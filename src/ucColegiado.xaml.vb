@@ -100,11 +100,11 @@ Public Class ucColegiado
             Try
                 Dim dc As PKICOAS.PKI_SOLDEREL.DatosCertificado = PKICOAS.PKI_SOLDEREL.ContenedorClavesBinAdatosCertificado(b)
 
-                Dim V1 = ""
-                Dim V2 = ""
+                Dim HexCN = ""
+                Dim NombreSuscriptor = ""
                 Dim cn As String = dc.Titulo
                 Dim npers As String = Nothing
-                DescomponerCNsuscriptor(cn, V2, npers, V1)
+                DescomponerCNsuscriptor(cn, NombreSuscriptor, npers, HexCN)
                 ' A row is created only when none exists for this CIF and CERT_ID, and only when
                 ' the certificate's DocIdentidad equals Dni, so repeated scans add no duplicates.
                 If cra Is Nothing Then
@@ -119,12 +119,12 @@ Public Class ucColegiado
                             ' it is split on the comma: "GARCIA LOPEZ, ANA" gives Apellidos
                             ' "GARCIA LOPEZ" and Nombre "ANA".
                             If InStr("1234567890XxYyZzMmLlKk", Dni.Substring(0, 1)) = 0 Then
-                                .Apellidos = V2
+                                .Apellidos = NombreSuscriptor
                             Else
-                                .Nombre = V2.Split(",")(1).ToString.Trim
-                                .Apellidos = V2.Split(",")(0).ToString.Trim
+                                .Nombre = NombreSuscriptor.Split(",")(1).ToString.Trim
+                                .Apellidos = NombreSuscriptor.Split(",")(0).ToString.Trim
                             End If
-                            .Codigo = "CLG-" & V1
+                            .Codigo = "CLG-" & HexCN
                             .CodigoPersonal = dc.NumPersonal
                             .CIF = Dni
                             .Tipo = "CERTIFICADO"
