@@ -121,8 +121,8 @@ Public Class ucColegiado
                             If InStr("1234567890XxYyZzMmLlKk", Dni.Substring(0, 1)) = 0 Then
                                 .Apellidos = NombreSuscriptor
                             Else
-                                .Nombre = NombreSuscriptor.Split(",")(1).ToString.Trim
-                                .Apellidos = NombreSuscriptor.Split(",")(0).ToString.Trim
+                                .Nombre = NombreSuscriptor.Split(",")(1).Trim
+                                .Apellidos = NombreSuscriptor.Split(",")(0).Trim
                             End If
                             .Codigo = "CLG-" & HexCN
                             .CodigoPersonal = dc.NumPersonal
