@@ -161,8 +161,7 @@ Namespace ExploradorOrigen
                 ' The event fires before the children are read, on every child request for a model
                 ' item; other item types return Nothing without raising it.
                 RaiseEvent HijoSeleccionado(item)
-                Dim x = m.SelectChildren(item)
-                Return x
+                Return m.SelectChildren(item)
             End If
             Return Nothing
         End Function

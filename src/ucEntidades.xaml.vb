@@ -110,12 +110,10 @@ Ini:
                     lEnt3 = lEnt1.Union(lEnt2)
                     lEnt = lEnt3.GroupBy(Function(x) x.idEntidad).Select(Function(x) x.FirstOrDefault).OrderBy(Function(x) x.RazonSocial)
             End Select
-            Dim ll As IOrderedEnumerable(Of Entidades) = lEnt
             ' Regrouping by idEntidad keeps groups in order of first appearance, so the
             ' RazonSocial order from the query is preserved.
-            Dim gr As List(Of KeyValuePair(Of Integer, IEnumerable(Of Entidades))) = ll.GroupBy(Function(ent) ent.idEntidad, Function(idEntidad, a) New KeyValuePair(Of Integer, IEnumerable(Of Entidades))(idEntidad, a)).ToList()
-            Dim llFin = gr.Select(Function(x) x.Value.First).ToList
-            Return llFin
+            Dim gr As List(Of KeyValuePair(Of Integer, IEnumerable(Of Entidades))) = lEnt.GroupBy(Function(ent) ent.idEntidad, Function(idEntidad, a) New KeyValuePair(Of Integer, IEnumerable(Of Entidades))(idEntidad, a)).ToList()
+            Return gr.Select(Function(x) x.Value.First).ToList
         Catch ex As Exception
             If Not Background Then
                 Throw New Exception(ex.Message, ex)

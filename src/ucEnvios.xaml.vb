@@ -79,15 +79,13 @@ Public Class ucEnvios
     End Function
 
     Public Function ObtienePermisos() As Permisos Implements IApLineas.ObtienePermisos
-        Dim Perm As New Permisos With {
+        Return New Permisos With {
             .Consultar = True,
             .Nuevos = False,
             .Otros = False,
             .Modificar = False,
             .Eliminar = False
         }
-
-        Return Perm
 
     End Function
 

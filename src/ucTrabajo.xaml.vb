@@ -575,8 +575,7 @@ Partial Public Class ucTrabajo
     End Function
 
     Public Sub EstableceOrigenDatosAuxiliares(Optional BackGround As Boolean = False) Implements tsWPF.IApCabLin.EstableceOrigenDatosAuxiliares
-        Dim TipoDomicilio = (From t In bd.Enumeraciones Where t.GruposEnumeraciones.Grupo = "TD").ToList
-        cbTipoDomicilio.ItemsSource = TipoDomicilio
+        cbTipoDomicilio.ItemsSource = (From t In bd.Enumeraciones Where t.GruposEnumeraciones.Grupo = "TD").ToList
     End Sub
 
     ''' <summary>
