@@ -66,7 +66,7 @@ Public Class dxwInicio
 
     End Sub
 
-    Private Sub DXWindow1_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+    Private Sub dxwInicio_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
 
         Try
 
