@@ -67,10 +67,10 @@ Public Class ucColegiados
 
     Private Sub EnlaceColegiado(sender As Object, e As RoutedEventArgs)
         ' Needs a current row. With none, reading idRelacion throws outside any Try.
-        Dim idcol As String = CType(gc.CurrentItem, bdCOASVD.colegiadosrelacionados).idRelacion
+        Dim idRel As String = CType(gc.CurrentItem, bdCOASVD.colegiadosrelacionados).idRelacion
         Dim ApCL As New ucColegiado
         Dim vtna As dxwInicio = CType(Window.GetWindow(Me), dxwInicio)
-        ApCabLin.AbrirUcCL(ApCL, vtna.grupodoc, Nothing, ApLineas.dcfg, ApLineas.dcn, 0, ApLineas.dsc, ApLineas.OtrosParametros, idcol, True, Nothing, New ApCabLin.Diseño(AddressOf Comun.Diseño), New ApCabLin.ErrorNoControlado(AddressOf Comun.ErrorNoControladoApCL))
+        ApCabLin.AbrirUcCL(ApCL, vtna.grupodoc, Nothing, ApLineas.dcfg, ApLineas.dcn, 0, ApLineas.dsc, ApLineas.OtrosParametros, idRel, True, Nothing, New ApCabLin.Diseño(AddressOf Comun.Diseño), New ApCabLin.ErrorNoControlado(AddressOf Comun.ErrorNoControladoApCL))
     End Sub
 
     Public Function ObtieneRejilla() As tsGridControl Implements IApLineas.ObtieneRejilla
@@ -87,18 +87,18 @@ Public Class ucColegiados
     ''' </summary>
     Private Sub ApLineas_Enlazar(Celda As EditGridCellData, Defecto As Boolean) Handles ApLineas.Enlazar
         If Defecto Then
-            Dim idcol As String = CType(gc.CurrentItem, bdCOASVD.colegiadosrelacionados).idRelacion
+            Dim idRel As String = CType(gc.CurrentItem, bdCOASVD.colegiadosrelacionados).idRelacion
             Dim ApCL As New ucColegiado
             Dim vtna As dxwInicio = CType(Window.GetWindow(Me), dxwInicio)
 
-            ApCabLin.AbrirUcCL(ApCL, vtna.grupodoc, Nothing, ApLineas.dcfg, ApLineas.dcn, 0, ApLineas.dsc, ApLineas.OtrosParametros, idcol, True, Nothing, New ApCabLin.Diseño(AddressOf Comun.Diseño), New ApCabLin.ErrorNoControlado(AddressOf Comun.ErrorNoControladoApCL))
+            ApCabLin.AbrirUcCL(ApCL, vtna.grupodoc, Nothing, ApLineas.dcfg, ApLineas.dcn, 0, ApLineas.dsc, ApLineas.OtrosParametros, idRel, True, Nothing, New ApCabLin.Diseño(AddressOf Comun.Diseño), New ApCabLin.ErrorNoControlado(AddressOf Comun.ErrorNoControladoApCL))
         Else
             Select Case Celda.Column.FieldName.ToLower
                 Case "nifcolegiadohijo"
-                    Dim idcol As String = CType(gc.CurrentItem, bdCOASVD.colegiadosrelacionados).idRelacion
+                    Dim idRel As String = CType(gc.CurrentItem, bdCOASVD.colegiadosrelacionados).idRelacion
                     Dim ApCL As New ucColegiado
                     Dim vtna As dxwInicio = CType(Window.GetWindow(Me), dxwInicio)
-                    ApCabLin.AbrirUcCL(ApCL, vtna.grupodoc, Nothing, ApLineas.dcfg, ApLineas.dcn, 0, ApLineas.dsc, ApLineas.OtrosParametros, idcol, True, Nothing, New ApCabLin.Diseño(AddressOf Comun.Diseño), New ApCabLin.ErrorNoControlado(AddressOf Comun.ErrorNoControladoApCL))
+                    ApCabLin.AbrirUcCL(ApCL, vtna.grupodoc, Nothing, ApLineas.dcfg, ApLineas.dcn, 0, ApLineas.dsc, ApLineas.OtrosParametros, idRel, True, Nothing, New ApCabLin.Diseño(AddressOf Comun.Diseño), New ApCabLin.ErrorNoControlado(AddressOf Comun.ErrorNoControladoApCL))
             End Select
         End If
     End Sub
