@@ -281,19 +281,19 @@ Public Class ucEnvios
             SyncLock bloqueo
                 Dim doc As bdCOASVD.Documentos
 
-                Dim FichDetener As List(Of FicheroEnvio)
+                Dim FichCancelar As List(Of FicheroEnvio)
 
                 ' With the select column shown, the checked rows are cancelled. Otherwise only the
                 ' focused row is.
                 If ApLineas.ContenedorL.btSeleccionar.IsChecked Then
-                    FichDetener = FicherosEnvios.Where(Function(f) ApLineas.ElementosSeleccionados.GetIsSelected(f.idFichero)).ToList
+                    FichCancelar = FicherosEnvios.Where(Function(f) ApLineas.ElementosSeleccionados.GetIsSelected(f.idFichero)).ToList
                 Else
-                    FichDetener = FicherosEnvios.Where(Function(f) f.idFichero = DirectCast(gc.CurrentItem, FicheroEnvio).idFichero).ToList
+                    FichCancelar = FicherosEnvios.Where(Function(f) f.idFichero = DirectCast(gc.CurrentItem, FicheroEnvio).idFichero).ToList
                 End If
 
-                If FichDetener.Count = 0 Then Throw New Exception("Marque primero los ficheros que quiere cancelar (Columna Seleccionar)")
+                If FichCancelar.Count = 0 Then Throw New Exception("Marque primero los ficheros que quiere cancelar (Columna Seleccionar)")
 
-                For Each ft In FichDetener
+                For Each ft In FichCancelar
                     ' Files still in Enviando are skipped. Cancelled files return to
                     ' Confirmacion_Pendiente with Reiniciar set, so Iniciar has to confirm them
                     ' again.
