@@ -355,22 +355,22 @@ Public Class ucEnvios
                                                idDocumento, True, Nothing, New ApCabLin.Diseño(AddressOf Diseño), New ApCabLin.ErrorNoControlado(AddressOf ErrorNoControladoApCL))
 
                     Case "solicitud de registro"
-                        Dim ucEncProf As New ucSolRegistro(doc.idTrabajo)
-                        ucEncProf.apclTR = Nothing
+                        Dim ucSolReg As New ucSolRegistro(doc.idTrabajo)
+                        ucSolReg.apclTR = Nothing
 
-                        ApCabLin.AbrirUcCL(ucEncProf, dx.grupodoc, {"Trabajos." & doc.idTrabajo.ToString}, ApLineas.dcfg, ApLineas.dcn, 0, ApLineas.dsc, ApLineas.OtrosParametros,
+                        ApCabLin.AbrirUcCL(ucSolReg, dx.grupodoc, {"Trabajos." & doc.idTrabajo.ToString}, ApLineas.dcfg, ApLineas.dcn, 0, ApLineas.dsc, ApLineas.OtrosParametros,
                                                idDocumento, True, Nothing, New ApCabLin.Diseño(AddressOf Diseño), New ApCabLin.ErrorNoControlado(AddressOf ErrorNoControladoApCL))
 
                     Case "ad.guma"
-                        Dim uccfo As ucDocumentoDesglosado
-                        uccfo = New ucDocumentoDesglosado(doc.idTrabajo, Nothing, doc.idDocumento)
+                        Dim ucDesglosado As ucDocumentoDesglosado
+                        ucDesglosado = New ucDocumentoDesglosado(doc.idTrabajo, Nothing, doc.idDocumento)
 
-                        AbrirApEnPestaña(uccfo, doc.idDocumento, True)
+                        AbrirApEnPestaña(ucDesglosado, doc.idDocumento, True)
 
                     Case Else
-                        Dim ucTRMail As New ucDocumento(doc.idTrabajo, Nothing)
+                        Dim ucDoc As New ucDocumento(doc.idTrabajo, Nothing)
 
-                        ApCabLin.AbrirUcCL(ucTRMail, dx.grupodoc, {"Trabajos." & doc.idTrabajo.ToString}, ApLineas.dcfg, ApLineas.dcn, 0, ApLineas.dsc, ApLineas.OtrosParametros,
+                        ApCabLin.AbrirUcCL(ucDoc, dx.grupodoc, {"Trabajos." & doc.idTrabajo.ToString}, ApLineas.dcfg, ApLineas.dcn, 0, ApLineas.dsc, ApLineas.OtrosParametros,
                                                idDocumento, True, Nothing, New ApCabLin.Diseño(AddressOf Diseño), New ApCabLin.ErrorNoControlado(AddressOf ErrorNoControladoApCL))
                 End Select
         End Select
