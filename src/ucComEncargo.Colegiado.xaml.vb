@@ -16,16 +16,7 @@ End Class
 Friend Class Colegiado
     Property id As Integer
     ''' <summary>
-    ''' Text shown for the member, "Apellidos, Nombre Nº Colegiado: n" (DisplayMember in ucSolRegistro.xaml).
+    ''' Text shown for the member, "Apellidos, Nombre Nº Colegiado: n" (DisplayMember in ucComEncargo.xaml and ucSolRegistro.xaml).
     ''' </summary>
-    Property aqi As String
-    ''' <summary>The same text, under the name ucComEncargo fills and sorts by.</summary>
     Property Nombre As String
-        Get
-            Return aqi
-        End Get
-        Set(value As String)
-            aqi = value
-        End Set
-    End Property
 End Class

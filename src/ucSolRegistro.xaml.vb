@@ -849,7 +849,7 @@ Partial Public Class ucSolRegistro
       Dim colGeneral As New List(Of Colegiado)
       For Each a In sr.ArqInter
         Dim ar As Colegiados = (From x As Colegiados In bd.Colegiados Where x.idColegiado = a.idColegiado).First
-        Dim col As New Colegiado With {.id = ar.idColegiado, .aqi = ar.Apellidos & ", " & ar.Nombre & " Nº Colegiado: " & ar.NumeroColegiado}
+        Dim col As New Colegiado With {.id = ar.idColegiado, .Nombre = ar.Apellidos & ", " & ar.Nombre & " Nº Colegiado: " & ar.NumeroColegiado}
         colGeneral.Add(col)
       Next
 
@@ -860,7 +860,7 @@ Partial Public Class ucSolRegistro
         Try
           Dim col = (From x As Colegiados In bd.Colegiados Where x.NIF = c.NIFColegiadoHijo AndAlso x.FechaBaja.HasValue = False).First
           If colGeneral.Where(Function(x) x.id = col.idColegiado).Count = 0 Then
-            Dim colNn As New Colegiado With {.id = col.idColegiado, .aqi = col.Apellidos & ", " & col.Nombre & " Nº Colegiado: " & col.NumeroColegiado}
+            Dim colNn As New Colegiado With {.id = col.idColegiado, .Nombre = col.Apellidos & ", " & col.Nombre & " Nº Colegiado: " & col.NumeroColegiado}
             colGeneral.Add(colNn)
           End If
 
@@ -870,7 +870,7 @@ Partial Public Class ucSolRegistro
       Next
 
 
-      cbColegiado.ItemsSource = colGeneral.OrderBy(Function(x) x.aqi)
+      cbColegiado.ItemsSource = colGeneral.OrderBy(Function(x) x.Nombre)
 
       'Es para que se seleccione el inicio
       If If(sr.Trabajos.AprobacionAdministrativa, True) Then
