@@ -23,33 +23,33 @@ Partial Public Class ucComEncargo
 
 
     Private Sub tvArqInter_ValidaFila(sender As Object, e As GridRowValidationEventArgs) Handles tvArqInter.ValidateRow
-        Dim amx As ArqInter = e.Row
+        Dim arq As ArqInter = e.Row
 
         ' A row with no intervention type is rejected before the lookup below, which needs its
         ' value.
-        If amx.idTipoIntervencion Is Nothing Then
+        If arq.idTipoIntervencion Is Nothing Then
             e.IsValid = False
             DXMessageBox.Show("El tipo de intervención es obligatorio", "Error")
             Exit Sub
         End If
         ' First throws if no Enumeraciones row has this id.
-        Dim TipoInterv = bd.Enumeraciones.First(Function(x) x.idEnumeracion = amx.idTipoIntervencion.Value)
+        Dim TipoInterv = bd.Enumeraciones.First(Function(x) x.idEnumeracion = arq.idTipoIntervencion.Value)
         If TipoInterv.Codigo = "TI.TRYOTD" Then
-            If amx.NIFSdadTmp.NothingAVacio = "" Then
+            If arq.NIFSdadTmp.NothingAVacio = "" Then
                 e.IsValid = False
                 DXMessageBox.Show("Si interviene como Técnico Redactor o Técnico Director debe especificar la Sociedad Proyectista para la que trabaja", "Error")
                 Exit Sub
             End If
         Else
-            If amx.NIFSdadTmp.NothingAVacio <> "" Then
+            If arq.NIFSdadTmp.NothingAVacio <> "" Then
                 e.IsValid = False
                 DXMessageBox.Show("Rellene el campo de 'Sociedad Proyectista' sólo cuando se intervenga como 'Técnico Redactor o Director'", "Error")
                 Exit Sub
             Else
                 ' For any type other than TI.TRYOTD, the society links are cleared once NIFSdadTmp
                 ' is empty.
-                amx.idSdad = Nothing
-                amx.idSociedad = Nothing
+                arq.idSdad = Nothing
+                arq.idSociedad = Nothing
             End If
         End If
     End Sub
