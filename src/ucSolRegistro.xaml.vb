@@ -139,8 +139,8 @@ Partial Public Class ucSolRegistro
           If nError = 0 Then MensajesError = New Hashtable
           nError += 1
           ' First throws when Comun.idColegiado has no row; the Catch then cancels the save.
-          Dim idCol As Colegiados = (From x As Colegiados In bd.Colegiados Where x.idColegiado = Comun.idColegiado).First
-          MensajesError.Add(nError.ToString, "Es obligatorio que el arquitecto " & idCol.Apellidos & ", " & idCol.Nombre & " participe en el trabajo")
+          Dim col As Colegiados = (From x As Colegiados In bd.Colegiados Where x.idColegiado = Comun.idColegiado).First
+          MensajesError.Add(nError.ToString, "Es obligatorio que el arquitecto " & col.Apellidos & ", " & col.Nombre & " participe en el trabajo")
         End If
 
 
@@ -260,13 +260,13 @@ Partial Public Class ucSolRegistro
 
       If Not apclTR Is Nothing Then apclTR.Refrescar = True
       Dim solR As Documentos = DirectCast(apCL.DataContext, Documentos)
-      Dim idTrab As String = ""
+      Dim idsArq As String = ""
 
       ' The architect set is fingerprinted as ids each followed by "|", in ascending order. For
       ' example, ids 12 and 7 give "7|12|". Shares and societies are not part of it, so changing
       ' only those does not replicate.
-      For Each idCP As ArqInter In solR.ArqInter.OrderBy(Function(x) x.idColegiado)
-        idTrab &= idCP.idColegiado.ToString & "|"
+      For Each arq As ArqInter In solR.ArqInter.OrderBy(Function(x) x.idColegiado)
+        idsArq &= arq.idColegiado.ToString & "|"
       Next
 
       ' The deletes and saves of every target document run in one transaction.
@@ -282,12 +282,12 @@ Partial Public Class ucSolRegistro
                                                                        x.idEstado = 3 Or
                                                                        x.idEstado = 4 Or
                                                                        x.idEstado = 6)).ToList
-          Dim idTrab2 As String = ""
-          For Each idCP As ArqInter In sr.ArqInter.OrderBy(Function(x) x.idColegiado)
-            idTrab2 &= idCP.idColegiado.ToString & "|"
+          Dim idsArq2 As String = ""
+          For Each arq As ArqInter In sr.ArqInter.OrderBy(Function(x) x.idColegiado)
+            idsArq2 &= arq.idColegiado.ToString & "|"
           Next
           ' Replication happens only when the architect sets differ.
-          If idTrab <> idTrab2 Then
+          If idsArq <> idsArq2 Then
             'Actualiza los arquitectos
             bd.ExecuteStoreCommand("DELETE FROM ArqInter WHERE idDocumento={0}", sr.idDocumento)
             bd.ExecuteStoreCommand("DELETE FROM Propiedades WHERE idDocumento={0}", sr.idDocumento)
@@ -697,12 +697,12 @@ Partial Public Class ucSolRegistro
   ''' </summary>
   Private Sub dt_tick(sender As Object, e As EventArgs)
     SyncLock Bloqueo
-      Dim controlTrabajoSeleccionado = DirectCast(apCL.DataContext, Documentos)
+      Dim srPantalla = DirectCast(apCL.DataContext, Documentos)
       ' A new connection on every tick reads the stored state instead of the entity cached in bd.
       Using bdT = bdCOASVD.Utilidades.NuevaConexion(bdCOASVD.Utilidades.bdSOLDEREL, False)
-        Dim encontrado = (From d In bdT.Documentos Where d.idDocumento = controlTrabajoSeleccionado.idDocumento).First
+        Dim encontrado = (From d In bdT.Documentos Where d.idDocumento = srPantalla.idDocumento).First
 
-        If encontrado.idEstado <> controlTrabajoSeleccionado.idEstado Then
+        If encontrado.idEstado <> srPantalla.idEstado Then
           ' Invoke waits for the reload; Send is the highest dispatcher priority.
           disp.Invoke(New Action(AddressOf RecargaDocumento), DispatcherPriority.Send)
         End If
@@ -755,7 +755,7 @@ Partial Public Class ucSolRegistro
   End Sub
 
   Public Sub EstableceOrigenDatosAuxiliares(Optional BackGround As Boolean = False) Implements IApCabLin.EstableceOrigenDatosAuxiliares
-    Dim ProvinciasTodas As IQueryable(Of Entidades) = From e In bd.Entidades
+    Dim EntidadesTodas As IQueryable(Of Entidades) = From e In bd.Entidades
 
     Dim TiposIntervencion As List(Of Enumeraciones) = (From t In bd.Enumeraciones Where t.GruposEnumeraciones.Grupo = "TI").ToList
     Dim TiposAprobacion As List(Of Enumeraciones) = (From t In bd.Enumeraciones Where t.GruposEnumeraciones.Grupo = "TAP").ToList
@@ -768,12 +768,12 @@ Partial Public Class ucSolRegistro
 
     Dim PromotoresHabituales As List(Of Entidades) = (From x In bd.Entidades Where x.Propiedades.Any(Function(y) y.Documentos.ArqInter.Any(Function(z) z.idColegiado = Comun.idColegiado))).ToList
 
-    Dim ProvinciasHabituales As List(Of Entidades) = (From x In bd.Entidades Where x.idColegiadoAlta = Comun.idColegiado AndAlso
+    Dim PromotoresAlta As List(Of Entidades) = (From x In bd.Entidades Where x.idColegiadoAlta = Comun.idColegiado AndAlso
                                                                                    x.EsPromotor).ToList
     ' Combines entities that own properties in documents where the current architect takes part
     ' with promoters that architect registered. Union drops an entity found by both queries,
     ' GroupBy keeps one entity per CIF, and the list is sorted by RazonSocial.
-    cbPropiedades.ItemsSource = PromotoresHabituales.Union(ProvinciasHabituales).GroupBy(Function(x) x.CIF).Select(Function(x) x.FirstOrDefault).OrderBy(Function(x) x.RazonSocial).ToList
+    cbPropiedades.ItemsSource = PromotoresHabituales.Union(PromotoresAlta).GroupBy(Function(x) x.CIF).Select(Function(x) x.FirstOrDefault).OrderBy(Function(x) x.RazonSocial).ToList
 
     Dim TiposDomicilio As List(Of Enumeraciones) = (From t In bd.Enumeraciones Where t.GruposEnumeraciones.Grupo = "TD").ToList
     cbTipoDomicilio.ItemsSource = TiposDomicilio
@@ -818,7 +818,7 @@ Partial Public Class ucSolRegistro
         End If
       End If
 
-      Dim TiposIntervencion = From e In bd.Enumeraciones Where e.GruposEnumeraciones.Grupo = "DOF" And e.ValorAlfabetico1 = sr.Trabajos.GruposTrabajo.Codigo
+      Dim OtrasFases = From e In bd.Enumeraciones Where e.GruposEnumeraciones.Grupo = "DOF" And e.ValorAlfabetico1 = sr.Trabajos.GruposTrabajo.Codigo
 
       apCL.DataContext = sr
       tbEstado.DataContext = sr
@@ -889,7 +889,7 @@ Partial Public Class ucSolRegistro
     Return sr
   End Function
 
-  Private Sub uctrabajo_ValidarControl(sender As Object, e As ValidationEventArgs, ByRef ev As ErrorValidacion, ByRef ValorOriginalCambiado As Object) Handles apCL.ValidarControl
+  Private Sub ucSolRegistro_ValidarControl(sender As Object, e As ValidationEventArgs, ByRef ev As ErrorValidacion, ByRef ValorOriginalCambiado As Object) Handles apCL.ValidarControl
     ' Only layout items with PropiedadesTS take part.
     Dim pts As PropiedadesTS = sender.parent.propiedadests
     If Not pts Is Nothing Then
