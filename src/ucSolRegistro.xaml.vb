@@ -133,9 +133,8 @@ Partial Public Class ucSolRegistro
         MensajesError.Add(nError.ToString, "No hay definido ningún Arquitecto interviniente.")
       Else
         'Debe aparecer el colegiado
-        Dim eEC As Boolean = solR.ArqInter.Any(Function(x) x.Colegiados.NIF = Comun.NIFColegiado)
         ' The architect whose NIF is Comun.NIFColegiado must be one of the ArqInter rows.
-        If Not eEC Then
+        If Not solR.ArqInter.Any(Function(x) x.Colegiados.NIF = Comun.NIFColegiado) Then
           If nError = 0 Then MensajesError = New Hashtable
           nError += 1
           ' First throws when Comun.idColegiado has no row; the Catch then cancels the save.
@@ -916,8 +915,7 @@ Partial Public Class ucSolRegistro
             Select Case municipios.Count
               Case 0
                 Dim w As New dxwAgregarNuevoCodigoPostal(codigoPostal, apCL.dcn.BasesDatos(0), Comun.idColegiado)
-                Dim response = w.ShowDialog
-                If response Then
+                If w.ShowDialog Then
                   'Recargo
                   Dim NuevoCP = (From x As CodigosPostales In bd.CodigosPostales Where x.CodigoPostal = codigoPostal).First
                   grt.Municipios = NuevoCP.Municipios
@@ -930,8 +928,7 @@ Partial Public Class ucSolRegistro
               Case Else
                 '' Hay que habilitar el form para seleccionar el municipio
                 Dim dxw As New dxwMunicipios(bd, codigoPostal)
-                Dim response = dxw.ShowDialog
-                If response Then
+                If dxw.ShowDialog Then
                   grt.Municipios = (From x As Municipios In bd.Municipios Where x.CodigoMunicipio = dxw.CodigoMunicipio).First
                 Else
                   Throw New TSException("El código postal no es correcto", "ERROR_SIMPLE.CODIGOPOSTAL_INCORRECTO", Nothing)
