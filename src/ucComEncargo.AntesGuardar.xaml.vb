@@ -319,7 +319,7 @@ Partial Public Class ucComEncargo
                         porcInt = 0
                         For Each Fase In TotFases
                             If Double.Parse(arq.GetType.GetProperty("Porcentaje" & Fase.CodigoFase).GetValue(arq, Nothing).ToString) > 0 Then
-                                If Not CStr(", " & sFSe & ",").Contains(CStr(", " & Fase.DescripcionAbreviada & ",")) Then
+                                If Not (", " & sFSe & ",").Contains(", " & Fase.DescripcionAbreviada & ",") Then
                                     sFSe &= ", " & Fase.DescripcionAbreviada
                                 End If
                                 If Porc1 = 0 Then
@@ -486,17 +486,17 @@ Partial Public Class ucComEncargo
 
                     ' The commission file with the highest NumeroFichero is the one whose signers
                     ' are compared.
-                    Dim FicheroEncargo As FicherosColegiados = (From f In doc.FicherosColegiados Order By (f).NumeroFichero Descending).FirstOrDefault
+                    Dim FicheroEncargo As FicherosColegiados = (From f In doc.FicherosColegiados Order By f.NumeroFichero Descending).FirstOrDefault
                     If FicheroEncargo Is Nothing = False Then
                         Dim Enc As String = ""
                         ' Both NIF lists are sorted and joined with "|", so order does not matter
                         ' but any added, removed or repeated NIF does. Architects X and Y give
                         ' "X|Y|", a lone signer Y gives "Y|", and the signatures are reset.
-                        For Each a As ArqInter In (From a1 In doc.ArqInter Order By (a1).Colegiados.NIF)
+                        For Each a As ArqInter In (From a1 In doc.ArqInter Order By a1.Colegiados.NIF)
                             Enc = Enc & a.Colegiados.NIF & "|"
                         Next
                         Dim Firm As String = ""
-                        For Each f As Firmantes In (From f1 In FicheroEncargo.Firmantes Order By (f1).Colegiados.NIF)
+                        For Each f As Firmantes In (From f1 In FicheroEncargo.Firmantes Order By f1.Colegiados.NIF)
                             Firm = Firm & f.Colegiados.NIF & "|"
                         Next
                         If Enc <> Firm Then
