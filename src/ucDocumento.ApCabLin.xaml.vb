@@ -150,22 +150,22 @@ Partial Public Class ucDocumento
         Select Case Celda.Column.FieldName.ToLower
             Case "verdocumento"
 
-                Dim ffw As FicherosColegiados = Celda.RowData.Row
+                Dim fic As FicherosColegiados = Celda.RowData.Row
 
-                AbreFicheroColegiado(ffw, False)
+                AbreFicheroColegiado(fic, False)
 
             Case "verdocumentacionadjunta"
-                Dim ffw As FicherosColegiados = Celda.RowData.Row
+                Dim fic As FicherosColegiados = Celda.RowData.Row
 
-                AbreFicheroColegiado(ffw, True)
+                AbreFicheroColegiado(fic, True)
             Case "veracusederecibo"
-                Dim ffw As FicherosColegiados = Celda.RowData.Row
+                Dim fic As FicherosColegiados = Celda.RowData.Row
 
-                AbreAcuseRecibo(ffw)
+                AbreAcuseRecibo(fic)
             Case "veracusevisadorecibido"
-                Dim ffw As FicherosColegio = Celda.RowData.Row
+                Dim fic As FicherosColegio = Celda.RowData.Row
 
-                AbreAcuseVisadoRecibido(ffw)
+                AbreAcuseVisadoRecibido(fic)
             Case "nombrefichero", "guardarunacopia"
                 Dim ff As FicherosColegio = Celda.RowData.Row
                 ' The same handler either opens the file or saves a copy, depending on which

@@ -157,11 +157,11 @@ Partial Class ucDocumento
 
                             ndoc.ArqInter.Add(nArqInter)
                         Next
-                        For Each colabxx As bdCOASVD.Colaboradores In docOld.Colaboradores
+                        For Each colaborador As bdCOASVD.Colaboradores In docOld.Colaboradores
                             Dim ncol As New bdCOASVD.Colaboradores
-                            ncol.DescripcionTrabajo = colabxx.DescripcionTrabajo
+                            ncol.DescripcionTrabajo = colaborador.DescripcionTrabajo
                             ncol.idDocumento = ndoc.idDocumento
-                            ncol.idEntidad = colabxx.idEntidad
+                            ncol.idEntidad = colaborador.idEntidad
                             ndoc.Colaboradores.Add(ncol)
                         Next
                         'Se mantienen las propiedades

@@ -404,10 +404,10 @@ Partial Public Class ucDocumento
                     ' FicherosColegiados record with the highest NumeroFichero after that call. A
                     ' NumeroFichero of 7 gives <NRL>_007.pdf and <NRL>_007_DA.pdf. PadLeft never
                     ' truncates, so 1234 stays 1234.
-                    Dim rfValor As String = d.NRL & "_" & d.FicherosColegiados.OrderBy(Function(x) x.NumeroFichero).Last.NumeroFichero.ToString.PadLeft(3, "0"c)
+                    Dim nombreBase As String = d.NRL & "_" & d.FicherosColegiados.OrderBy(Function(x) x.NumeroFichero).Last.NumeroFichero.ToString.PadLeft(3, "0"c)
 
-                    FicheroPDF = cap.RutaDatos & "DOCUMENTOS_COLEGIADOS\" & rfValor & ".pdf"
-                    FicheroDocumentosAdjuntosFinales = cap.RutaDatos & "DOCUMENTOS_COLEGIADOS\" & rfValor & "_DA.pdf"
+                    FicheroPDF = cap.RutaDatos & "DOCUMENTOS_COLEGIADOS\" & nombreBase & ".pdf"
+                    FicheroDocumentosAdjuntosFinales = cap.RutaDatos & "DOCUMENTOS_COLEGIADOS\" & nombreBase & "_DA.pdf"
                     ' These deletes are not wrapped, so a locked file surfaces the raw IO
                     ' exception message.
                     If System.IO.File.Exists(FicheroPDF) Then
@@ -505,9 +505,9 @@ Partial Public Class ucDocumento
 
 
     Private Sub beDocumentoExterno_EditValueChanged(sender As Object, e As DevExpress.Xpf.Editors.EditValueChangedEventArgs)
-        Dim ddd = CType(apCL.DataContext, Documentos)
-        If ddd IsNot Nothing Then
-            ddd.DocumentoGeneradoExternamente = If(e.NewValue Is Nothing OrElse e.NewValue.ToString = "", False, True)
+        Dim doc = CType(apCL.DataContext, Documentos)
+        If doc IsNot Nothing Then
+            doc.DocumentoGeneradoExternamente = If(e.NewValue Is Nothing OrElse e.NewValue.ToString = "", False, True)
         End If
     End Sub
 
@@ -524,13 +524,13 @@ Partial Public Class ucDocumento
             ' Exceptions are swallowed, so a missing DataContext leaves the mode switch half
             ' applied without notice.
             rbHerramientaExterna.IsChecked = False
-            Dim ddd = CType(apCL.DataContext, Documentos)
+            Dim doc = CType(apCL.DataContext, Documentos)
             ' Switching back to the built-in tool discards both external paths and both external
             ' flags.
-            ddd.DocumentoExterno = ""
-            ddd.DocumentoExternoAdjunto = ""
-            ddd.DocumentoGeneradoExternamente = False
-            ddd.DocumentoGeneradoExternamenteAdjunto = False
+            doc.DocumentoExterno = ""
+            doc.DocumentoExternoAdjunto = ""
+            doc.DocumentoGeneradoExternamente = False
+            doc.DocumentoGeneradoExternamenteAdjunto = False
 
         Catch ex As Exception
 
@@ -544,19 +544,19 @@ Partial Public Class ucDocumento
             gHerramientaSOLDEREL.IsEnabled = False
             Me.lcDocumentosExternos.IsEnabled = True
             rbHerramientaSolderel.IsEnabled = True
-            Dim ddd = CType(apCL.DataContext, Documentos)
+            Dim doc = CType(apCL.DataContext, Documentos)
             ' The external mode only sets the flag. The destination structure is kept in case the
             ' user switches back.
-            ddd.DocumentoGeneradoExternamente = True
+            doc.DocumentoGeneradoExternamente = True
         Catch ex As Exception
 
         End Try
     End Sub
 
     Private Sub beDocumentoExternoAdjunto_EditValueChanged(sender As Object, e As DevExpress.Xpf.Editors.EditValueChangedEventArgs)
-        Dim ddd = CType(apCL.DataContext, Documentos)
+        Dim doc = CType(apCL.DataContext, Documentos)
         ' The annex flag follows whether a path is present; an empty path clears it.
-        ddd.DocumentoGeneradoExternamenteAdjunto = e.NewValue IsNot Nothing AndAlso e.NewValue <> ""
+        doc.DocumentoGeneradoExternamenteAdjunto = e.NewValue IsNot Nothing AndAlso e.NewValue <> ""
     End Sub
 
 #End Region

@@ -127,9 +127,9 @@ Partial Public Class ucDocumento
                                 ' The signer is matched by the row's idColegiado, and only the file
                                 ' with the highest NumeroFichero counts. A signature on an earlier
                                 ' file shows as not signed.
-                                Dim loq As IEnumerable(Of Firmantes) = ficheros.Last.Firmantes.Where(Function(fi) fi.idColegiado = DirectCast(e.GetListSourceFieldValue("idColegiado"), Integer))   '  Obtenemos el ultimo colegiado que se le ha enviado
-                                If loq.Count > 0 Then
-                                    e.Value = loq.First.HaFirmado
+                                Dim firmas As IEnumerable(Of Firmantes) = ficheros.Last.Firmantes.Where(Function(fi) fi.idColegiado = DirectCast(e.GetListSourceFieldValue("idColegiado"), Integer))   '  Obtenemos el ultimo colegiado que se le ha enviado
+                                If firmas.Count > 0 Then
+                                    e.Value = firmas.First.HaFirmado
                                 Else
                                     e.Value = False
                                 End If

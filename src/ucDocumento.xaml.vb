@@ -62,28 +62,28 @@ Partial Public Class ucDocumento
 
     'Ejecución previa a cualquier operación: Validaciones, comprobaciones, inicialización de valores, etc.
     Private Sub apCL_AntesGuardar(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs, ByRef Cancelar As Boolean, ByRef MensajesError As System.Collections.Hashtable) Handles apCL.AntesGuardar
-        Dim aar As bdCOASVD.Documentos
-        Dim aat As bdCOASVD.TiposDocumentos
-        Dim ApLn As Int32
+        Dim Doc As bdCOASVD.Documentos
+        Dim TipoDoc As bdCOASVD.TiposDocumentos
+        Dim idGrupoRegistro As Int32
         Dim bdAlternativo As bdCOASVD.COASVDEntities
         Dim GrupoTrabajo As Nullable(Of Integer)
 
-        aar = apCL.DataContext
-        GrupoTrabajo = aar.Trabajos.idGrupoTrabajo
+        Doc = apCL.DataContext
+        GrupoTrabajo = Doc.Trabajos.idGrupoTrabajo
         ' First throws if the TIPTRA.REGISTRO enumeration is missing.
-        ApLn = (From x In bd.Enumeraciones Where x.Codigo = "TIPTRA.REGISTRO").First.idEnumeracion
+        idGrupoRegistro = (From x In bd.Enumeraciones Where x.Codigo = "TIPTRA.REGISTRO").First.idEnumeracion
 
 
         'DOCUMENTO DE REGISTRO
 
-        If GrupoTrabajo = ApLn Then
-            aar.DescripcionTipoDocumento = (From X In bd.TiposDocumentos Where X.idTipoDocumento = aar.idTipoDocumento).First.Descripcion
+        If GrupoTrabajo = idGrupoRegistro Then
+            Doc.DescripcionTipoDocumento = (From X In bd.TiposDocumentos Where X.idTipoDocumento = Doc.idTipoDocumento).First.Descripcion
         End If
-        aat = bdCOASVD.COASVDEntities.ListaTiposDocumentos.First(Function(X) X.idTipoDocumento = aar.idTipoDocumento)
-        If aat.PedirDescripcion Then
+        TipoDoc = bdCOASVD.COASVDEntities.ListaTiposDocumentos.First(Function(X) X.idTipoDocumento = Doc.idTipoDocumento)
+        If TipoDoc.PedirDescripcion Then
             ' For registration jobs this checks the description just copied from the type, so the
             ' save fails only if that type has no description.
-            If aar.DescripcionTipoDocumento.NothingAVacio = "" Then
+            If Doc.DescripcionTipoDocumento.NothingAVacio = "" Then
                 MensajesError = New System.Collections.Hashtable
                 MensajesError.Add(0, "La descripción de otros tipos de documento es obligatoria")
                 Cancelar = True
@@ -99,7 +99,7 @@ Partial Public Class ucDocumento
             ' with what the database holds now rather than with the copy tracked by bd.
             bdAlternativo = bdCOASVD.Utilidades.NuevaConexion(apCL.dcn.BasesDatos(0), False)
             Using bdAlternativo
-                If aar.Trabajos.idGrupoTrabajo <> (From x In bdAlternativo.Trabajos Where x.idTrabajo = aar.idTrabajo).First.idGrupoTrabajo Then
+                If Doc.Trabajos.idGrupoTrabajo <> (From x In bdAlternativo.Trabajos Where x.idTrabajo = Doc.idTrabajo).First.idGrupoTrabajo Then
                     MensajesError = New System.Collections.Hashtable
                     MensajesError.Add(0, "El grupo de trabajo ha cambiado. No se puede almacenar este documento")
                     Cancelar = True
@@ -111,7 +111,7 @@ Partial Public Class ucDocumento
                     ' Estructura itself keeps every entry.
                     ds.Elementos = (From es In Estructura.Elementos Select es Where es.RutaFichero <> "").ToList
 
-                    aar.Estructura = tsl5.Utilidades.Serializar(ds)
+                    Doc.Estructura = tsl5.Utilidades.Serializar(ds)
                 End If
             End Using
         End If
