@@ -81,9 +81,9 @@ Partial Public Class ucDocumento
 
                     ' File rows have an empty Apartado and Descripcion and carry the section's
                     ' values in the Padre fields instead.
-                    Dim padre As New Nodo With {.Apartado = "", .ApartadoPadre = est.Apartado, .DescripcionPadre = est.Descripcion, .Descripcion = "", .idPadre = n.idPadre, .NoEsSellable = n.NoEsSellable, .id = maximo, .RutaFichero = n.RutaFichero, .NombreFichero = IO.Path.GetFileName(n.RutaFichero), .Tamaño = n.Tamaño, .Fecha = n.Fecha}
+                    Dim hijo As New Nodo With {.Apartado = "", .ApartadoPadre = est.Apartado, .DescripcionPadre = est.Descripcion, .Descripcion = "", .idPadre = n.idPadre, .NoEsSellable = n.NoEsSellable, .id = maximo, .RutaFichero = n.RutaFichero, .NombreFichero = IO.Path.GetFileName(n.RutaFichero), .Tamaño = n.Tamaño, .Fecha = n.Fecha}
 
-                    Estructura.Elementos.Add(padre)
+                    Estructura.Elementos.Add(hijo)
                 Next
             Next
 
@@ -100,14 +100,14 @@ Partial Public Class ucDocumento
     Private Sub apCL_Cargado() Handles apCL.Cargado
         ' First throws if the bar has no "ilNuevo" link. New records are also refused by
         ' ObtienePermisos.
-        Dim itemEnviar As BarItemLinkBase = apCL.ContenedorCL.BarraBotones.Bars(0).ItemLinks.Where(Function(it) it.Name = "ilNuevo").First
+        Dim itemNuevo As BarItemLinkBase = apCL.ContenedorCL.BarraBotones.Bars(0).ItemLinks.Where(Function(it) it.Name = "ilNuevo").First
 
-        apCL.ContenedorCL.BarraBotones.Bars(0).ItemLinks.Remove(itemEnviar)
+        apCL.ContenedorCL.BarraBotones.Bars(0).ItemLinks.Remove(itemNuevo)
 
         Dim bi As New BarButtonItem With {.Name = "btDesbloqueaDoc"}
 
-        Dim sParcialDocumentoFirmadoBm = New MemoryStream
-        My.Resources.remove_signature_icon.Save(sParcialDocumentoFirmadoBm, System.Drawing.Imaging.ImageFormat.Png)
+        Dim stream = New MemoryStream
+        My.Resources.remove_signature_icon.Save(stream, System.Drawing.Imaging.ImageFormat.Png)
 
         bi.Glyph = New Imaging.BitmapImage(New Uri("pack://application:,,,/Resources/remove-signature-icon.png"))
         bi.Hint = "Elimina Firmas (Desbloquea documento ya firmado (elimina firmas)"
@@ -128,11 +128,11 @@ Partial Public Class ucDocumento
 
         apCL.ContenedorCL.BarraBotones.Items.Add(btEnviar)
 
-        Dim ilBtNuevo As New BarButtonItemLink With {.Name = "ilEnviar", .BarItemName = btEnviar.Name}
+        Dim ilEnviar As New BarButtonItemLink With {.Name = "ilEnviar", .BarItemName = btEnviar.Name}
 
         ' Count has grown by one since the previous insert, so Enviar lands right after
         ' Desbloquea. With 10 links, Desbloquea goes to 7 and Enviar to 8.
-        apCL.ContenedorCL.BarraBotones.Bars(0).ItemLinks.Insert(apCL.ContenedorCL.BarraBotones.Bars(0).ItemLinks.Count - 3, ilBtNuevo)
+        apCL.ContenedorCL.BarraBotones.Bars(0).ItemLinks.Insert(apCL.ContenedorCL.BarraBotones.Bars(0).ItemLinks.Count - 3, ilEnviar)
 
         AddHandler btEnviar.ItemClick, AddressOf btEnviar_ItemClick
 
