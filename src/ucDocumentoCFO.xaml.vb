@@ -282,12 +282,12 @@ Public Class ucDocumentoCFO
     ''' The saved id is kept so the next EstableceDCPrincipal loads this document instead of
     ''' building another new one.
     ''' </summary>
-    Private Sub ucCompulsa_DespuesGuardar(sender As Object, e As ItemClickEventArgs, OpcionGuardado As Integer) Handles Me.DespuesGuardar
+    Private Sub ucDocumentoCFO_DespuesGuardar(sender As Object, e As ItemClickEventArgs, OpcionGuardado As Integer) Handles Me.DespuesGuardar
 
         _idDocumento = ra.idDocumento
     End Sub
 
-    Private Sub ucCompulsa_AntesGuardar(sender As Object, e As ItemClickEventArgs, ByRef Cancelar As Boolean, ByRef MensajesError As Hashtable, EliminacionManual As Integer) Handles Me.AntesGuardar
+    Private Sub ucDocumentoCFO_AntesGuardar(sender As Object, e As ItemClickEventArgs, ByRef Cancelar As Boolean, ByRef MensajesError As Hashtable, EliminacionManual As Integer) Handles Me.AntesGuardar
         ' The breakdown is serialized into Estructura before each save. Rows added by hand and the
         ' chosen file names are stored with the document.
         ra.Estructura = tsl5.Utilidades.Serializar(ra.FicherosDelDocumento)
@@ -401,7 +401,7 @@ Public Class ucDocumentoCFO
         RefrescaUC(True, False)
     End Sub
 
-    Private Sub ucDocumentoDesglosado_EstadoCambiado(EstadoAnterior As EstadosAplicacion, EstadoNuevo As EstadosAplicacion) Handles Me.EstadoCambiado
+    Private Sub ucDocumentoCFO_EstadoCambiado(EstadoAnterior As EstadosAplicacion, EstadoNuevo As EstadosAplicacion) Handles Me.EstadoCambiado
         Try
 
             Select Case EstadoNuevo
@@ -536,7 +536,7 @@ Public Class ucDocumentoCFO
         End If
     End Sub
 
-    Private Async Sub ucDocumentoDesglosado_Enlazar(ByVal Celda As EditGridCellData, ByVal Defecto As Boolean) Handles Me.Enlazar
+    Private Async Sub ucDocumentoCFO_Enlazar(ByVal Celda As EditGridCellData, ByVal Defecto As Boolean) Handles Me.Enlazar
         Dim NombreCol = Celda.Column.FieldName.ToLower
         Select Case NombreCol
             Case "verdocumento"
@@ -642,7 +642,7 @@ Public Class ucDocumentoCFO
         End If
     End Sub
 
-    Private Sub ucDocumentoDesglosado_ContenedorAplicacionEstablecido() Handles Me.ContenedorAplicacionEstablecido
+    Private Sub ucDocumentoCFO_ContenedorAplicacionEstablecido() Handles Me.ContenedorAplicacionEstablecido
         ' The Nuevo link is removed, which matches Nuevos = False in ObtienePermisos. First throws
         ' if the bar has no ilNuevo link.
         Dim itNuevo = ContenedorAplicacion.BarraBotones.Bars(0).ItemLinks.Where(Function(it As BarItemLinkBase) it.Name = "ilNuevo").First

@@ -263,13 +263,13 @@ Public Class ucDocumentoDesglosado
         Return Permisos
     End Function
 
-    Private Sub ucCompulsa_DespuesGuardar(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs, OpcionGuardado As Integer) Handles Me.DespuesGuardar
+    Private Sub ucDocumentoDesglosado_DespuesGuardar(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs, OpcionGuardado As Integer) Handles Me.DespuesGuardar
         ' Keeping the saved id makes the next EstableceDCPrincipal reload this row instead of
         ' building a new document.
         _idDocumento = ra.idDocumento
     End Sub
 
-    Private Sub ucCompulsa_AntesGuardar(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs, ByRef Cancelar As Boolean, ByRef MensajesError As Hashtable, EliminacionManual As Integer) Handles Me.AntesGuardar
+    Private Sub ucDocumentoDesglosado_AntesGuardar(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs, ByRef Cancelar As Boolean, ByRef MensajesError As Hashtable, EliminacionManual As Integer) Handles Me.AntesGuardar
         ' The section list is stored only as this serialized value in Estructura, so it must be
         ' written before every save.
         ra.Estructura = tsl5.Utilidades.Serializar(ra.FicherosDelDocumento)
