@@ -618,12 +618,12 @@ Public Class ucDocumentoDesglosado
         btDesbloqueaDocumento.Glyph = New System.Windows.Media.Imaging.BitmapImage(New Uri("pack://application:,,,/Resources/remove-signature-icon.png"))
         btDesbloqueaDocumento.Hint = "Elimina Firmas (Desbloquea documento ya firmado (elimina firmas)"
         Me.ContenedorAplicacion.BarraBotones.Items.Add(btDesbloqueaDocumento)
-        Dim bisp = New DevExpress.Xpf.Bars.BarButtonItemLink
-        bisp.Name = "ilDesbloqueaDoc"
-        bisp.BarItemName = btDesbloqueaDocumento.Name
+        Dim linkDesbloquea = New DevExpress.Xpf.Bars.BarButtonItemLink
+        linkDesbloquea.Name = "ilDesbloqueaDoc"
+        linkDesbloquea.BarItemName = btDesbloqueaDocumento.Name
         ' Both buttons go before the last three links. Because the count grows after the first
         ' insert, Send lands right after Unlock.
-        Me.ContenedorAplicacion.BarraBotones.Bars(0).ItemLinks.Insert(Me.ContenedorAplicacion.BarraBotones.Bars(0).ItemLinks.Count - 3, bisp)
+        Me.ContenedorAplicacion.BarraBotones.Bars(0).ItemLinks.Insert(Me.ContenedorAplicacion.BarraBotones.Bars(0).ItemLinks.Count - 3, linkDesbloquea)
         AddHandler btDesbloqueaDocumento.ItemClick, AddressOf EliminaFirmas_ItemClick
 
         btEnviar.Name = "btEnviar"
