@@ -48,7 +48,7 @@ Partial Public Class ucDocumento
                             Next
                             ' The stripped value is written back only when spaces were removed.
                             ' ValorOriginalCambiado passes that value back to the caller.
-                            If ReferenciaCorregida.ToString <> e.Value.ToString Then
+                            If ReferenciaCorregida <> e.Value.ToString Then
                                 Documento.ReferenciaPagoAnticipado = ReferenciaCorregida
                                 ValorOriginalCambiado = ReferenciaCorregida
                             End If

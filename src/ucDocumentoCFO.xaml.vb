@@ -537,8 +537,7 @@ Public Class ucDocumentoCFO
     End Sub
 
     Private Async Sub ucDocumentoCFO_Enlazar(ByVal Celda As EditGridCellData, ByVal Defecto As Boolean) Handles Me.Enlazar
-        Dim NombreCol = Celda.Column.FieldName.ToLower
-        Select Case NombreCol
+        Select Case Celda.Column.FieldName.ToLower
             Case "verdocumento"
                 Dim fc = CType(Celda.RowData.Row, bdCOASVD.FicherosColegiados)
                 AbreFicheroColegiado(fc, False)

@@ -673,9 +673,8 @@ Public Class ucDocumentoDesglosado
                     Dim ficheroD As New FicheroDocumento
                     With ficheroD
                         .Apartado = nextapart
-                        Dim lDocNuevo = dlg_newel._Descripcion
                         .Obligatorio = False
-                        .Descripcion = lDocNuevo
+                        .Descripcion = dlg_newel._Descripcion
                         .idEstructura = Nothing
                         .RequiereFirmaPropiedades = False
                     End With
