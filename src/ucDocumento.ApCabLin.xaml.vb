@@ -238,12 +238,12 @@ Partial Public Class ucDocumento
                         If Envios.FicherosEnvios IsNot Nothing Then
                             Dim fien = From fi In Envios.FicherosEnvios Where fi.idFichero = ListaFicheros.Last.idFicheroColegiado
 
-                            If fien.Count > 0 AndAlso (fien.First.Estado = 5 Or fien.First.Estado = 4 Or fien.First.Estado = 3 Or fien.First.Estado = 4) Then
+                            If fien.Count > 0 AndAlso (fien.First.Estado = Estados.EstadoEnvio.Subido Or fien.First.Estado = Estados.EstadoEnvio.FirmadoLocalmente Or fien.First.Estado = Estados.EstadoEnvio.SoloGenerado Or fien.First.Estado = Estados.EstadoEnvio.FirmadoLocalmente) Then
                                 IniciarTemporizador()
                             End If
                         Else
                             Dim est As Integer? = ListaFicheros.Last.idEstado
-                            If est.Value = 61 Then
+                            If est.Value = Estados.EstadosFicheros.ComunicadoColegio Then
                                 IniciarTemporizador()
                             End If
                         End If

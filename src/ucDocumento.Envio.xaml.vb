@@ -104,7 +104,7 @@ Partial Public Class ucDocumento
             If btEliminar.IsEnabled Then
                 ' Whatever the state rules decided, delete is disabled if any file of the document
                 ' is in state 52.
-                If ra.FicherosColegiados.Where(Function(x) x.idEstado = 52).Count > 0 Then
+                If ra.FicherosColegiados.Where(Function(x) x.idEstado = Estados.EstadosFicheros.Enviado).Count > 0 Then
                     btEliminar.IsEnabled = False
                 End If
             End If
@@ -170,7 +170,7 @@ Partial Public Class ucDocumento
                 ' The latest file by FechaGeneracion is marked 61 and saved before Enviar starts,
                 ' so the stored state changes before the send.
                 Dim ficheroNumero As FicherosColegiados = ra.FicherosColegiados.OrderBy(Function(x) x.FechaGeneracion).Last
-                ficheroNumero.idEstado = 61
+                ficheroNumero.idEstado = Estados.EstadosFicheros.ComunicadoColegio
                 apCL.Guardar(Nothing, Nothing, False)
 
                 Dim btEliminar As BarItem = apCL.ContenedorCL.BarraBotones.Items.Where(Function(mi) mi.Name = "btEliminar").First

@@ -331,7 +331,7 @@ Public Class ucDocumentoCFO
                 ' The newest sent file by FechaGeneracion is marked 61 and saved before the
                 ' buttons are disabled and Envios.Enviar runs.
                 Dim fc = ra.FicherosColegiados.OrderBy(Function(x) x.FechaGeneracion).Last
-                fc.idEstado = 61
+                fc.idEstado = bdCOASVD.Estados.EstadosFicheros.ComunicadoColegio
                 Guardar(Nothing, Nothing, False, True, 0)
 
                 Dim b = Me.ContenedorAplicacion.BarraBotones.Items.Where(Function(mi As BarItem) mi.Name = "btEliminar").First
@@ -374,7 +374,7 @@ Public Class ucDocumentoCFO
                 If r1.idEstado <> ra.idEstado Then
                     disp.Invoke(New Action(AddressOf RecargaDocumento), DispatcherPriority.Send)
                 End If
-                If r1.idEstado = 5 OrElse r1.idEstado = 6 Then
+                If r1.idEstado = bdCOASVD.Estados.EstadosDocumento.DocumentoEnEnvio OrElse r1.idEstado = bdCOASVD.Estados.EstadosDocumento.ComunicadoColegio Then
                     'ejecutando envío
                 Else
                     dt.Stop()
@@ -432,7 +432,7 @@ Public Class ucDocumentoCFO
                             ' Reiniciamos el timer
                             IniciarTemporizador()
                         Else
-                            If fics.Last.idEstado.Value = 61 Then
+                            If fics.Last.idEstado.Value = bdCOASVD.Estados.EstadosFicheros.ComunicadoColegio Then
                                 ' Reiniciamos el timer
                                 IniciarTemporizador()
                             End If
@@ -500,7 +500,7 @@ Public Class ucDocumentoCFO
             End If
             ' This check runs after the state rules so it can override them: delete stays off
             ' while any sent file has state 52.
-            If EliminarItem.IsEnabled AndAlso ra.FicherosColegiados.Where(Function(x) x.idEstado = 52).Count > 0 Then EliminarItem.IsEnabled = False
+            If EliminarItem.IsEnabled AndAlso ra.FicherosColegiados.Where(Function(x) x.idEstado = bdCOASVD.Estados.EstadosFicheros.Enviado).Count > 0 Then EliminarItem.IsEnabled = False
         Catch ex As Exception
             Throw New Exception(ex.Message, ex)
         End Try

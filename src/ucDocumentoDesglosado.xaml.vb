@@ -355,7 +355,7 @@ Public Class ucDocumentoDesglosado
         Try
             If Not Guardar(Nothing, Nothing, False, True, 0) Then
                 CompruebaListoEnvio(bd, ra)
-                ra.FicherosColegiados.OrderBy(Function(x) x.FechaGeneracion).Last.idEstado = 61
+                ra.FicherosColegiados.OrderBy(Function(x) x.FechaGeneracion).Last.idEstado = Estados.EstadosFicheros.ComunicadoColegio
                 Guardar(Nothing, Nothing, False, True, 0)
                 Dim btElim = Me.ContenedorAplicacion.BarraBotones.Items.Where(Function(mi) mi.Name = "btEliminar").First
                 Dim btDesblq = Me.ContenedorAplicacion.BarraBotones.Items.Where(Function(mi) mi.Name = "btDesbloqueaDoc").First
@@ -395,7 +395,7 @@ Public Class ucDocumentoDesglosado
                 If dta.idEstado <> ra.idEstado Then
                     disp.Invoke(AddressOf RecargaDocumento, System.Windows.Threading.DispatcherPriority.Send)
                 End If
-                If dta.idEstado <> 5 AndAlso dta.idEstado <> 6 Then
+                If dta.idEstado <> Estados.EstadosDocumento.DocumentoEnEnvio AndAlso dta.idEstado <> Estados.EstadosDocumento.ComunicadoColegio Then
                     dt.Stop()
                 End If
             End Using
@@ -455,7 +455,7 @@ Public Class ucDocumentoDesglosado
                             ' Polling resumes on reopening when send records exist or the newest
                             ' file is still in state 61.
                             IniciarTemporizador()
-                        ElseIf ulfich.Last.idEstado.Value = 61 Then
+                        ElseIf ulfich.Last.idEstado.Value = Estados.EstadosFicheros.ComunicadoColegio Then
                             IniciarTemporizador()
                         End If
                     End If
@@ -509,7 +509,7 @@ Public Class ucDocumentoDesglosado
 
             End If
             ' Delete stays disabled while any colegiado file is in state 52.
-            If btElim.IsEnabled AndAlso (From x In ra.FicherosColegiados Where x.idEstado = 52).Count > 0 Then
+            If btElim.IsEnabled AndAlso (From x In ra.FicherosColegiados Where x.idEstado = Estados.EstadosFicheros.Enviado).Count > 0 Then
                 btElim.IsEnabled = False
             End If
         Catch ex As Exception
