@@ -298,7 +298,7 @@ Partial Public Class ucComEncargo
                             End If
                         Else
                             'Si tenemos el estado "Sin generar PDF" es la manera de saber que el documento está bloqueado.
-                            If ficheros.Last.idEstado.Value = 61 Then
+                            If ficheros.Last.idEstado.Value = Estados.EstadosFicheros.ComunicadoColegio Then
                                 IniciarTemporizador()
                             End If
                         End If

@@ -77,7 +77,7 @@ Partial Public Class ucComEncargo
 
             ' Runs after both branches, even a forced disable, so Delete stays off whenever any
             ' file of the document has idEstado 52, whatever the state table above allows.
-            If apCL.ContenedorCL.btEliminar.IsEnabled AndAlso ra.FicherosColegiados.Where(Function(x) x.idEstado = 52).Count > 0 Then apCL.ContenedorCL.btEliminar.IsEnabled = False
+            If apCL.ContenedorCL.btEliminar.IsEnabled AndAlso ra.FicherosColegiados.Where(Function(x) x.idEstado = bdCOASVD.Estados.EstadosFicheros.Enviado).Count > 0 Then apCL.ContenedorCL.btEliminar.IsEnabled = False
         Catch ex As Exception
             ' Keeps the message and wraps the original as the inner exception.
             Throw New Exception(ex.Message, ex)
@@ -162,7 +162,7 @@ Partial Public Class ucComEncargo
         ' The newest file by FechaGeneracion is marked 61 and saved before sending starts. Last
         ' throws if the document has no files.
         Dim fcE = ra.FicherosColegiados.OrderBy(Function(x) x.FechaGeneracion).Last()
-        fcE.idEstado = 61
+        fcE.idEstado = bdCOASVD.Estados.EstadosFicheros.ComunicadoColegio
 
         bd.SaveChanges()
 
@@ -207,7 +207,7 @@ Partial Public Class ucComEncargo
 
                         ' Polling goes on only while the stored state is 5 or 6. If the document row
                         ' is not found, nothing stops the timer and it keeps querying every second.
-                        If doc.idEstado <> 5 AndAlso doc.idEstado <> 6 Then
+                        If doc.idEstado <> bdCOASVD.Estados.EstadosDocumento.DocumentoEnEnvio AndAlso doc.idEstado <> bdCOASVD.Estados.EstadosDocumento.ComunicadoColegio Then
                             dt.Stop()
                         End If
 

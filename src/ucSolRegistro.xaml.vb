@@ -395,7 +395,7 @@ Partial Public Class ucSolRegistro
                 Call IniciarTemporizador()
               End If
             Else
-              If frComun.Last.idEstado.Value = 61 Then
+              If frComun.Last.idEstado.Value = Estados.EstadosFicheros.ComunicadoColegio Then
                 Call IniciarTemporizador()
               End If
             End If
@@ -597,7 +597,7 @@ Partial Public Class ucSolRegistro
 
       'Deshabilita si se ha enviado el recibo del colegio
       'ya que sólo se puede modificar si el colegio devuelve el trabajo para que se modifique
-      Dim tieneQueSerDeshabilitado As Boolean = If(btEliminar.IsEnabled, sr.FicherosColegiados.Where(Function(x) (x.idEstado = 52)).Count > 0, False)
+      Dim tieneQueSerDeshabilitado As Boolean = If(btEliminar.IsEnabled, sr.FicherosColegiados.Where(Function(x) (x.idEstado = Estados.EstadosFicheros.Enviado)).Count > 0, False)
       ' Only checked while delete is enabled. A file with idEstado 52 then disables delete and
       ' send.
       If tieneQueSerDeshabilitado Then
@@ -666,7 +666,7 @@ Partial Public Class ucSolRegistro
       Dim sr As Documentos = apCL.DataContext
       'Localiza el último documento que genera la solicitud de registro y lo pasa a 61
       Dim UltFicherColegiado = (From x In sr.FicherosColegiados Order By x.FechaGeneracion).Last
-      UltFicherColegiado.idEstado = 61
+      UltFicherColegiado.idEstado = Estados.EstadosFicheros.ComunicadoColegio
 
       ' Stores 61 before Envios.Enviar, so a reopened screen can resume polling from the database.
       apCL.Guardar(Nothing, Nothing, False, False)
@@ -707,7 +707,7 @@ Partial Public Class ucSolRegistro
         End If
         ' Polling continues only while the stored idEstado is 5 or 6. Any other value stops the
         ' timer, even on the first tick.
-        If encontrado.idEstado <> 5 And encontrado.idEstado <> 6 Then
+        If encontrado.idEstado <> Estados.EstadosDocumento.DocumentoEnEnvio And encontrado.idEstado <> Estados.EstadosDocumento.ComunicadoColegio Then
           dt.Stop()
         End If
       End Using
