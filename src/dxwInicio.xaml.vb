@@ -293,7 +293,7 @@ Public Class dxwInicio
                 ' 1. Creamos el directorio y el fichero de configuración del la aplicación.
                 ' *********************************************************************************
 
-                Abd()
+                AñadeBdSOLDEREL()
 
                 Dim f As String = System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\COASVD\COASVDConfig.xml"
                 If Not IO.Directory.Exists(System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\COASVD\") Then
@@ -422,7 +422,7 @@ Public Class dxwInicio
                                 If serr <> "" Then
                                     Throw New Exception(serr)
                                 Else
-                                    epb(sbd)
+                                    EstableceBdSOLDEREL(sbd)
                                 End If
 
                                 If sUsu.Contains("/") Then
@@ -720,14 +720,14 @@ Public Class dxwInicio
 
     End Sub
 
-    Private Sub Abd()
+    Private Sub AñadeBdSOLDEREL()
 
         bdCOASVD.Utilidades.bdSOLDEREL = New BBDD
         dcn.BasesDatos.Add(bdCOASVD.Utilidades.bdSOLDEREL)
 
     End Sub
 
-    Private Sub epb(ByVal sbd As String)
+    Private Sub EstableceBdSOLDEREL(ByVal sbd As String)
 
         Dim options As New System.Text.Json.JsonSerializerOptions With {
             .IncludeFields = True

@@ -26,7 +26,7 @@ Public Class ServicioWCFTests
         Assert.ThrowsAny(Of CommunicationException)(Function() cli.aaaa(New Byte() {1}, "u", "p", "1.0", iU, serr))
     End Sub
 
-    ' dxwInicio: the authenticator, the user and his hashed password give the database, read by epb as JSON.
+    ' dxwInicio: the authenticator, the user and his hashed password give the database, read by EstableceBdSOLDEREL as JSON.
     <Fact>
     Public Sub LoginDaLaBaseDeDatosDelColegio()
         Dim cli = Colegio.Cliente()
